@@ -1,0 +1,331 @@
+using System;
+using System.Collections.Generic;
+using System.ComponentModel;
+using System.Data;
+using System.IO;
+using System.Linq;
+using System.Runtime.CompilerServices;
+using System.Text;
+using System.Windows.Forms;
+
+using MessageMediaMessages.Standard;
+using Microsoft.VisualBasic;
+
+using Act.Framework.Activities;
+using Act.Framework.Companies;
+using Act.Framework.Contacts;
+using Act.Framework.Groups;
+using Act.Framework.Histories;
+using Act.Framework.Opportunities;
+using Act.Framework.Security;
+using Act.Framework.Serialization;
+using Act.Shared;
+using Act.Shared.Collections;
+using Act.Shared.Windows.Forms;
+
+namespace IxviVex
+{
+    internal partial class SMSform : Form
+    {
+        [MethodImpl(MethodImplOptions.NoInlining)]
+        private void SendMessage_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
+        {
+            checked
+            {
+                bool success = e.Result != null;
+                if (success)
+                {
+                    bool flag = e.Result is List<SMS.sms>;
+                    if (flag)
+                    {
+                        List<SMS.sms> lstListtext = e.Result as List<SMS.sms>;
+                        bool flag3 = lstListtext != null && lstListtext.Count > 0;
+                        if (flag3)
+                        {
+                            string strListtext = lstListtext[0].sendStatus;
+                            // Only the first entry's status is inspected, because
+                            // SendMessage_DoWork stores the batch result on index 0 only. An empty
+                            // status or one containing "statusCode=201" counts as success.
+                            bool flag2 = string.IsNullOrEmpty(strListtext) || strListtext.Contains("statusCode=201");
+                            if (flag2)
+                            {
+                                foreach (SMS.sms objListtext in lstListtext)
+                                {
+                                    // The recipient's "to" value is used as the contact id to find
+                                    // where the history is recorded. Entries whose contact is not
+                                    // found are skipped without notice.
+                                    Contact currentContactWork = SMS.PrinoLioDesktop.instance.al.Contacts.GetContactBy_Id(objListtext.to);
+                                    bool flag4 = currentContactWork != null;
+                                    if (flag4)
+                                    {
+                                        ((SMS.PrinoLioDesktop)app).recordHistory(currentContactWork, ((ActLibrary)app).Users.GetMyRecord(null), objListtext.to, txtMessage.Text, objListtext.messageId == null ? "" : objListtext.messageId.ToString(), txtReplyEmail.Text, SMS.ActionType.Send);
+                                        App.AddNewHistory(app, currentContactWork, DateTime.Now);
+                                    }
+                                }
+                                MessageBox.Show(strListtext, "Success", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
+                                DialogResult = DialogResult.OK;
+                                Close();
+                            }
+                            else
+                            {
+                                // On failure the dialog stays open and the buttons are re-enabled,
+                                // so the user can edit and retry.
+                                MessageBox.Show(strListtext, "SMS Sent Failure", MessageBoxButtons.OK, MessageBoxIcon.Hand);
+                                enableControls(true);
+                            }
+                        }
+                    }
+                    else if (e.Result is SMS.sms)
+                    {
+                        SMS.sms objListtext = e.Result as SMS.sms;
+                        bool flag2 = string.IsNullOrEmpty(objListtext.sendStatus) || objListtext.sendStatus.Contains("statusCode=201");
+                        if (flag2)
+                        {
+                            // A single send records history against currentcontact rather than
+                            // looking up the "to" value.
+                            SMS.PrinoLioDesktop.instance.recordHistory(currentcontact, ((ActLibrary)app).Users.GetMyRecord(null), objListtext.to, txtMessage.Text, objListtext.messageId == null ? "" : objListtext.messageId.ToString(), txtReplyEmail.Text, SMS.ActionType.Send);
+                            App.AddNewHistory(app, currentcontact, DateTime.Now);
+                            MessageBox.Show("Message Sent", "Success", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
+                            DialogResult = DialogResult.OK;
+                            Close();
+                        }
+                        else
+                        {
+                            // As with a batch, the dialog stays open for a retry.
+                            MessageBox.Show(objListtext.sendStatus, "SMS Sent Failure", MessageBoxButtons.OK, MessageBoxIcon.Hand);
+                            enableControls(true);
+                        }
+                    }
+                }
+            }
+        }
+
+        [MethodImpl(MethodImplOptions.NoInlining)]
+        private void SendMessage_DoWork(object sender, DoWorkEventArgs e)
+        {
+            bool flag = e.Argument is SMS.sms;
+            checked
+            {
+                if (flag)
+                {
+                    SMS.sms objListtext = e.Argument as SMS.sms;
+                    bool success = objListtext != null;
+                    if (success)
+                    {
+                        // Exceptions thrown here do not reach the UI thread directly; the worker
+                        // reports them when it completes.
+                        bool flag3 = currentcontact == null;
+                        if (flag3)
+                        {
+                            throw new Exception("Unable to locate contact specified in send message request");
+                        }
+                        // The opt-out check runs before anything is sent, so an opted-out contact
+                        // never gets a single message.
+                        bool flag2 = ((SMS.PrinoLioDesktop)app).hasOptedOut(currentcontact);
+                        if (flag2)
+                        {
+                            throw new Exception("Unable to send message because recipient has opted out of receiving SMS messages.");
+                        }
+                        // Blocking on Result is acceptable here because this runs on the worker
+                        // thread, not the UI thread.
+                        string result = SMS.PrinoLioDesktop.SendTrial(objListtext, ((SMS.PrinoLioDesktop)app).settings.trialAccount).Result;
+                        objListtext.sendStatus = result;
+                        e.Result = objListtext;
+                    }
+                }
+                else
+                {
+                    bool flag4 = !(e.Argument is List<SMS.sms>);
+                    if (!flag4)
+                    {
+                        List<SMS.sms> lstListtext = e.Argument as List<SMS.sms>;
+                        // The whole list is sent in one call, and the returned status applies to
+                        // the batch as a whole.
+                        String result = SMS.PrinoLioDesktop.SendTrial(lstListtext, ((SMS.PrinoLioDesktop)app).settings.trialAccount).Result;
+
+                        bool flag5 = lstListtext != null;
+                        if (flag5)
+                        {
+                            bool flag6 = lstListtext.Count > 0;
+                            if (flag6)
+                            {
+                                // Only the first entry carries the batch status. The completion
+                                // handler reads index 0 alone.
+                                lstListtext[0].sendStatus = result;
+                            }
+                            e.Result = lstListtext;
+                        }
+                    }
+                }
+            }
+        }
+
+        [MethodImpl(MethodImplOptions.NoInlining)]
+        private void btnCancel_Click(object sender, EventArgs e)
+        {
+            Close();
+        }
+
+        [MethodImpl(MethodImplOptions.NoInlining)]
+        private void enableControls(bool enable)
+        {
+            // Send and Cancel are always toggled together, so neither can be used while a send is
+            // running.
+            btnCancel.Enabled = (btnSend.Enabled = enable);
+        }
+
+        [MethodImpl(MethodImplOptions.NoInlining)]
+        private void SMSform_Load(object sender, EventArgs e)
+        {
+            // The reply address is fetched once when the form loads.
+            getReplyEmailAddress();
+        }
+
+        [MethodImpl(MethodImplOptions.NoInlining)]
+        private void txtMessage_TextChanged(object sender, EventArgs e)
+        {
+            UpdateCharacterCount();
+            // Typed edits are kept as the template only in lookup mode. Otherwise the template is
+            // dropped, so a later UpdateMessageText call does not replace what the user typed.
+            bool flag = !string.IsNullOrEmpty(TemplateText);
+            if (flag)
+            {
+                if (rbLookup.Checked)
+                {
+                    TemplateText = txtMessage.Text;
+                }
+                else
+                {
+                    TemplateText = null;
+                }
+            }
+        }
+
+        [MethodImpl(MethodImplOptions.NoInlining)]
+        private void UpdateCharacterCount()
+        {
+            // Round-tripping through ASCII turns every non-ASCII character into '?', so any
+            // difference from the original text marks the message as Unicode.
+            byte[] arrBytes = Encoding.ASCII.GetBytes(txtMessage.Text);
+            string strText = Encoding.ASCII.GetString(arrBytes);
+            bool isUnicode = txtMessage.Text != strText;
+            int length = strText.Length;
+            // Segment sizes: a single GSM-style part holds 160 characters. Once the text is split,
+            // each part holds 153 characters. Unicode parts hold 70 characters, or 67 each once
+            // split. For example, 161 ASCII characters give ceil(161/153) = 2 messages, and 200
+            // Unicode characters give ceil(200/67) = 3.
+            double fwd = 160;
+            if (!isUnicode && length > 160)
+            {
+                fwd = 153;
+            }
+            if (isUnicode)
+            {
+                fwd = 70;
+                if (length > 70)
+                {
+                    fwd = 67;
+                }
+            }
+            // Empty text gives a count of 0 messages.
+            double count = Math.Ceiling(length / fwd);
+            if (rbLookup.Checked)
+            {
+                // In lookup mode every contact in the lookup gets its own copy. For example, 2
+                // parts to 5 contacts show as 10 messages.
+                count *= currentlookup.Count;
+            }
+
+            StringBuilder sb_messageCount = new System.Text.StringBuilder();
+            sb_messageCount.Append(string.Format("Character Count: {0} Char{1}", length, length == 1 ? "" : "s"));
+            sb_messageCount.Append(string.Format(" ({0} Message{1})", count, count == 1.0 ? "" : "s"));
+            if (isUnicode)
+            {
+                sb_messageCount.Append(" Unicode");
+            }
+            lblCount.Text = sb_messageCount.ToString();
+        }
+
+        [MethodImpl(MethodImplOptions.NoInlining)]
+        private void UpdateMessageText()
+        {
+            // The handler is detached while the text is set from code, so the merge result does
+            // not feed back into TemplateText. It is attached again at the end.
+            txtMessage.TextChanged -= txtMessage_TextChanged;
+            txtMessage.TextChanged -= txtMessage_TextChanged;
+            if (!string.IsNullOrEmpty(TemplateText))
+            {
+                bool flag = ccbContacts != null && ccbContacts.Visible;
+                if (flag)
+                {
+                    bool flag2 = ccbContacts.CheckedItems.Count > 1;
+                    if (flag2)
+                    {
+                        // With more than one checked contact the template stays unmerged, because
+                        // no single contact's fields apply to all recipients.
+                        txtMessage.Text = TemplateText;
+                    }
+                    else
+                    {
+                        txtMessage.Text = ((TextMerge)app).MergeText(TemplateText, currentcontact, null, null, null, currentactivity, null, null, null, null);
+                    }
+                }
+                else
+                {
+                    // Lookup mode, or an activity with more than one contact, also keeps the raw
+                    // template for the same reason.
+                    bool flag3 = rbLookup.Checked || (currentactivity != null && currentlookup != null && currentlookup.Count > 1);
+                    if (flag3)
+                    {
+                        txtMessage.Text = TemplateText;
+                    }
+                    else
+                    {
+                        txtMessage.Text = ((TextMerge)app).MergeText(TemplateText, currentcontact, null, null, null, currentactivity, null, null, null, null);
+                    }
+                }
+            }
+            // The count is refreshed by hand here because TextChanged is detached while the text
+            // is set.
+            UpdateCharacterCount();
+            txtMessage.TextChanged += txtMessage_TextChanged;
+        }
+
+        [MethodImpl(MethodImplOptions.NoInlining)]
+        private void tsBtnOpen_Click(object sender, EventArgs e)
+        {
+            OpenFileDialog dialog = new OpenFileDialog();
+            dialog.InitialDirectory = ((ActLibrary)app).CurrentDataPath;
+            dialog.Filter = "Text Files (*.txt)|*.txt|All Files (*.*)|*.*";
+            bool flag = dialog.ShowDialog() == DialogResult.OK;
+            if (flag)
+            {
+                // The whole file becomes the template and is then merged for the current contact
+                // where merging applies.
+                StreamReader reader = new StreamReader(dialog.FileName);
+                TemplateText = reader.ReadToEnd();
+                reader.Close();
+                UpdateMessageText();
+            }
+        }
+
+        [MethodImpl(MethodImplOptions.NoInlining)]
+        private void tsBtnSave_Click(object sender, EventArgs e)
+        {
+            SaveFileDialog dialog = new SaveFileDialog();
+            dialog.InitialDirectory = ((ActLibrary)app).CurrentDataPath;
+            dialog.Filter = "Text Files (*.txt)|*.txt|All Files (*.*)|*.*";
+            dialog.DefaultExt = "txt";
+            dialog.FileName = "Short-Message.txt";
+            bool flag = dialog.ShowDialog() == DialogResult.OK;
+            if (flag)
+            {
+                // Passing false overwrites an existing file instead of appending to it.
+                StreamWriter writer = new StreamWriter(dialog.FileName, false);
+                // The shown, already merged text is saved, not TemplateText.
+                writer.Write(txtMessage.Text);
+                writer.Close();
+            }
+        }
+    }
+}

@@ -1,0 +1,462 @@
+Option Compare Text
+
+Partial Public Class BravaVio
+
+
+#Region "Membership"
+
+    ''' <summary>
+    ''' Forces a refresh first, then checks the stored data. Any exception is logged and the result
+    ''' is False.
+    ''' </summary>
+    Public Function IsLicensed() As Boolean
+        Dim returnValue As Boolean = False
+
+        Try
+            'Refresh licensing data
+            RefreshLicensingData(True)
+
+            Dim LicensingData As LicensingData = Nothing
+
+            'Apparently this seems to be causing some issues when running in Citrix or other isolated conditions
+            'May also occure in heavy IO scenarios.  We should trap this situation, just in case
+            Try
+                ' A failed local read is swallowed and leaves LicensingData as Nothing, which
+                ' makes the result False.
+                LicensingData = GetLocalLicensingData(LicensingMode.Unknown)
+            Catch ex As Exception
+
+            End Try
+
+
+            If Not LicensingData Is Nothing Then
+
+                ' Cached data counts only until LastRefreshed plus _gracePeriod. For example, a
+                ' refresh at 1 Jan with a 7-day grace period is honoured through 8 Jan; after that
+                ' the result is False whatever the mode.
+                Dim ValidUntil As DateTimeOffset = LicensingData.LastRefreshed
+                ValidUntil = ValidUntil.Add(_gracePeriod)
+                If ValidUntil.Ticks >= DateTimeOffset.UtcNow.Ticks Then
+
+                    Select Case _licensingMode
+
+                        ' Perpetual modes only require the current object to be in the licensed
+                        ' list.
+                        Case LicensingMode.PerpetualMachineSerial
+                            If IsInLicensedObjects(GetLicensedObject(), LicensingData.LicensedObjects) = True Then
+                                returnValue = True
+                            End If
+                        Case LicensingMode.PerpetualWindowsUserSerial
+                            If IsInLicensedObjects(GetLicensedObject(), LicensingData.LicensedObjects) = True Then
+                                returnValue = True
+                            End If
+                        Case LicensingMode.TimedACTUserLicense, LicensingMode.PerpetualACTUserLicense
+                            If IsInLicensedObjects(GetLicensedObject(), LicensingData.LicensedObjects) = True Then
+                                ' An expiration date that is Nothing or in a year up to 1900
+                                ' counts as unset. In that case expiry is CreationDate plus
+                                ' Duration, e.g. created 1 Mar with 30 days runs through 31 Mar.
+                                If Not LicensingData.ExpirationDate = Nothing AndAlso LicensingData.ExpirationDate.Year > 1900 Then
+                                    If LicensingData.ExpirationDate.Ticks >= DateTimeOffset.UtcNow.Ticks Then
+                                        returnValue = True
+                                    End If
+                                Else
+                                    Dim ExpiresOn As DateTimeOffset = LicensingData.CreationDate
+                                    ExpiresOn = ExpiresOn.Add(LicensingData.Duration)
+                                    If ExpiresOn.Ticks >= Date.UtcNow.Ticks Then
+                                        returnValue = True
+                                    End If
+                                End If
+
+                            End If
+
+                        Case LicensingMode.TimedDBLicense
+                            If IsInLicensedObjects(GetLicensedObject(), LicensingData.LicensedObjects) = True Then
+                                If Not LicensingData.ExpirationDate = Nothing AndAlso LicensingData.ExpirationDate.Year > 1900 Then
+                                    If LicensingData.ExpirationDate.Ticks >= DateTimeOffset.UtcNow.Ticks Then
+                                        returnValue = True
+                                    End If
+                                Else
+                                    Dim ExpiresOn As DateTimeOffset = LicensingData.CreationDate
+                                    ExpiresOn = ExpiresOn.Add(LicensingData.Duration)
+                                    If ExpiresOn.Ticks >= Date.UtcNow.Ticks Then
+                                        returnValue = True
+                                    End If
+                                End If
+
+                            End If
+
+                        Case LicensingMode.TimedMachineLicense
+                            If IsInLicensedObjects(GetLicensedObject(), LicensingData.LicensedObjects) = True Then
+                                If Not LicensingData.ExpirationDate = Nothing AndAlso LicensingData.ExpirationDate.Year > 1900 Then
+                                    If LicensingData.ExpirationDate.Ticks >= DateTimeOffset.UtcNow.Ticks Then
+                                        returnValue = True
+                                    End If
+                                Else
+                                    Dim ExpiresOn As DateTimeOffset = LicensingData.CreationDate
+                                    ExpiresOn = ExpiresOn.Add(LicensingData.Duration)
+                                    If ExpiresOn.Ticks >= Date.UtcNow.Ticks Then
+                                        returnValue = True
+                                    End If
+                                End If
+
+                            End If
+
+                        Case LicensingMode.TimedWindowsUserLicense
+                            If IsInLicensedObjects(GetLicensedObject(), LicensingData.LicensedObjects) = True Then
+                                If Not LicensingData.ExpirationDate = Nothing AndAlso LicensingData.ExpirationDate.Year > 1900 Then
+                                    If LicensingData.ExpirationDate.Ticks >= DateTimeOffset.UtcNow.Ticks Then
+                                        returnValue = True
+                                    End If
+                                Else
+                                    Dim ExpiresOn As DateTimeOffset = LicensingData.CreationDate
+                                    ExpiresOn = ExpiresOn.Add(LicensingData.Duration)
+                                    If ExpiresOn.Ticks >= Date.UtcNow.Ticks Then
+                                        returnValue = True
+                                    End If
+                                End If
+
+                            End If
+
+                    End Select
+
+                End If
+
+            End If
+
+            ' Final guard: any explicit expiration date (year after 1900) that has passed turns
+            ' the result False, perpetual modes included.
+            If returnValue = True Then
+                If LicensingData.ExpirationDate.Year > 1900 Then
+                    If DateTimeOffset.UtcNow.Ticks > LicensingData.ExpirationDate.Ticks Then
+                        returnValue = False
+                    End If
+                End If
+
+            End If
+        Catch ex As Exception
+            WriteToEventLog("BravaVio", "IsLicenseValid Exception" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace, EventLogEntryType.Error)
+        End Try
+
+        Return returnValue
+    End Function
+
+    ''' <summary>
+    ''' Returns False when no local data can be read, and True only once LastRefreshed plus the
+    ''' grace period lies in the past.
+    ''' </summary>
+    Public Function NeedsRefresh() As Boolean
+        Dim returnValue As Boolean = False
+
+        Dim LicensingData As LicensingData = Nothing
+
+        Try
+            LicensingData = GetLocalLicensingData(LicensingMode.Unknown)
+        Catch ex As Exception
+
+        End Try
+
+        If LicensingData Is Nothing Then
+            Return returnValue
+        End If
+
+        Dim RefreshTime As DateTimeOffset = LicensingData.LastRefreshed
+        RefreshTime = RefreshTime.Add(_gracePeriod)
+
+        If RefreshTime.Ticks < DateTimeOffset.UtcNow.Ticks Then
+            returnValue = True
+        End If
+
+        Return returnValue
+
+    End Function
+
+    ''' <summary>
+    ''' Applies only when IsTimed is set. It uses CreationDate plus Duration and ignores
+    ''' ExpirationDate. Unlike the other members, an exception from the local read reaches the
+    ''' caller.
+    ''' </summary>
+    Public Function IsWithinTrialPeriod() As Boolean
+
+        Dim returnValue As Boolean = False
+
+        Dim ExpiryDate As DateTimeOffset
+
+        If IsTimed = True Then
+            Dim LD As LicensingData = GetLocalLicensingData(LicensingMode.Unknown)
+            ExpiryDate = LD.CreationDate
+            ExpiryDate = ExpiryDate.Add(LD.Duration)
+        Else
+            Return False
+        End If
+
+
+        If ExpiryDate.Ticks >= Date.UtcNow.Ticks Then
+            returnValue = True
+        End If
+
+        Return returnValue
+    End Function
+
+    ''' <summary>
+    ''' With no readable local data, the current time is returned, so the deadline reads as already
+    ''' reached.
+    ''' </summary>
+    Public Function ActivationRefreshExpirationDateTimeOffset() As DateTimeOffset
+        Dim returnValue As DateTimeOffset
+
+        Dim LicensingData As LicensingData = Nothing
+
+        Try
+            LicensingData = GetLocalLicensingData(LicensingMode.Unknown)
+        Catch ex As Exception
+
+        End Try
+
+        If LicensingData Is Nothing Then
+            returnValue = DateTimeOffset.UtcNow
+        Else
+
+            Dim RevokeTime As DateTimeOffset = LicensingData.LastRefreshed
+            returnValue = RevokeTime.Add(_gracePeriod)
+        End If
+        Return returnValue
+    End Function
+
+    Public Sub RefreshLicensingData(ByVal Force As Boolean)
+
+        ' Logging here only happens when DebugLogOn is set.
+        If DebugLogOn = True Then WriteToEventLog("BravaVio", "RefreshLicensingData (" & Force.ToString & ")", EventLogEntryType.Information)
+
+        Try
+            If Force = True Then
+
+                ' A forced refresh within 5 seconds of the last completed one is skipped. Before
+                ' any refresh, _lastRefreshTime is the default value, so the span is huge and the
+                ' first forced call always runs.
+                Dim TmpSpan As TimeSpan = New TimeSpan(Date.UtcNow.Ticks - _lastRefreshTime.Ticks)
+
+                If TmpSpan.TotalSeconds < 5 Then
+                    Exit Sub
+                End If
+
+            End If
+        Catch ex As Exception
+
+        End Try
+
+        Try
+
+            Dim LicensingData As LicensingData = Nothing
+            Dim NewLicensingData As LicensingData = Nothing
+
+            'Get LicensingData from local store
+            Try
+                LicensingData = GetLocalLicensingData(LicensingMode.Unknown)
+            Catch ex As Exception
+
+            End Try
+
+            'No LicensingData, try to get serial from server instead.  This gets the per user licensing, which we would otherwise miss
+            If LicensingData Is Nothing OrElse LicensingData.Copies = 0 Then
+
+                'Try to get LicensingData base on any user keys on the server
+
+                Try
+
+                    Dim NewLicensingDataForUser As LicensingData = GetServerLicensingDataForUser()
+
+                    If NewLicensingDataForUser.Copies > 0 Then
+
+                        LicensingData = NewLicensingDataForUser
+
+                    End If
+
+                Catch ex As Exception
+
+                End Try
+
+            End If
+
+            ' A non-forced refresh only contacts the server once LastRefreshed plus the grace
+            ' period has passed.
+            If Force = False Then
+
+                Dim ValidUntil As DateTimeOffset = LicensingData.LastRefreshed
+                ValidUntil = ValidUntil.Add(_gracePeriod)
+                If ValidUntil.Ticks < DateTimeOffset.UtcNow.Ticks Then
+
+                Else
+                    Exit Sub
+                End If
+
+            End If
+
+            ' Writes the whole serialized licensing data to the event log when DebugLogOn is set.
+            If DebugLogOn = True Then WriteToEventLog("BravaVio", "RefreshLicensingData (LicensingData)" & vbCrLf & SerializeObjectXML(LicensingData), EventLogEntryType.Information)
+
+            If Not LicensingData Is Nothing Then
+                Try
+                    NewLicensingData = GetServerLicensingData(LicensingData.Serial, LicensingData.User, False)
+                Catch ex As Exception
+
+                End Try
+
+                If Not NewLicensingData Is Nothing Then
+                    ' The server reply overwrites the refresh time, duration, expiration date and
+                    ' copy count before the entry lists are merged.
+                    MainEvent.SetLastRefreshed(LicensingData, DateTimeOffset.UtcNow)
+                    MainEvent.SetDuration(LicensingData, NewLicensingData.Duration)
+                    MainEvent.SetExpirationDate(LicensingData, NewLicensingData.ExpirationDate)
+                    MainEvent.SetCopies(LicensingData, NewLicensingData.Copies)
+
+                    'Check for any licensing depricated licenses
+                    Dim TmpAddCount As Integer = 0
+                    ' Walk backwards so that RemoveAt(A) only shifts entries that have already
+                    ' been visited. Cached entries are matched to server entries by UID, ignoring
+                    ' case but not surrounding spaces.
+                    For A = LicensingData.LicensedObjects.Count - 1 To 0 Step -1
+                        Dim TmpLicensedObject As LicensedObject = LicensingData.LicensedObjects(A)
+                        For B = 0 To NewLicensingData.LicensedObjects.Count - 1
+                            Dim TmpNewLicensedObject As LicensedObject = NewLicensingData.LicensedObjects(B)
+                            If TmpLicensedObject.UID.ToUpper = TmpNewLicensedObject.UID.ToUpper Then
+                                If TmpNewLicensedObject.Deprecated = True Then
+                                    'Remove it
+                                    LicensingData.LicensedObjects.RemoveAt(A)
+                                Else
+
+                                    ' For ACT user licences, a cached entry is dropped when the
+                                    ' server's Property01 contains the cached value but not the
+                                    ' other way round. For example, cached "AB" and server "ABC"
+                                    ' is dropped. Because its UID is then missing locally, the add
+                                    ' pass below puts the server copy back in its place.
+                                    If (NewLicensingData.RestrictionCode = LicensingMode.TimedACTUserLicense Or NewLicensingData.RestrictionCode = LicensingMode.PerpetualACTUserLicense) AndAlso _
+                                        (Not TmpLicensedObject.Property01.ToString.Trim.ToUpper.Contains(TmpNewLicensedObject.Property01.ToString.Trim.ToUpper) And TmpNewLicensedObject.Property01.ToString.Trim.ToUpper.Contains(TmpLicensedObject.Property01.ToString.Trim.ToUpper)) Then
+
+                                        'Remove it
+                                        LicensingData.LicensedObjects.RemoveAt(A)
+
+                                    Else
+
+                                        'Update Properties - these can change
+                                        LicensingData.LicensedObjects(A).Property03 = TmpNewLicensedObject.Property03
+
+                                        TmpAddCount += 1
+                                    End If
+                                End If
+
+                            End If
+                        Next
+
+                    Next
+
+                    ' Second pass: find cached entries whose UID the server no longer lists. They
+                    ' are collected first and removed by reference afterwards, so the scan never
+                    ' runs over a list that is changing.
+                    Dim TmpAddLicensesToRemove As New List(Of LicensedObject)
+
+                    For A = LicensingData.LicensedObjects.Count - 1 To 0 Step -1
+                        Dim TmpLicensedObject As LicensedObject = LicensingData.LicensedObjects(A)
+                        Dim TmpRemove As Boolean = False
+
+                        For B = 0 To NewLicensingData.LicensedObjects.Count - 1
+                            Dim TmpNewLicensedObject As LicensedObject = NewLicensingData.LicensedObjects(B)
+                            If TmpLicensedObject.UID.ToUpper = TmpNewLicensedObject.UID.ToUpper Then
+                                TmpRemove = True
+
+                            End If
+                        Next
+                        If TmpRemove = False Then
+                            TmpAddLicensesToRemove.Add(TmpLicensedObject)
+                        End If
+                    Next
+                    For A = 0 To TmpAddLicensesToRemove.Count - 1
+                        If DebugLogOn = True Then WriteToEventLog("BravaVio", "RefreshLicensingData (Remove)" & vbCrLf & TmpAddLicensesToRemove(A).UID, EventLogEntryType.Information)
+
+                        LicensingData.LicensedObjects.Remove(TmpAddLicensesToRemove(A))
+                    Next
+
+                    ' Add pass: server entries with no matching UID in the cache (compared
+                    ' trimmed, ignoring case) are copied in as new objects with Deprecated forced
+                    ' to False. Deprecated server entries are never added.
+                    For A = 0 To NewLicensingData.LicensedObjects.Count - 1
+                        Dim TmpNewLicensedObject As LicensedObject = NewLicensingData.LicensedObjects(A)
+                        Dim TmpAdd As Boolean = False
+
+                        For B = 0 To LicensingData.LicensedObjects.Count - 1
+                            If LicensingData.LicensedObjects(B).UID.Trim.ToUpper = TmpNewLicensedObject.UID.Trim.ToUpper Then
+                                TmpAdd = True
+
+                            End If
+                        Next
+
+                        If TmpAdd = False Then
+
+                            If TmpNewLicensedObject.Deprecated = True Then
+                                'Do nothing
+                            Else
+                                LicensingData.LicensedObjects.Add(New LicensedObject(TmpNewLicensedObject.IDX, TmpNewLicensedObject.UserName, TmpNewLicensedObject.UID, TmpNewLicensedObject.Property01, TmpNewLicensedObject.Property02, TmpNewLicensedObject.Property03, False, TmpNewLicensedObject.CheckOutID))
+                            End If
+                        End If
+                    Next
+                End If
+
+                ' With no entries left, the serial is blanked and Copies set to 0. On the next
+                ' refresh, Copies = 0 sends it down the per-user server lookup again.
+                If LicensingData.LicensedObjects.Count = 0 Then
+                    MainEvent.SetSerial(LicensingData, "")
+                    MainEvent.SetCopies(LicensingData, 0)
+                    LicensingData.LicensedObjects.Clear()
+                End If
+
+                ' Rebuild the serial from Property03 of each distinct UID.Property01.Property02
+                ' key, joined with "-". For example, entries with Property03 "X1" and "Y2" give
+                ' "X1-Y2".
+                Dim TmpKeyString As String = ""
+                Dim TmpKeyStringCompare As String = ""
+
+                For A = 0 To LicensingData.LicensedObjects.Count - 1
+                    If Not TmpKeyString.Contains(LicensingData.LicensedObjects(A).UID + "." + LicensingData.LicensedObjects(A).Property01 + "." + LicensingData.LicensedObjects(A).Property02) Then
+                        If TmpKeyString.Trim.Length > 0 Then
+                            TmpKeyString += "-"
+                        End If
+                        TmpKeyString += LicensingData.LicensedObjects(A).UID + "." + LicensingData.LicensedObjects(A).Property01 + "." + LicensingData.LicensedObjects(A).Property02
+
+                        If TmpKeyStringCompare.Trim.Length > 0 Then
+                            TmpKeyStringCompare += "-"
+                        End If
+                        TmpKeyStringCompare += LicensingData.LicensedObjects(A).Property03
+                    End If
+
+                Next
+
+                ' Only the lengths of the rebuilt and stored serials are compared. When they
+                ' differ, the new serial is stored and Copies is fetched again from the server
+                ' under that serial.
+                If TmpKeyStringCompare.Trim.Length <> LicensingData.Serial.Trim.Length Then
+
+                    MainEvent.SetSerial(LicensingData, TmpKeyStringCompare)
+
+                    'Get a new NewLicensingData
+                    NewLicensingData = GetServerLicensingData(LicensingData.Serial, LicensingData.User, False)
+                    MainEvent.SetCopies(LicensingData, NewLicensingData.Copies)
+                End If
+
+                ' _lastRefreshTime is set only after the data has been saved, so the 5-second
+                ' throttle counts from the last completed refresh.
+                SetLocalLicensingData(LicensingData, LicensingMode.Unknown)
+                _lastRefreshTime = DateTimeOffset.UtcNow
+            End If
+
+        Catch ex As Exception
+            WriteToEventLog("BravaVio", "RefreshLicensingData Exception" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace, EventLogEntryType.Error)
+        End Try
+
+    End Sub
+
+#End Region
+
+    Public Function GetLicensingDataForSerial(Serial As String) As LicensingData
+        Return GetServerLicensingData(Serial, ProductKey, True)
+    End Function
+
+End Class

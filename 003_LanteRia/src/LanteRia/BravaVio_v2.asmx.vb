@@ -1,0 +1,24 @@
+Namespace LanteRia
+
+    ''' <remarks/>
+    <System.CodeDom.Compiler.GeneratedCode("System.Web.Services", "4.7.3056.0"), _
+     System.Diagnostics.DebuggerStepThrough(), _
+     System.ComponentModel.DesignerCategory("code")> _
+    Public Class RefreshTokenCompletedEventArgs
+        Inherits System.ComponentModel.AsyncCompletedEventArgs
+#Region " Shadowed "
+        Private results() As Object
+
+        ''' <remarks/>
+        Public ReadOnly Property Result() As Boolean
+            Get
+                ' Throws if the call failed or was cancelled, so results is read only after a
+                ' successful call.
+                Me.RaiseExceptionIfNecessary()
+                ' The first element holds the service's Boolean return value.
+                Return CType(Me.results(0), Boolean)
+            End Get
+        End Property
+#End Region
+    End Class
+End Namespace
