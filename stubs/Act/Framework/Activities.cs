@@ -64,7 +64,7 @@ namespace Act.Framework.Activities
         string ScheduledWithPhone { get; }
         string ScheduledWith { get; }
         ActivityType Type { get; }
-        TimeSpan Duration { get; }
+        string Duration { get; }
         string TimeAndDurationString { get; }
         ActivityPriority Priority { get; set; }
         string Regarding { get; set; }
@@ -85,8 +85,8 @@ namespace Act.Framework.Activities
         public string ScheduledWithPhone { get; set; }
         public string ScheduledWith { get; set; }
         public ActivityType Type { get; set; }
-        public TimeSpan Duration => OccurEndTime - OccurTime;
-        public string TimeAndDurationString => OccurTime.ToString("g") + " " + ActivityDateTimeUtilities.DurationString(Duration, false);
+        public string Duration => ActivityDateTimeUtilities.DurationString(OccurEndTime - OccurTime, false);
+        public string TimeAndDurationString => OccurTime.ToString("g") + " " + Duration;
         public ActivityPriority Priority { get; set; } = new ActivityPriority();
         public string Regarding { get; set; }
         public ActivityContactCollection ActivityContacts { get; } = new ActivityContactCollection();
@@ -175,11 +175,7 @@ namespace Act.Framework.Activities
             }
         }
 
-        public void UpdateCustomActivityType(ActivityType activityType, string name, string description, Image image, bool isActive, BareCustomHistoryType[] historyTypes)
-        {
-            activityType.Name = name; activityType.Description = description; activityType.Image = image;
-            SaveActivityType(activityType, isActive, historyTypes);
-        }
+        public void UpdateCustomActivityType(ActivityType activityType, bool isActive, BareCustomHistoryType[] historyTypes) => SaveActivityType(activityType, isActive, historyTypes);
 
         void SaveHistoryTypes(ActivityType at, BareCustomHistoryType[] historyTypes)
         {

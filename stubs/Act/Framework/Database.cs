@@ -33,17 +33,17 @@ namespace Act.Framework.Database
         public bool AllowEmpty { get; set; }
         public bool IsRemovable { get; internal set; }
         public int VirtualTypeID { get; set; }
-        public FieldAttributeCollection Attributes { get; } = new FieldAttributeCollection();
+        public FieldDescriptorAttributeCollection Attributes { get; } = new FieldDescriptorAttributeCollection();
         public override string ToString() => Name;
-    }
 
-    public class FieldAttributeCollection
-    {
-        readonly Dictionary<FieldProperty, FieldDescriptorAttribute> items = new Dictionary<FieldProperty, FieldDescriptorAttribute>();
-        public FieldDescriptorAttribute this[FieldProperty p]
+        public class FieldDescriptorAttributeCollection
         {
-            get => items.TryGetValue(p, out var a) ? a : null;
-            set => items[p] = value;
+            readonly Dictionary<FieldProperty, FieldDescriptorAttribute> items = new Dictionary<FieldProperty, FieldDescriptorAttribute>();
+            public FieldDescriptorAttribute this[FieldProperty p]
+            {
+                get => items.TryGetValue(p, out var a) ? a : null;
+                set => items[p] = value;
+            }
         }
     }
 

@@ -194,6 +194,7 @@ namespace Act.Framework.Contacts
             new Companies.CompanyList(Store.All(RecordType.Company).Where(c => string.Equals(((Companies.Company)c).Name, Company, StringComparison.OrdinalIgnoreCase)));
 
         public void SetCompanyLink(Companies.Company company) => Company = company?.Name;
+        public void SetCompanyLink(Companies.CompanyList companies) => SetCompanyLink(companies?.Count > 0 ? companies[0] : null);
         public override string ToString() => FullName;
     }
 

@@ -186,6 +186,10 @@ namespace Act.Framework.Histories
             Attachment attachment, Guid createUserId, Guid manageUserId)
             => CreateHistory(new ContactList(new MutableEntity[] { contact }), null, null, null, activityId, type, isPrivate, start, end, regarding, details, attachment, createUserId, manageUserId);
 
+        public History CreateHistory(ContactList contacts, Guid activityId, HistoryType type, bool isPrivate, DateTime start, DateTime end, string regarding, string details,
+            Attachment attachment, Guid createUserId, Guid manageUserId)
+            => CreateHistory(contacts, null, null, null, activityId, type, isPrivate, start, end, regarding, details, attachment, createUserId, manageUserId);
+
         /// <summary>Stored histories matching every filter, in the order asked.</summary>
         public HistoryList FetchList(HistorySortCriteria[] sort, IFilterCriteria[] filters) => List(h => true, sort, filters);
 
