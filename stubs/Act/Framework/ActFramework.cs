@@ -196,6 +196,7 @@ namespace Act.Framework
                 Tier = (ProductTier)Enum.Parse(typeof(ProductTier), A(root, "tier", "Standard")),
             };
             s.WorkgroupPath = Path.Combine(Path.GetDirectoryName(file), A(root, "workgroup", s.Name + "-database files")) + Path.DirectorySeparatorChar;
+            System.IO.Directory.CreateDirectory(s.WorkgroupPath);
             foreach (RecordType rt in Enum.GetValues(typeof(RecordType)))
             {
                 s.Fields[rt] = new List<MutableEntityFieldDescriptor>();
@@ -264,7 +265,6 @@ namespace Act.Framework
                 case FieldDataType.Time:
                     return v is DateTime ? v : DateTime.Parse(v.ToString(), inv);
                 case FieldDataType.YesNo:
-                case FieldDataType.Bool:
                     if (v is bool) return v;
                     var b = v.ToString().Trim().ToLowerInvariant();
                     return b == "true" || b == "yes" || b == "y" || b == "1";

@@ -7,7 +7,7 @@ using Act.Framework.MutableEntities;
 
 namespace Act.Framework.Database
 {
-    public enum FieldDataType { Character, InitialCaps, Lowercase, Uppercase, Email, Memo, Phone, Number, Integer, Currency, Decimal, YesNo, Bool, Date, DateTime, Time, AnnualEvent, URL }
+    public enum FieldDataType { Character, InitialCaps, Lowercase, Uppercase, Email, Memo, Phone, Number, Integer, Currency, Decimal, YesNo, Bool = YesNo, Date, DateTime, Time, AnnualEvent, URL }
     public enum FieldProperty { Length, DefaultValue, Mask, PickList, DecimalPrecision, Precision }
     public enum DatabaseLockReason { Maintenance, UserAction }
     public enum FieldSecurityAccessEnum { None, Read, Write }

@@ -108,14 +108,15 @@ namespace Act.Framework.MutableEntities
         internal static MutableEntityFieldDescriptor Create(RecordType rt, string table, string column, string displayName, FieldDataType type,
             bool readOnly, int size, bool allowEmpty, object defaultValue)
         {
-            var a = new Attribute[] { new StringSizeAttribute((ushort)size), new AllowEmptyFieldAttribute(allowEmpty), new DefaultFieldValueAttribute(defaultValue) };
+            var a = new List<Attribute> { new StringSizeAttribute((ushort)size), new AllowEmptyFieldAttribute(allowEmpty) };
+            if (defaultValue != null) a.Add(new DefaultFieldValueAttribute(defaultValue));
             switch (rt)
             {
-                case RecordType.Contact: return new Contacts.ContactFieldDescriptor(table, column, displayName, type, readOnly, a);
-                case RecordType.Company: return new Companies.CompanyFieldDescriptor(table, column, displayName, type, readOnly, a);
-                case RecordType.Group: return new Groups.GroupFieldDescriptor(table, column, displayName, type, readOnly, a);
-                case RecordType.Opportunity: return new Opportunities.OpportunityFieldDescriptor(table, column, displayName, type, readOnly, a);
-                default: return new CustomEntities.CustomEntityFieldDescriptor(table, column, displayName, type, readOnly, a);
+                case RecordType.Contact: return new Contacts.ContactFieldDescriptor(table, column, displayName, type, readOnly, a.ToArray());
+                case RecordType.Company: return new Companies.CompanyFieldDescriptor(table, column, displayName, type, readOnly, a.ToArray());
+                case RecordType.Group: return new Groups.GroupFieldDescriptor(table, column, displayName, type, readOnly, a.ToArray());
+                case RecordType.Opportunity: return new Opportunities.OpportunityFieldDescriptor(table, column, displayName, type, readOnly, a.ToArray());
+                default: return new CustomEntities.CustomEntityFieldDescriptor(table, column, displayName, type, readOnly, a.ToArray());
             }
         }
 

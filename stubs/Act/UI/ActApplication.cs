@@ -81,7 +81,8 @@ namespace Act.UI
         {
             string urn = commands.ContainsKey(urnOrCaption) ? urnOrCaption
                 : Explorer.CommandBarCollection["TopMenu"].ControlCollection.All()
-                    .FirstOrDefault(c => string.Equals(c.Text?.Replace("&&", "&"), urnOrCaption, StringComparison.OrdinalIgnoreCase) && commands.ContainsKey(c.Command))?.Command;
+                    .FirstOrDefault(c => (string.Equals(c.Text, urnOrCaption, StringComparison.OrdinalIgnoreCase) || string.Equals(c.Text?.Replace("&&", "&"), urnOrCaption, StringComparison.OrdinalIgnoreCase))
+                        && c.Command != null && commands.ContainsKey(c.Command))?.Command;
             if (urn == null) return false;
             commands[urn](urn);
             return true;
