@@ -18,13 +18,13 @@ namespace Act.Framework
 {
     /// <summary>
     /// The session object. Stand-in use: <c>var fw = new ActFramework(); fw.LogOn("Chris", "", "localhost", "ActDemo");</c>
-    /// logs on to <see cref="DataFile"/> (default: ActData.xml next to Act.dll); <c>LogOn(padFile, user, password)</c> and
+    /// logs on to <see cref="DataFile"/> (default: ActData.xml next to Act.dll, where the build copies it); <c>LogOn(padFile, user, password)</c> and
     /// <c>ActFramework.Open(dataFile, user)</c> take the data file path instead. Sessions on the same file share one in-memory
     /// database (loaded once per process; nothing is written back to the file).
     /// </summary>
     public partial class ActFramework
     {
-        public static string DataFile = Path.Combine(Path.GetDirectoryName(typeof(ActFramework).Assembly.Location), "ActData.xml");
+        public static string DataFile = Path.Combine(Path.GetDirectoryName(new Uri(typeof(ActFramework).Assembly.CodeBase).LocalPath), "ActData.xml");
 
         internal ActStore Store;
 
