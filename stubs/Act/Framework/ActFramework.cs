@@ -20,7 +20,8 @@ namespace Act.Framework
     /// The session object. Stand-in use: <c>var fw = new ActFramework(); fw.LogOn("Chris", "", "localhost", "ActDemo");</c>
     /// logs on to <see cref="DataFile"/> (default: ActData.xml next to Act.dll, where the build copies it); <c>LogOn(padFile, user, password)</c> and
     /// <c>ActFramework.Open(dataFile, user)</c> take the data file path instead. Sessions on the same file share one in-memory
-    /// database (loaded once per process; nothing is written back to the file).
+    /// database (loaded once per process and path; nothing is written back to the file), so a copy of the file under
+    /// another path gives a fresh database.
     /// </summary>
     public partial class ActFramework
     {
@@ -228,6 +229,7 @@ namespace Act.Framework
                         var fd = s.Fields[rt].First(d => d.DisplayName == A(v, "n"));
                         row[fd.Name] = Coerce(fd.ACTFieldType, v.Value);
                     }
+                    if (A(r, "manager") != null) row["RECORDMANAGERID"] = new Guid(A(r, "manager"));
                     if (A(r, "contacts") != null)
                         row["@contacts"] = A(r, "contacts").Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries).Select(x => new Guid(x)).ToList();
                     s.Rows[rt].Add(row);

@@ -194,6 +194,11 @@ namespace Act.Framework.Histories
         public HistoryList FetchList(HistorySortCriteria[] sort, IFilterCriteria[] filters) => List(h => true, sort, filters);
 
         public HistoryList GetHistories(HistorySortCriteria[] sort, IFilterCriteria[] filters) => FetchList(sort, filters);
+
+        History GetHistoryByID(Guid id)
+        {
+            lock (Store) return Store.Histories.FirstOrDefault(h => h.ID == id);
+        }
         public HistoryList GetHistories(Activity activity) => List(h => activity != null && h.ActivityClearedId == activity.ActivityId, null, null);
         public HistoryList GetHistories(HistorySortCriteria[] sort, Contact contact, IFilterCriteria[] filters) => List(h => h.Contacts.Contains(contact.ID), sort, filters);
         public HistoryList GetHistories(HistorySortCriteria[] sort, Company company, ComponentModel.AggregationType aggregation, IFilterCriteria[] filters) => List(h => h.Companies.Contains(company.ID), sort, filters);
