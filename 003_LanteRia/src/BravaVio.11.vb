@@ -25,6 +25,9 @@ Partial Public Class BravaVio
         WindowsUser
         Database
         ACTUser
+        CustomerLicenceNum
+        DiskLicenceNum
+        User = ACTUser
     End Enum
 
 #End Region

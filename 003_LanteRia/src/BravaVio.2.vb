@@ -34,7 +34,7 @@ Partial Public Class BravaVio
                 ' Cached data counts only until LastRefreshed plus _gracePeriod. For example, a
                 ' refresh at 1 Jan with a 7-day grace period is honoured through 8 Jan; after that
                 ' the result is False whatever the mode.
-                Dim ValidUntil As DateTimeOffset = LicensingData.LastRefreshed
+                Dim ValidUntil As DateTimeOffset = LicensingData.LastVerificationDate
                 ValidUntil = ValidUntil.Add(_gracePeriod)
                 If ValidUntil.Ticks >= DateTimeOffset.UtcNow.Ticks Then
 
@@ -55,13 +55,13 @@ Partial Public Class BravaVio
                                 ' An expiration date that is Nothing or in a year up to 1900
                                 ' counts as unset. In that case expiry is CreationDate plus
                                 ' Duration, e.g. created 1 Mar with 30 days runs through 31 Mar.
-                                If Not LicensingData.ExpirationDate = Nothing AndAlso LicensingData.ExpirationDate.Year > 1900 Then
-                                    If LicensingData.ExpirationDate.Ticks >= DateTimeOffset.UtcNow.Ticks Then
+                                If Not LicensingData.LicenseExpirationOverride = Nothing AndAlso LicensingData.LicenseExpirationOverride.Year > 1900 Then
+                                    If LicensingData.LicenseExpirationOverride.Ticks >= DateTimeOffset.UtcNow.Ticks Then
                                         returnValue = True
                                     End If
                                 Else
-                                    Dim ExpiresOn As DateTimeOffset = LicensingData.CreationDate
-                                    ExpiresOn = ExpiresOn.Add(LicensingData.Duration)
+                                    Dim ExpiresOn As DateTimeOffset = LicensingData.InstallDate
+                                    ExpiresOn = ExpiresOn.Add(LicensingData.LicenseDuration)
                                     If ExpiresOn.Ticks >= Date.UtcNow.Ticks Then
                                         returnValue = True
                                     End If
@@ -71,13 +71,13 @@ Partial Public Class BravaVio
 
                         Case LicensingMode.TimedDBLicense
                             If IsInLicensedObjects(GetLicensedObject(), LicensingData.LicensedObjects) = True Then
-                                If Not LicensingData.ExpirationDate = Nothing AndAlso LicensingData.ExpirationDate.Year > 1900 Then
-                                    If LicensingData.ExpirationDate.Ticks >= DateTimeOffset.UtcNow.Ticks Then
+                                If Not LicensingData.LicenseExpirationOverride = Nothing AndAlso LicensingData.LicenseExpirationOverride.Year > 1900 Then
+                                    If LicensingData.LicenseExpirationOverride.Ticks >= DateTimeOffset.UtcNow.Ticks Then
                                         returnValue = True
                                     End If
                                 Else
-                                    Dim ExpiresOn As DateTimeOffset = LicensingData.CreationDate
-                                    ExpiresOn = ExpiresOn.Add(LicensingData.Duration)
+                                    Dim ExpiresOn As DateTimeOffset = LicensingData.InstallDate
+                                    ExpiresOn = ExpiresOn.Add(LicensingData.LicenseDuration)
                                     If ExpiresOn.Ticks >= Date.UtcNow.Ticks Then
                                         returnValue = True
                                     End If
@@ -87,13 +87,13 @@ Partial Public Class BravaVio
 
                         Case LicensingMode.TimedMachineLicense
                             If IsInLicensedObjects(GetLicensedObject(), LicensingData.LicensedObjects) = True Then
-                                If Not LicensingData.ExpirationDate = Nothing AndAlso LicensingData.ExpirationDate.Year > 1900 Then
-                                    If LicensingData.ExpirationDate.Ticks >= DateTimeOffset.UtcNow.Ticks Then
+                                If Not LicensingData.LicenseExpirationOverride = Nothing AndAlso LicensingData.LicenseExpirationOverride.Year > 1900 Then
+                                    If LicensingData.LicenseExpirationOverride.Ticks >= DateTimeOffset.UtcNow.Ticks Then
                                         returnValue = True
                                     End If
                                 Else
-                                    Dim ExpiresOn As DateTimeOffset = LicensingData.CreationDate
-                                    ExpiresOn = ExpiresOn.Add(LicensingData.Duration)
+                                    Dim ExpiresOn As DateTimeOffset = LicensingData.InstallDate
+                                    ExpiresOn = ExpiresOn.Add(LicensingData.LicenseDuration)
                                     If ExpiresOn.Ticks >= Date.UtcNow.Ticks Then
                                         returnValue = True
                                     End If
@@ -103,13 +103,13 @@ Partial Public Class BravaVio
 
                         Case LicensingMode.TimedWindowsUserLicense
                             If IsInLicensedObjects(GetLicensedObject(), LicensingData.LicensedObjects) = True Then
-                                If Not LicensingData.ExpirationDate = Nothing AndAlso LicensingData.ExpirationDate.Year > 1900 Then
-                                    If LicensingData.ExpirationDate.Ticks >= DateTimeOffset.UtcNow.Ticks Then
+                                If Not LicensingData.LicenseExpirationOverride = Nothing AndAlso LicensingData.LicenseExpirationOverride.Year > 1900 Then
+                                    If LicensingData.LicenseExpirationOverride.Ticks >= DateTimeOffset.UtcNow.Ticks Then
                                         returnValue = True
                                     End If
                                 Else
-                                    Dim ExpiresOn As DateTimeOffset = LicensingData.CreationDate
-                                    ExpiresOn = ExpiresOn.Add(LicensingData.Duration)
+                                    Dim ExpiresOn As DateTimeOffset = LicensingData.InstallDate
+                                    ExpiresOn = ExpiresOn.Add(LicensingData.LicenseDuration)
                                     If ExpiresOn.Ticks >= Date.UtcNow.Ticks Then
                                         returnValue = True
                                     End If
@@ -126,15 +126,15 @@ Partial Public Class BravaVio
             ' Final guard: any explicit expiration date (year after 1900) that has passed turns
             ' the result False, perpetual modes included.
             If returnValue = True Then
-                If LicensingData.ExpirationDate.Year > 1900 Then
-                    If DateTimeOffset.UtcNow.Ticks > LicensingData.ExpirationDate.Ticks Then
+                If LicensingData.LicenseExpirationOverride.Year > 1900 Then
+                    If DateTimeOffset.UtcNow.Ticks > LicensingData.LicenseExpirationOverride.Ticks Then
                         returnValue = False
                     End If
                 End If
 
             End If
         Catch ex As Exception
-            WriteToEventLog("BravaVio", "IsLicenseValid Exception" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace, EventLogEntryType.Error)
+            CreateEventLog("BravaVio", "IsLicenseValid Exception" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace, EventLogEntryType.Error)
         End Try
 
         Return returnValue
@@ -159,7 +159,7 @@ Partial Public Class BravaVio
             Return returnValue
         End If
 
-        Dim RefreshTime As DateTimeOffset = LicensingData.LastRefreshed
+        Dim RefreshTime As DateTimeOffset = LicensingData.LastVerificationDate
         RefreshTime = RefreshTime.Add(_gracePeriod)
 
         If RefreshTime.Ticks < DateTimeOffset.UtcNow.Ticks Then
@@ -183,8 +183,8 @@ Partial Public Class BravaVio
 
         If IsTimed = True Then
             Dim LD As LicensingData = GetLocalLicensingData(LicensingMode.Unknown)
-            ExpiryDate = LD.CreationDate
-            ExpiryDate = ExpiryDate.Add(LD.Duration)
+            ExpiryDate = LD.InstallDate
+            ExpiryDate = ExpiryDate.Add(LD.LicenseDuration)
         Else
             Return False
         End If
@@ -216,7 +216,7 @@ Partial Public Class BravaVio
             returnValue = DateTimeOffset.UtcNow
         Else
 
-            Dim RevokeTime As DateTimeOffset = LicensingData.LastRefreshed
+            Dim RevokeTime As DateTimeOffset = LicensingData.LastVerificationDate
             returnValue = RevokeTime.Add(_gracePeriod)
         End If
         Return returnValue
@@ -225,7 +225,7 @@ Partial Public Class BravaVio
     Public Sub RefreshLicensingData(ByVal Force As Boolean)
 
         ' Logging here only happens when DebugLogOn is set.
-        If DebugLogOn = True Then WriteToEventLog("BravaVio", "RefreshLicensingData (" & Force.ToString & ")", EventLogEntryType.Information)
+        If DebugLogOn = True Then CreateEventLog("BravaVio", "RefreshLicensingData (" & Force.ToString & ")", EventLogEntryType.Information)
 
         Try
             If Force = True Then
@@ -257,7 +257,7 @@ Partial Public Class BravaVio
             End Try
 
             'No LicensingData, try to get serial from server instead.  This gets the per user licensing, which we would otherwise miss
-            If LicensingData Is Nothing OrElse LicensingData.Copies = 0 Then
+            If LicensingData Is Nothing OrElse LicensingData.NumberOfLicenses = 0 Then
 
                 'Try to get LicensingData base on any user keys on the server
 
@@ -265,7 +265,7 @@ Partial Public Class BravaVio
 
                     Dim NewLicensingDataForUser As LicensingData = GetServerLicensingDataForUser()
 
-                    If NewLicensingDataForUser.Copies > 0 Then
+                    If NewLicensingDataForUser.NumberOfLicenses > 0 Then
 
                         LicensingData = NewLicensingDataForUser
 
@@ -281,7 +281,7 @@ Partial Public Class BravaVio
             ' period has passed.
             If Force = False Then
 
-                Dim ValidUntil As DateTimeOffset = LicensingData.LastRefreshed
+                Dim ValidUntil As DateTimeOffset = LicensingData.LastVerificationDate
                 ValidUntil = ValidUntil.Add(_gracePeriod)
                 If ValidUntil.Ticks < DateTimeOffset.UtcNow.Ticks Then
 
@@ -292,11 +292,11 @@ Partial Public Class BravaVio
             End If
 
             ' Writes the whole serialized licensing data to the event log when DebugLogOn is set.
-            If DebugLogOn = True Then WriteToEventLog("BravaVio", "RefreshLicensingData (LicensingData)" & vbCrLf & SerializeObjectXML(LicensingData), EventLogEntryType.Information)
+            If DebugLogOn = True Then CreateEventLog("BravaVio", "RefreshLicensingData (LicensingData)" & vbCrLf & SerializeObjectXML(LicensingData), EventLogEntryType.Information)
 
             If Not LicensingData Is Nothing Then
                 Try
-                    NewLicensingData = GetServerLicensingData(LicensingData.Serial, LicensingData.User, False)
+                    NewLicensingData = GetServerLicensingData(LicensingData.Serial, LicensingData.LicensedProduct, False)
                 Catch ex As Exception
 
                 End Try
@@ -304,10 +304,10 @@ Partial Public Class BravaVio
                 If Not NewLicensingData Is Nothing Then
                     ' The server reply overwrites the refresh time, duration, expiration date and
                     ' copy count before the entry lists are merged.
-                    MainEvent.SetLastRefreshed(LicensingData, DateTimeOffset.UtcNow)
-                    MainEvent.SetDuration(LicensingData, NewLicensingData.Duration)
-                    MainEvent.SetExpirationDate(LicensingData, NewLicensingData.ExpirationDate)
-                    MainEvent.SetCopies(LicensingData, NewLicensingData.Copies)
+                    LicensingData.LastVerificationDate = DateTimeOffset.UtcNow
+                    LicensingData.LicenseDuration = NewLicensingData.LicenseDuration
+                    LicensingData.LicenseExpirationOverride = NewLicensingData.LicenseExpirationOverride
+                    LicensingData.NumberOfLicenses = NewLicensingData.NumberOfLicenses
 
                     'Check for any licensing depricated licenses
                     Dim TmpAddCount As Integer = 0
@@ -318,8 +318,8 @@ Partial Public Class BravaVio
                         Dim TmpLicensedObject As LicensedObject = LicensingData.LicensedObjects(A)
                         For B = 0 To NewLicensingData.LicensedObjects.Count - 1
                             Dim TmpNewLicensedObject As LicensedObject = NewLicensingData.LicensedObjects(B)
-                            If TmpLicensedObject.UID.ToUpper = TmpNewLicensedObject.UID.ToUpper Then
-                                If TmpNewLicensedObject.Deprecated = True Then
+                            If TmpLicensedObject.ID.ToUpper = TmpNewLicensedObject.ID.ToUpper Then
+                                If TmpNewLicensedObject.ForceDisable = True Then
                                     'Remove it
                                     LicensingData.LicensedObjects.RemoveAt(A)
                                 Else
@@ -329,8 +329,8 @@ Partial Public Class BravaVio
                                     ' other way round. For example, cached "AB" and server "ABC"
                                     ' is dropped. Because its UID is then missing locally, the add
                                     ' pass below puts the server copy back in its place.
-                                    If (NewLicensingData.RestrictionCode = LicensingMode.TimedACTUserLicense Or NewLicensingData.RestrictionCode = LicensingMode.PerpetualACTUserLicense) AndAlso _
-                                        (Not TmpLicensedObject.Property01.ToString.Trim.ToUpper.Contains(TmpNewLicensedObject.Property01.ToString.Trim.ToUpper) And TmpNewLicensedObject.Property01.ToString.Trim.ToUpper.Contains(TmpLicensedObject.Property01.ToString.Trim.ToUpper)) Then
+                                    If (NewLicensingData.Type = LicensingMode.TimedACTUserLicense Or NewLicensingData.Type = LicensingMode.PerpetualACTUserLicense) AndAlso _
+                                        (Not TmpLicensedObject.DBName.ToString.Trim.ToUpper.Contains(TmpNewLicensedObject.DBName.ToString.Trim.ToUpper) And TmpNewLicensedObject.DBName.ToString.Trim.ToUpper.Contains(TmpLicensedObject.DBName.ToString.Trim.ToUpper)) Then
 
                                         'Remove it
                                         LicensingData.LicensedObjects.RemoveAt(A)
@@ -338,7 +338,7 @@ Partial Public Class BravaVio
                                     Else
 
                                         'Update Properties - these can change
-                                        LicensingData.LicensedObjects(A).Property03 = TmpNewLicensedObject.Property03
+                                        LicensingData.LicensedObjects(A).SerialNumber = TmpNewLicensedObject.SerialNumber
 
                                         TmpAddCount += 1
                                     End If
@@ -360,7 +360,7 @@ Partial Public Class BravaVio
 
                         For B = 0 To NewLicensingData.LicensedObjects.Count - 1
                             Dim TmpNewLicensedObject As LicensedObject = NewLicensingData.LicensedObjects(B)
-                            If TmpLicensedObject.UID.ToUpper = TmpNewLicensedObject.UID.ToUpper Then
+                            If TmpLicensedObject.ID.ToUpper = TmpNewLicensedObject.ID.ToUpper Then
                                 TmpRemove = True
 
                             End If
@@ -370,7 +370,7 @@ Partial Public Class BravaVio
                         End If
                     Next
                     For A = 0 To TmpAddLicensesToRemove.Count - 1
-                        If DebugLogOn = True Then WriteToEventLog("BravaVio", "RefreshLicensingData (Remove)" & vbCrLf & TmpAddLicensesToRemove(A).UID, EventLogEntryType.Information)
+                        If DebugLogOn = True Then CreateEventLog("BravaVio", "RefreshLicensingData (Remove)" & vbCrLf & TmpAddLicensesToRemove(A).ID, EventLogEntryType.Information)
 
                         LicensingData.LicensedObjects.Remove(TmpAddLicensesToRemove(A))
                     Next
@@ -383,7 +383,7 @@ Partial Public Class BravaVio
                         Dim TmpAdd As Boolean = False
 
                         For B = 0 To LicensingData.LicensedObjects.Count - 1
-                            If LicensingData.LicensedObjects(B).UID.Trim.ToUpper = TmpNewLicensedObject.UID.Trim.ToUpper Then
+                            If LicensingData.LicensedObjects(B).ID.Trim.ToUpper = TmpNewLicensedObject.ID.Trim.ToUpper Then
                                 TmpAdd = True
 
                             End If
@@ -391,10 +391,10 @@ Partial Public Class BravaVio
 
                         If TmpAdd = False Then
 
-                            If TmpNewLicensedObject.Deprecated = True Then
+                            If TmpNewLicensedObject.ForceDisable = True Then
                                 'Do nothing
                             Else
-                                LicensingData.LicensedObjects.Add(New LicensedObject(TmpNewLicensedObject.IDX, TmpNewLicensedObject.UserName, TmpNewLicensedObject.UID, TmpNewLicensedObject.Property01, TmpNewLicensedObject.Property02, TmpNewLicensedObject.Property03, False, TmpNewLicensedObject.CheckOutID))
+                                LicensingData.LicensedObjects.Add(New LicensedObject(TmpNewLicensedObject.Type, TmpNewLicensedObject.Name, TmpNewLicensedObject.ID, TmpNewLicensedObject.DBName, TmpNewLicensedObject.MachineName, TmpNewLicensedObject.SerialNumber, False, TmpNewLicensedObject.LastVerificationDate))
                             End If
                         End If
                     Next
@@ -403,28 +403,28 @@ Partial Public Class BravaVio
                 ' With no entries left, the serial is blanked and Copies set to 0. On the next
                 ' refresh, Copies = 0 sends it down the per-user server lookup again.
                 If LicensingData.LicensedObjects.Count = 0 Then
-                    MainEvent.SetSerial(LicensingData, "")
-                    MainEvent.SetCopies(LicensingData, 0)
+                    LicensingData.Serial = ""
+                    LicensingData.NumberOfLicenses = 0
                     LicensingData.LicensedObjects.Clear()
                 End If
 
-                ' Rebuild the serial from Property03 of each distinct UID.Property01.Property02
+                ' Rebuild the serial from Property03 of each distinct UID.DBName.MachineName
                 ' key, joined with "-". For example, entries with Property03 "X1" and "Y2" give
                 ' "X1-Y2".
                 Dim TmpKeyString As String = ""
                 Dim TmpKeyStringCompare As String = ""
 
                 For A = 0 To LicensingData.LicensedObjects.Count - 1
-                    If Not TmpKeyString.Contains(LicensingData.LicensedObjects(A).UID + "." + LicensingData.LicensedObjects(A).Property01 + "." + LicensingData.LicensedObjects(A).Property02) Then
+                    If Not TmpKeyString.Contains(LicensingData.LicensedObjects(A).ID + "." + LicensingData.LicensedObjects(A).DBName + "." + LicensingData.LicensedObjects(A).MachineName) Then
                         If TmpKeyString.Trim.Length > 0 Then
                             TmpKeyString += "-"
                         End If
-                        TmpKeyString += LicensingData.LicensedObjects(A).UID + "." + LicensingData.LicensedObjects(A).Property01 + "." + LicensingData.LicensedObjects(A).Property02
+                        TmpKeyString += LicensingData.LicensedObjects(A).ID + "." + LicensingData.LicensedObjects(A).DBName + "." + LicensingData.LicensedObjects(A).MachineName
 
                         If TmpKeyStringCompare.Trim.Length > 0 Then
                             TmpKeyStringCompare += "-"
                         End If
-                        TmpKeyStringCompare += LicensingData.LicensedObjects(A).Property03
+                        TmpKeyStringCompare += LicensingData.LicensedObjects(A).SerialNumber
                     End If
 
                 Next
@@ -434,11 +434,11 @@ Partial Public Class BravaVio
                 ' under that serial.
                 If TmpKeyStringCompare.Trim.Length <> LicensingData.Serial.Trim.Length Then
 
-                    MainEvent.SetSerial(LicensingData, TmpKeyStringCompare)
+                    LicensingData.Serial = TmpKeyStringCompare
 
                     'Get a new NewLicensingData
-                    NewLicensingData = GetServerLicensingData(LicensingData.Serial, LicensingData.User, False)
-                    MainEvent.SetCopies(LicensingData, NewLicensingData.Copies)
+                    NewLicensingData = GetServerLicensingData(LicensingData.Serial, LicensingData.LicensedProduct, False)
+                    LicensingData.NumberOfLicenses = NewLicensingData.NumberOfLicenses
                 End If
 
                 ' _lastRefreshTime is set only after the data has been saved, so the 5-second
@@ -448,7 +448,7 @@ Partial Public Class BravaVio
             End If
 
         Catch ex As Exception
-            WriteToEventLog("BravaVio", "RefreshLicensingData Exception" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace, EventLogEntryType.Error)
+            CreateEventLog("BravaVio", "RefreshLicensingData Exception" & vbCrLf & ex.Message & vbCrLf & ex.StackTrace, EventLogEntryType.Error)
         End Try
 
     End Sub

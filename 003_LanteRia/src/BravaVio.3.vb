@@ -67,7 +67,7 @@ Partial Public Class BravaVio
         For i As Integer = LicenseData.LicensedObjects.Count - 1 To 0 Step -1
             ' An object is dropped only when both its id and its name are blank. One with either
             ' filled stays and counts toward NumberOfLicenses.
-            If LicenseData.LicensedObjects(i).LicensedItemId.Trim.Length = 0 And LicenseData.LicensedObjects(i).ItemName.Trim.Length = 0 Then
+            If LicenseData.LicensedObjects(i).ID.Trim.Length = 0 And LicenseData.LicensedObjects(i).Name.Trim.Length = 0 Then
                 LicenseData.LicensedObjects.RemoveAt(i)
             End If
         Next
@@ -85,9 +85,9 @@ Partial Public Class BravaVio
             ' For ACT user and DB modes, a DBName equal to the master connection's property value
             ' is replaced by real_user_name from the first act_user row. Any database error leaves
             ' actuser empty and the names unchanged.
-            If LicenseData.LicensingType = LicensingMode.TimedACTUserLicense Or _
-                    LicenseData.LicensingType = LicensingMode.PerpetualACTUserLicense Or _
-                    LicenseData.LicensingType = LicensingMode.TimedDBLicense Then
+            If LicenseData.Type = LicensingMode.TimedACTUserLicense Or _
+                    LicenseData.Type = LicensingMode.PerpetualACTUserLicense Or _
+                    LicenseData.Type = LicensingMode.TimedDBLicense Then
                 If SharedUtilities.MasterConnectionInfo IsNot Nothing Then
                     Dim dbusers As String = CStr(CallByName(SharedUtilities.MasterConnectionInfo, GetString(708), CallType.Get))
                     Dim actuser As String = ""
@@ -95,7 +95,7 @@ Partial Public Class BravaVio
                         sqlconn = New SqlClient.SqlConnection(GetConnectionString(SharedUtilities.MasterConnectionInfo))
                         sqlconn.Open()
                         Try
-                            actuser = ToSafeString(New SqlClient.SqlCommand("select real_user_name from act_user", sqlconn).ExecuteScalar)
+                            actuser = GStr(New SqlClient.SqlCommand("select real_user_name from act_user", sqlconn).ExecuteScalar)
                         Catch ex As Exception
 
                         End Try
@@ -120,7 +120,7 @@ Partial Public Class BravaVio
         Try
             For i As Integer = 0 To LicenseData.LicensedObjects.Count - 1
                 ' Objects without their own serial take the normalized registration serial.
-                If ToSafeString(LicenseData.LicensedObjects(i).SerialNumber).Trim.Length = 0 Then
+                If GStr(LicenseData.LicensedObjects(i).SerialNumber).Trim.Length = 0 Then
                     LicenseData.LicensedObjects(i).SerialNumber = LicenseData.Serial
                 End If
             Next
@@ -129,7 +129,7 @@ Partial Public Class BravaVio
         End Try
 
         'REQUEST ACTIVATION
-        Dim activationresponseraw As String = ws.UpdateLicensingData(SerializeObjectXML(LicenseData), GetLicensedObject, "QCSERIAL_SERIES1", ClientIdentifier)
+        Dim activationresponseraw As String = ws.UpdateLicensingData2(SerializeObjectXML(LicenseData), GetLicensedObject, "QCSERIAL_SERIES1", ClientIdentifier)
 
         Dim response As BravaVio.WebServiceResponse = Nothing
         Try
@@ -153,15 +153,15 @@ Partial Public Class BravaVio
             ' The install date is kept from the server, else taken from the local trial record,
             ' else set to now. It is then pushed back so registering does not restart the trial.
             ' The result of that push is not checked.
-            If IsDateNothing(newlicensingdata.InstallDate) Then
+            If DateIsNothing(newlicensingdata.InstallDate) Then
                 Dim trialdata As LicensingData = GetLocalLicensingData(LicensingMode.Unknown)
-                If IsDateNothing(trialdata.InstallDate) Then
+                If DateIsNothing(trialdata.InstallDate) Then
                     newlicensingdata.InstallDate = DateTimeOffset.Now
                 Else
                     newlicensingdata.InstallDate = trialdata.InstallDate
                 End If
                 Try
-                    ws.UpdateLicensingData(SerializeObjectXML(newlicensingdata), GetLicensedObject, "QCSERIAL_SERIES1", ClientIdentifier)
+                    ws.UpdateLicensingData2(SerializeObjectXML(newlicensingdata), GetLicensedObject, "QCSERIAL_SERIES1", ClientIdentifier)
                 Catch
 
                     UpdateLicensingDataManual(SerializeObjectXML(newlicensingdata), "QCSERIAL_SERIES1")
@@ -186,7 +186,7 @@ Partial Public Class BravaVio
                 For i2 = 0 To LicenseData.LicensedObjects.Count - 1
                     ' Matches are collected first and removed afterwards, so the list is not
                     ' changed while it is being indexed.
-                    If LicenseData.LicensedObjects(i2).LicensedItemId = GetLicensedObject() Then
+                    If LicenseData.LicensedObjects(i2).ID = GetLicensedObject() Then
                         LicenseDataToDelete.Add(LicenseData.LicensedObjects(i2))
                     End If
                 Next
@@ -197,7 +197,7 @@ Partial Public Class BravaVio
                     Dim ws As New LanteRia.LanteRia
                     'REQUEST ACTIVATION
                     RefreshToken()
-                    Dim activationresponse As String = ws.UpdateLicensingData(SerializeObjectXML(LicenseData), GetLicensedObject, "QCSERIAL_SERIES1", ClientIdentifier)
+                    Dim activationresponse As String = ws.UpdateLicensingData2(SerializeObjectXML(LicenseData), GetLicensedObject, "QCSERIAL_SERIES1", ClientIdentifier)
                     Dim response As BravaVio.WebServiceResponse = Nothing
                     Try
                         response = CType((New XmlSerializer(GetType(BravaVio.WebServiceResponse))).Deserialize(StringToStream(activationresponse)), BravaVio.WebServiceResponse)
@@ -213,15 +213,15 @@ Partial Public Class BravaVio
                         Dim lnewdt As LicensingData = GetLicensingDataForSerial(LicenseData.Serial)
                         lnewdt.AllowTrial = Me.AllowTrial
                         lnewdt.TrialDuration = Me.TrialDuration
-                        If IsDateNothing(lnewdt.InstallDate) Then
+                        If DateIsNothing(lnewdt.InstallDate) Then
                             Dim trialdata As LicensingData = GetLocalLicensingData(LicensingMode.Unknown)
-                            If IsDateNothing(trialdata.InstallDate) Then
+                            If DateIsNothing(trialdata.InstallDate) Then
                                 lnewdt.InstallDate = DateTimeOffset.Now
                             Else
                                 lnewdt.InstallDate = trialdata.InstallDate
                             End If
                             Try
-                                ws.UpdateLicensingData(SerializeObjectXML(lnewdt), GetLicensedObject, "QCSERIAL_SERIES1", ClientIdentifier)
+                                ws.UpdateLicensingData2(SerializeObjectXML(lnewdt), GetLicensedObject, "QCSERIAL_SERIES1", ClientIdentifier)
                             Catch
 
                                 UpdateLicensingDataManual(SerializeObjectXML(lnewdt), "QCSERIAL_SERIES1")

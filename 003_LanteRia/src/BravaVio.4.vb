@@ -82,7 +82,7 @@ Partial Public Class BravaVio
         tLocalLicensingData.RenewalKey = RenewalKey
         Dim tLanteRia As New LanteRia.LanteRia
         RefreshToken()
-        Dim ServerResponse As String = tLanteRia.UpdateLicensingData(SerializeObjectXML(tLocalLicensingData), GetLicensedObject, "", ClientIdentifier)
+        Dim ServerResponse As String = tLanteRia.UpdateLicensingData2(SerializeObjectXML(tLocalLicensingData), GetLicensedObject, "", ClientIdentifier)
         ' A reply that is not a WebServiceResponse makes the deserializer throw. A reply with
         ' Success = False just returns False and leaves local data unrefreshed.
         If DirectCast(New XmlSerializer(GetType(WebServiceResponse)).Deserialize(New StringReader(ServerResponse)), WebServiceResponse).Success Then

@@ -55,9 +55,9 @@ Partial Public Class BravaVio
 
             Select Case _licensingMode
 
-                Case LicensingMode.SerialNumber,
-                     LicensingMode.Signature,
-                     LicensingMode.Unlicensed
+                Case LicensingMode.TimedDBLicense,
+                     LicensingMode.TimedACTUserLicense,
+                     LicensingMode.PerpetualACTUserLicense
 
                     ' Each product reads its own table, named from the product's registry name.
                     Dim sProdTableName As String = "LicensingData" & GetRegistryName(ProductKey)
@@ -111,7 +111,7 @@ Partial Public Class BravaVio
 
                             ' The earliest valid override across all records wins. Dates in year
                             ' 2000 or before are ignored.
-                            If Not IsDateNothing(dsLicenseData.LicenseExpirationOverride) AndAlso
+                            If Not DateIsNothing(dsLicenseData.LicenseExpirationOverride) AndAlso
                                dsLicenseData.LicenseExpirationOverride.Year > 2000 AndAlso
                                dsLicenseData.LicenseExpirationOverride.Ticks < dtExpiryDate.Ticks Then
 
@@ -212,9 +212,9 @@ Partial Public Class BravaVio
                                             ' substrings stripped and upper-cased. The first
                                             ' object seen for a key is kept and later ones are
                                             ' dropped.
-                                            If Not lstObjects.ContainsKey(dsLicenseData.LicensedObjects.Item(intLKObject).LicensedItemId.Replace(GetString(450), "").Replace(GetString(456), "").Replace(GetString(462), "").Replace(GetString(3708), "").Replace(GetString(3714), "").ToUpper()) Then
+                                            If Not lstObjects.ContainsKey(dsLicenseData.LicensedObjects.Item(intLKObject).ID.Replace(GetString(450), "").Replace(GetString(456), "").Replace(GetString(462), "").Replace(GetString(3708), "").Replace(GetString(3714), "").ToUpper()) Then
 
-                                                lstObjects.Add(dsLicenseData.LicensedObjects.Item(intLKObject).LicensedItemId.Replace(GetString(450), "").Replace(GetString(456), "").Replace(GetString(462), "").Replace(GetString(3708), "").Replace(GetString(3714), "").ToUpper(),
+                                                lstObjects.Add(dsLicenseData.LicensedObjects.Item(intLKObject).ID.Replace(GetString(450), "").Replace(GetString(456), "").Replace(GetString(462), "").Replace(GetString(3708), "").Replace(GetString(3714), "").ToUpper(),
                                                                dsLicenseData.LicensedObjects.Item(intLKObject))
 
                                                 lstLicensedObjects.Add(dsLicenseData.LicensedObjects.Item(intLKObject))
@@ -254,7 +254,7 @@ Partial Public Class BravaVio
                         ' survive only when their database is known; other types are always kept.
                         For intLKObjectCount As Integer = lstLicensedObjects.Count - 1 To 0 Step -1
 
-                            Select Case lstLicensedObjects.Item(intLKObjectCount).LicensedItemType
+                            Select Case lstLicensedObjects.Item(intLKObjectCount).Type
 
                                 Case LicensedObjectType.CustomerLicenceNum,
                                      LicensedObjectType.DiskLicenceNum
@@ -321,7 +321,7 @@ Partial Public Class BravaVio
                         ld.LicensedProduct = ProductKey
                         ld.Serial = sSerialNumbers
                         ld.NumberOfLicenses = intNumberOfLicenses
-                        ld.LicensingType = _licensingMode
+                        ld.Type = _licensingMode
                         ld.LicenseDuration = LicenseDuration2
                         ld.AllowTrial = IsTimed
                         ld.TrialDuration = ExpiryOffset

@@ -32,8 +32,8 @@ Partial Public Class BravaVio
                     If _licensingMode = (LicensingMode.TimedACTUserLicense Or _licensingMode = LicensingMode.PerpetualACTUserLicense) Then
                         Dim xmls As New XmlSerializer(GetType(LicensingData))
                         Dim LicData As LicensingData = CType(xmls.Deserialize(New IO.StringReader(SharedUtilities.Decrypt(EncryptedData, True))), LicensingData)
-                        For i As Integer = 0 To GetLicensedObjects(LicData).Count - 1
-                            If Not SerialsList.Contains(TableName & GetString(456) & GetLicensedItemId(GetLicensedObjects(LicData)(i)).ToUpper) Then SerialsList.Add(TableName & GetString(456) & GetLicensedItemId(GetLicensedObjects(LicData)(i)).ToUpper)
+                        For i As Integer = 0 To LicData.LicensedObjects.Count - 1
+                            If Not SerialsList.Contains(TableName & GetString(456) & LicData.LicensedObjects(i).ID.ToUpper) Then SerialsList.Add(TableName & GetString(456) & LicData.LicensedObjects(i).ID.ToUpper)
                         Next
                     End If
 
@@ -115,16 +115,16 @@ Partial Public Class BravaVio
             Try
                 Select Case MyMode
                     Case LicensingMode.PerpetualMachineSerial
-                        SerialNumber = ReadRegistryString(RegistryHive.LocalMachine, RegKey, GetString(4784))
+                        SerialNumber = ReadRegStr(RegistryHive.LocalMachine, RegKey, GetString(4784))
 
                     Case LicensingMode.PerpetualWindowsUserSerial
-                        SerialNumber = ReadRegistryString(RegistryHive.CurrentUser, RegKey, GetString(4784))
+                        SerialNumber = ReadRegStr(RegistryHive.CurrentUser, RegKey, GetString(4784))
 
                     Case LicensingMode.TimedMachineLicense
-                        SerialNumber = ReadRegistryString(RegistryHive.LocalMachine, RegKey, GetString(4784))
+                        SerialNumber = ReadRegStr(RegistryHive.LocalMachine, RegKey, GetString(4784))
 
                     Case LicensingMode.TimedWindowsUserLicense
-                        SerialNumber = ReadRegistryString(RegistryHive.CurrentUser, RegKey, GetString(4784))
+                        SerialNumber = ReadRegStr(RegistryHive.CurrentUser, RegKey, GetString(4784))
 
                     Case LicensingMode.TimedACTUserLicense
                         SerialNumber = GetDBLicenseData()
@@ -147,14 +147,14 @@ Partial Public Class BravaVio
                 Try
                     Select Case CheckMode
                         Case LicensingMode.PerpetualMachineSerial
-                            SerialNumber = ReadRegistryString(RegistryHive.LocalMachine, RegKey, GetString(4784))
+                            SerialNumber = ReadRegStr(RegistryHive.LocalMachine, RegKey, GetString(4784))
 
                         Case LicensingMode.PerpetualWindowsUserSerial
-                            SerialNumber = ReadRegistryString(RegistryHive.CurrentUser, RegKey, GetString(4784))
+                            SerialNumber = ReadRegStr(RegistryHive.CurrentUser, RegKey, GetString(4784))
                         Case LicensingMode.TimedMachineLicense
-                            SerialNumber = ReadRegistryString(RegistryHive.LocalMachine, RegKey, GetString(4784))
+                            SerialNumber = ReadRegStr(RegistryHive.LocalMachine, RegKey, GetString(4784))
                         Case LicensingMode.TimedWindowsUserLicense
-                            SerialNumber = ReadRegistryString(RegistryHive.CurrentUser, RegKey, GetString(4784))
+                            SerialNumber = ReadRegStr(RegistryHive.CurrentUser, RegKey, GetString(4784))
                         Case LicensingMode.TimedACTUserLicense
                             SerialNumber = GetDBLicenseData()
                         Case LicensingMode.PerpetualACTUserLicense
@@ -171,29 +171,29 @@ Partial Public Class BravaVio
 
                 If SerialNumber.Trim.Length = 0 Then
                     ALicData = New LicensingData
-                    SetLicensingType(ALicData, CheckMode)
-                    SetAllowTrial(ALicData, IsTimed)
-                    SetInstallDate(ALicData, GetCurrentDateTimeOffset())
-                    SetTrialDuration(ALicData, ExpiryOffset)
-                    SetLicensedProduct(ALicData, ProductKey)
+                    ALicData.Type = CheckMode
+                    ALicData.AllowTrial = IsTimed
+                    ALicData.InstallDate = DateTimeOffset.Now
+                    ALicData.TrialDuration = ExpiryOffset
+                    ALicData.LicensedProduct = ProductKey
 
                     If New StackFrame(1).GetMethod.Name.ToString.ToUpper <> GetString(5088) Then
-                        Call Me.SetLocalLicensingData(ALicData, GetLicensingType(ALicData))
+                        Call Me.SetLocalLicensingData(ALicData, ALicData.Type)
                     End If
 
                     ' the check on the license mode should include the perpetual serial modes
-                    Select Case GetLicensingType(ALicData)
+                    Select Case ALicData.Type
 
                         Case LicensingMode.PerpetualMachineSerial
-                            SerialNumber = ReadRegistryString(RegistryHive.LocalMachine, RegKey, GetString(4784))
+                            SerialNumber = ReadRegStr(RegistryHive.LocalMachine, RegKey, GetString(4784))
                         Case LicensingMode.PerpetualWindowsUserSerial
-                            SerialNumber = ReadRegistryString(RegistryHive.CurrentUser, RegKey, GetString(4784))
+                            SerialNumber = ReadRegStr(RegistryHive.CurrentUser, RegKey, GetString(4784))
 
                         Case LicensingMode.TimedMachineLicense
-                            SerialNumber = ReadRegistryString(RegistryHive.LocalMachine, RegKey, GetString(4784))
+                            SerialNumber = ReadRegStr(RegistryHive.LocalMachine, RegKey, GetString(4784))
 
                         Case LicensingMode.TimedWindowsUserLicense
-                            SerialNumber = ReadRegistryString(RegistryHive.CurrentUser, RegKey, GetString(4784))
+                            SerialNumber = ReadRegStr(RegistryHive.CurrentUser, RegKey, GetString(4784))
 
                         Case LicensingMode.TimedDBLicense
                             SerialNumber = GetDBLicenseData()
@@ -211,12 +211,12 @@ Partial Public Class BravaVio
                 ALicData = CType(xmls.Deserialize(New IO.StringReader(ADecryptedSerial)), LicensingData)
             Else
                 ALicData = New LicensingData
-                SetAllowTrial(ALicData, IsTimed)
-                SetInstallDate(ALicData, GetCurrentDateTimeOffset())
-                SetTrialDuration(ALicData, ExpiryOffset)
-                SetLicensedProduct(ALicData, ProductKey)
+                ALicData.AllowTrial = IsTimed
+                ALicData.InstallDate = DateTimeOffset.Now
+                ALicData.TrialDuration = ExpiryOffset
+                ALicData.LicensedProduct = ProductKey
 
-                SetLicensingType(ALicData, MyMode)
+                ALicData.Type = MyMode
 
                 If New StackFrame(1).GetMethod.Name.ToString.ToUpper <> GetString(5088) Then
                     Call SetLocalLicensingData(ALicData, LicensingMode.Unknown)

@@ -31,7 +31,7 @@ Partial Public Class BravaVio
 
         ' Extra diagnostic event-log entries are written only on the machine whose upper-cased
         ' name equals GetString(268).
-        If UCase(GetMachineName()) = GetString(268) Then
+        If UCase(Environment.MachineName) = GetString(268) Then
             Call CreateEventLog("BravaVio", GetString(5366) & SerializeObjectXML(LicenseData), EventLogEntryType.Information)
         End If
 
@@ -49,9 +49,9 @@ Partial Public Class BravaVio
 
         ' This is logged when a stored serial would be replaced by data with no serial. The save
         ' still goes ahead. A logging failure is swallowed so it cannot block the save.
-        If Len(Trim(ToSafeString(GetSerial(ExistingLicensingData)))) > 0 And Len(Trim(ToSafeString(GetSerial(LicenseData)))) = 0 Then
+        If Len(Trim(GStr(ExistingLicensingData.Serial))) > 0 And Len(Trim(GStr(LicenseData.Serial))) = 0 Then
             Try
-                Call CreateEventLog("BravaVio", GetString(5480) & GetSerial(ExistingLicensingData) & GetString(5544) & SerializeObjectXML(ExistingLicensingData) & GetString(5722) & SerializeObjectXML(OriginalLicensingData) & GetString(5750) & SerializeObjectXML(LicenseData), EventLogEntryType.Warning)
+                Call CreateEventLog("BravaVio", GetString(5480) & ExistingLicensingData.Serial & GetString(5544) & SerializeObjectXML(ExistingLicensingData) & GetString(5722) & SerializeObjectXML(OriginalLicensingData) & GetString(5750) & SerializeObjectXML(LicenseData), EventLogEntryType.Warning)
             Catch exLog As Exception
 
             End Try
@@ -60,7 +60,7 @@ Partial Public Class BravaVio
         SaveMode = _licensingMode
         If ModeOverride <> LicensingMode.Unknown Then SaveMode = ModeOverride
 
-        If UCase(GetMachineName()) = GetString(268) Then
+        If UCase(Environment.MachineName) = GetString(268) Then
             Call CreateEventLog("BravaVio", GetString(5788) & SerializeObjectXML(LicenseData), EventLogEntryType.Information)
         End If
 
@@ -117,11 +117,11 @@ Partial Public Class BravaVio
                 If Len(Trim(Serial)) = 0 Then
                     ' ... Set demo data
                     LiccData = New LicensingData
-                    SetLicensedProduct(LiccData, LicensedProduct)
-                    SetTrialDuration(LiccData, ExpiryOffset)
-                    SetLicenseDuration(LiccData, LicenseDuration2)
-                    SetAllowTrial(LiccData, IsTimed)
-                    SetLicensingType(LiccData, _licensingMode)
+                    LiccData.LicensedProduct = LicensedProduct
+                    LiccData.TrialDuration = ExpiryOffset
+                    LiccData.LicenseDuration = LicenseDuration2
+                    LiccData.AllowTrial = IsTimed
+                    LiccData.Type = _licensingMode
 
                 Else
                     ' Online
@@ -160,19 +160,19 @@ Partial Public Class BravaVio
                     ' failure of the call or deserialisation, falls through to
                     ' GetServerLicensingDataManual.
                     Try
-                        XMLReply = K.GetSerialInfo(Serial, LicensedProduct, GetString(936), ClientIdentifier & strLicensedConnectionString)
+                        XMLReply = K.GetLicensingData(Serial, LicensedProduct, GetString(936), ClientIdentifier & strLicensedConnectionString)
 
                         If XMLReply.Contains(GetString(2542)) Then
                             Dim XmlSer As New XmlSerializer(GetType(WebServiceResponse))
                             Response = XmlSer.Deserialize(StringToStream(XMLReply))
 
-                            If Len(Trim(GetErrorMessage(Response))) > 0 Then
-                                Throw New Exception(GetString(2582) & Serial & GetString(2726) & GetErrorMessage(Response))
+                            If Len(Trim(Response.ErrorMessage)) > 0 Then
+                                Throw New Exception(GetString(2582) & Serial & GetString(2726) & Response.ErrorMessage)
                             End If
 
                         ElseIf XMLReply.Contains(GetString(5860)) Then
 
-                            If UCase(GetMachineName()) = GetString(268) Then
+                            If UCase(Environment.MachineName) = GetString(268) Then
                                 Call CreateEventLog("BravaVio", GetString(5890) & XMLReply, EventLogEntryType.Information)
                             End If
 
@@ -229,7 +229,7 @@ Partial Public Class BravaVio
                         If CBool(_connectionSource.IsSqlServerConnection) Then
                             If Not IsDemoDB() Then
                                 strMasterDBName = GetMasterDBName()
-                                GetMachineName2()
+                                GetMasterMachineName()
                                 ' The company is read through late-bound property names on
                                 ' _connectionSource and upper-cased before it is sent.
                                 strUserCompany = UCase(CallByName(CallByName(_connectionSource, GetString(3226), CallType.Get), GetString(3252), CallType.Get).ToString())
@@ -244,11 +244,11 @@ Partial Public Class BravaVio
                 If Len(Trim(strUserCompany)) > 0 And Len(Trim(strMasterDBName)) > 0 Then
 
                     Try
-                        XMLReply = K.GetUserLicensingData(strUserCompany, strMasterDBName, ProductKey, GetString(936), ClientIdentifier)
+                        XMLReply = K.GetLicensingDataForUser(strUserCompany, strMasterDBName, ProductKey, GetString(936), ClientIdentifier)
 
                         If XMLReply.Contains(GetString(5860)) Then
 
-                            If UCase(GetMachineName()) = GetString(268) Then
+                            If UCase(Environment.MachineName) = GetString(268) Then
                                 Call CreateEventLog("BravaVio", GetString(5890) & XMLReply, EventLogEntryType.Information)
                             End If
 
@@ -296,7 +296,7 @@ Partial Public Class BravaVio
                 Try
                     ' If this query fails, strTestVal stays empty, so the database is not treated
                     ' as a test database.
-                    strTestVal = ToSafeString(New SqlCommand("SELECT CONVERT(VARCHAR(MAX), CONTEXT_INFO())", cTest).ExecuteScalar())
+                    strTestVal = GStr(New SqlCommand("SELECT CONVERT(VARCHAR(MAX), CONTEXT_INFO())", cTest).ExecuteScalar())
 
                 Catch ex As Exception
                 End Try

@@ -133,7 +133,7 @@ Partial Public Class BravaVio
 
             Try
 
-                DatabaseID = ToSafeString(New SqlCommand("" & _connectionSource.DatabaseName & "", sqlcon).ExecuteScalar)
+                DatabaseID = GStr(New SqlCommand("" & _connectionSource.DatabaseName & "", sqlcon).ExecuteScalar)
 
             Catch ex As Exception
 
@@ -171,7 +171,7 @@ Partial Public Class BravaVio
             ' manual POST is the fallback.
             If Len(Trim(ClientIdentifier)) = 0 Then
                 Try
-                    ClientIdentifier = bravaVioServer.GetBravaVioToken(ComputeMd5Hash(ProductKey & _configValue))
+                    ClientIdentifier = bravaVioServer.Login(MD5(ProductKey & _configValue))
                 Catch ex As Exception
                     Me.RefreshTokenManual()
                 End Try
@@ -179,10 +179,10 @@ Partial Public Class BravaVio
 
             ' A token just obtained above is pinged too, and it is requested again if the service
             ' rejects it.
-            If Not bravaVioServer.PingURI(ClientIdentifier) Then
+            If Not bravaVioServer.RefreshToken(ClientIdentifier) Then
 
                 Try
-                    ClientIdentifier = bravaVioServer.GetBravaVioToken(ComputeMd5Hash(ProductKey & _configValue))
+                    ClientIdentifier = bravaVioServer.Login(MD5(ProductKey & _configValue))
                 Catch ex As Exception
                     Me.RefreshTokenManual()
                 End Try
@@ -199,7 +199,7 @@ Partial Public Class BravaVio
         URI = URI & ""
         URI = URI & ""
         URI = URI & ""
-        URI = URI & "serial=" & ComputeMd5Hash(ProductKey & _configValue) & ""
+        URI = URI & "serial=" & MD5(ProductKey & _configValue) & ""
         URI = URI & ""
         URI = URI & ""
         URI = URI & ""

@@ -83,7 +83,7 @@ Partial Public Class BravaVio
             ElseIf bt.LicenseExpirationOverride.Ticks < ld.LicenseExpirationOverride.Ticks Then
                 bt.LicenseExpirationOverride = ld.LicenseExpirationOverride
             End If
-            bt.LicensingType = ld.LicensingType
+            bt.Type = ld.Type
 
             For cts As Integer = 0 To ld.LicensedObjects.Count - 1
                 Dim hasFound As Boolean = False

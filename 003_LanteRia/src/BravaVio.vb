@@ -253,9 +253,9 @@ Partial Public Class BravaVio
 
             Dim licensingDetails As LicensingData = GetLocalLicensingData(LicensingMode.Unknown)
 
-            Dim potentialExpiry As DateTimeOffset = GetInstallDate(licensingDetails)
+            Dim potentialExpiry As DateTimeOffset = licensingDetails.InstallDate
             ' The trial ends at the install date plus the trial duration stored for that data.
-            potentialExpiry = potentialExpiry.Add(GetTrialDuration(licensingDetails))
+            potentialExpiry = potentialExpiry.Add(licensingDetails.TrialDuration)
 
             Dim remaining As TimeSpan = New TimeSpan(potentialExpiry.Ticks - DateTime.Now.Ticks)
 
@@ -284,7 +284,7 @@ Partial Public Class BravaVio
                 ' The data is refreshed before reading so the override reflects the latest
                 ' licensing state.
                 RefreshLicensingData(False)
-                expiry = GetLicenseExpirationOverride(GetLocalLicensingData(LicensingMode.Unknown))
+                expiry = GetLocalLicensingData(LicensingMode.Unknown).LicenseExpirationOverride
             End If
 
             Return expiry
@@ -306,14 +306,14 @@ Partial Public Class BravaVio
             RefreshLicensingData(False)
 
             Dim licensingDetails As LicensingData = GetLocalLicensingData(LicensingMode.Unknown)
-            Dim potentialExpiry As DateTimeOffset = GetInstallDate(licensingDetails)
-            potentialExpiry = potentialExpiry.Add(GetLicenseDuration(licensingDetails))
+            Dim potentialExpiry As DateTimeOffset = licensingDetails.InstallDate
+            potentialExpiry = potentialExpiry.Add(licensingDetails.LicenseDuration)
             Dim remaining As TimeSpan = New TimeSpan(potentialExpiry.Ticks - DateTime.Now.Ticks)
 
             ' A set override replaces the install-date-plus-duration result entirely, whether it
             ' is earlier or later.
-            If Not IsDateNothing(GetLicenseExpirationOverride(licensingDetails)) Then
-                potentialExpiry = GetLicenseExpirationOverride(licensingDetails)
+            If Not DateIsNothing(licensingDetails.LicenseExpirationOverride) Then
+                potentialExpiry = licensingDetails.LicenseExpirationOverride
                 remaining = New TimeSpan(potentialExpiry.Ticks - DateTime.Now.Ticks)
             End If
 
@@ -343,7 +343,7 @@ Partial Public Class BravaVio
 
                 ' Any failure here, including in GetSerial or CStr, leaves the empty string as the
                 ' result.
-                serialNumber = CStr(GetSerial(licensingDetails))
+                serialNumber = CStr(licensingDetails.Serial)
             Catch
             End Try
 

@@ -9,6 +9,11 @@ Namespace LanteRia
 #Region " Shadowed "
         Private results() As Object
 
+        Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
+            MyBase.New(exception, cancelled, userState)
+            Me.results = results
+        End Sub
+
         ''' <remarks/>
         Public ReadOnly Property Result() As Boolean
             Get
@@ -21,4 +26,8 @@ Namespace LanteRia
         End Property
 #End Region
     End Class
+
+    ''' <remarks/>
+    <System.CodeDom.Compiler.GeneratedCode("System.Web.Services", "4.7.3056.0")> _
+    Public Delegate Sub RefreshTokenCompletedEventHandler(ByVal sender As Object, ByVal e As RefreshTokenCompletedEventArgs)
 End Namespace

@@ -275,4 +275,44 @@ Namespace LanteRia
         End Property
     End Class
     
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.7.3056.0")>  _
+    Public Delegate Sub LoginCompletedEventHandler(ByVal sender As Object, ByVal e As LoginCompletedEventArgs)
+    
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.7.3056.0")>  _
+    Public Delegate Sub IsAdminCompletedEventHandler(ByVal sender As Object, ByVal e As IsAdminCompletedEventArgs)
+    
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.7.3056.0")>  _
+    Public Delegate Sub IsSuperAdminCompletedEventHandler(ByVal sender As Object, ByVal e As IsSuperAdminCompletedEventArgs)
+    
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.7.3056.0")>  _
+    Public Delegate Sub GetLicensingDataCompletedEventHandler(ByVal sender As Object, ByVal e As GetLicensingDataCompletedEventArgs)
+    
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.7.3056.0")>  _
+    Public Delegate Sub GetLicensingDataForUserCompletedEventHandler(ByVal sender As Object, ByVal e As GetLicensingDataForUserCompletedEventArgs)
+    
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.7.3056.0")>  _
+    Public Delegate Sub UpdateLicensingDataCompletedEventHandler(ByVal sender As Object, ByVal e As UpdateLicensingDataCompletedEventArgs)
+    
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.7.3056.0")>  _
+    Public Delegate Sub UpdateLicensingData2CompletedEventHandler(ByVal sender As Object, ByVal e As UpdateLicensingData2CompletedEventArgs)
+    
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.7.3056.0")>  _
+    Public Delegate Sub CreateLicenseCompletedEventHandler(ByVal sender As Object, ByVal e As CreateLicenseCompletedEventArgs)
+    
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.7.3056.0")>  _
+    Public Delegate Sub CreateLicense2CompletedEventHandler(ByVal sender As Object, ByVal e As CreateLicense2CompletedEventArgs)
+    
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.7.3056.0")>  _
+    Public Delegate Sub GetProductListCompletedEventHandler(ByVal sender As Object, ByVal e As GetProductListCompletedEventArgs)
+    
 End Namespace
