@@ -115,6 +115,16 @@ namespace IxviVex
         }
 
         /// <summary>
+        /// Uses a framework that is already logged on (the host's).
+        /// </summary>
+        [MethodImpl(MethodImplOptions.NoInlining)]
+        public ActLibrary(Act.Framework.ActFramework _ActFramework)
+        {
+            actfwk = _ActFramework;
+            initialiseMembers();
+        }
+
+        /// <summary>
         /// Builds the database wrapper and one entity wrapper per area, then publishes this object
         /// as the shared instance. If any step throws, the shared instance keeps its previous
         /// value.

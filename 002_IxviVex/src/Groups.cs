@@ -57,7 +57,7 @@ namespace IxviVex
                 // next lower value is tried.
                 foreach (Group c in idsList)
                 {
-                    string idStr = getField_String(c, fd, valueCalculation: string.Empty);
+                    string idStr = getField_String(c, fd, emptyValue: string.Empty);
 
                     // This is safe only because the lookup returned values that begin with the
                     // prefix. For example, "G0042" with prefix "G" leaves "0042".

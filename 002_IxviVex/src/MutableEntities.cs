@@ -1,6 +1,6 @@
 namespace IxviVex
 {
-	public class MutableEntities
+	public partial class MutableEntities
 	{
 		/// <summary>
 		/// getField_Bool checks these strings only after bool.TryParse fails, so "true" and "True"

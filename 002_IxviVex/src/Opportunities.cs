@@ -26,6 +26,8 @@ namespace IxviVex {
 	/// </summary>
 	public class Opportunities : MutableEntities {
 
+		public Opportunities(ActLibrary actLibrary) : base(actLibrary, Act.Framework.RecordType.Opportunity) { }
+
 		#region - Total Pricing -
 
 		/// <summary>

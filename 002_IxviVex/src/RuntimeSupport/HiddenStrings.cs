@@ -1,0 +1,23 @@
+// Fillers for the obfuscator's hidden string table and start-up call (see README, Hidden strings):
+// nothing is decoded; a table member returns an empty string and the start-up call does nothing.
+
+namespace eibMRcQ0Ks0IoRspGg
+{
+    internal class e4C95TCrIaf4yGe7oL
+    {
+        internal static string e6ehhpDAp(int index)
+        {
+            return "";
+        }
+    }
+}
+
+namespace RuntimeSupport
+{
+    internal partial class RuntimeGuard
+    {
+        static void InitializeInstance(object instance)
+        {
+        }
+    }
+}
