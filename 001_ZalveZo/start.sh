@@ -30,7 +30,7 @@ nginx -p "$run" -c "$here/web/nginx.conf"
 
 url=http://127.0.0.1:8095/Default.aspx
 for _ in $(seq 60); do
-    curl -s -o /dev/null -m 60 "$url" && break
+    curl -sf -o /dev/null -m 60 "$url" && break
     sleep 1
 done
 echo "$url"
