@@ -363,7 +363,15 @@ namespace Act.Framework.PickLists
     public class PickListManager : FrameworkManager, IPickListControlSupport
     {
         internal PickListManager(ActFramework fw) : base(fw) { }
+        readonly Dictionary<string, PickList> lists = new Dictionary<string, PickList>(StringComparer.OrdinalIgnoreCase);
         public PickList GetPickList(ComponentModel.DBFieldDescriptor field) => null;
+        public PickList GetPickList(string name) => lists.TryGetValue(name, out var list) ? list : null;
+        public PickList CreatePickList(string name, string description, PickListType type, PickListItem[] items)
+        {
+            var list = new PickList { Name = name };
+            list.Items.Items.AddRange(items);
+            return lists[name] = list;
+        }
         public PickListFieldBindingInfo GetPickListBindingInfo(ComponentModel.DBFieldDescriptor field) => new PickListFieldBindingInfo();
     }
 }
