@@ -68,7 +68,8 @@ namespace ZalveZo.Tests
         {
             var page = Add(Seats("seats=1"), "Chris").Post("Wizard1$FinishNavigationTemplateContainerID$FinishButton", "Finish");
 
-            Assert.StartsWith("The license could not be activated.", page.Alert);
+            // The licence-server stand-in refuses the registration (a transport error would add "Error: ...").
+            Assert.Equal("The license could not be activated.", page.Alert);
             Assert.Contains("Wizard1_btnAdd", page.Html);
         }
 
