@@ -68,7 +68,7 @@ namespace IxviVex
         {
             // Each cleanup step is isolated so a failure in logging or reply polling cannot stop
             // the menu and toolbar removal below.
-            try { Logging.EndLogging(logAtLeastSecs: 30); } catch { }
+            try { Logging.EndLogging(); } catch { }
             try {SMS.PrinoLioDesktop.instance.disableAutoCheck4Replies();} catch { }
             // al is null when isValidEnvironment rejected this session, since AfterLogon then
             // returned before building menus; this line assumes a valid session.

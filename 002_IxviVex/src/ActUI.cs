@@ -87,6 +87,14 @@ namespace IxviVex
         public ActApplication actapp;
 
         /// <summary>
+        /// Works on the host application and the framework it has logged on.
+        /// </summary>
+        public ActUI(ActApplication _ActApplication) : base(_ActApplication.ActFramework)
+        {
+            actapp = _ActApplication;
+        }
+
+        /// <summary>
         /// Determines if the email has been configured, which includes connecting to a mailserver. Safe to call any time.
         /// </summary>
         /// <returns>True if email has been configured, false otherwise.</returns>
@@ -636,7 +644,7 @@ namespace IxviVex
             {
                 // Add button without icon
                 result = CreateToolBarButton(urn, toolbarName, text, tooltipText, hasSeparatorOnLeft,
-                    null, CommandBarButton.ItemDisplayStyle.DefaultStyle);
+                    (Image)null, CommandBarButton.ItemDisplayStyle.DefaultStyle);
             }
 
             return result;

@@ -40,6 +40,19 @@ namespace IxviVex
         }
 
         /// <summary>
+        /// Creates one history for the contact through the framework and stores it.
+        /// </summary>
+        public AH.History Add(A.ActFramework actfwk, AC.Contact contact, Guid activity, AH.HistoryType type, bool completed,
+            DateTime date, DateTime time, string regarding, string details, Act.Framework.SupplementalFiles.Attachment linkedItem,
+            Guid originatingUserID, Guid regardingUserID)
+        {
+            AH.History history = actfwk.Histories.CreateHistory(contact, activity, type, completed, date, time, regarding, details,
+                linkedItem, originatingUserID, regardingUserID);
+            history.Update();
+            return history;
+        }
+
+        /// <summary>
         /// Create an history with a duration greater than 0.
         /// </summary>
         /// <param name="_HistoryType">The object type of the history to create.</param>

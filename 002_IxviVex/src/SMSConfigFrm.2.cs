@@ -18,11 +18,11 @@ namespace IxviVex
     /// </summary>
     private void SMSConfigFrm_FormClosing(object sender, FormClosingEventArgs e)
     {
-      ((SMS.PrinoLioDesktop)Program.Actlibrary).al.actfwk.Database.AfterDatabaseLock += Database_AfterDatabaseLock;
+      SMS.PrinoLioDesktop.instance.al.actfwk.Database.AfterDatabaseLock += Database_AfterDatabaseLock;
 
       try
       {
-        ((SMS.PrinoLioDesktop)Program.Actlibrary).al.actfwk.Database.RemoveLocks();
+        SMS.PrinoLioDesktop.instance.al.actfwk.Database.RemoveLocks();
       }
       catch
       {
@@ -38,7 +38,7 @@ namespace IxviVex
       InitialiseDatabase();
       // Checked again after InitialiseDatabase, and step one is refreshed only when the database
       // now reports itself initialised.
-      if (((SMS.PrinoLioDesktop)Program.Actlibrary).isDatabaseInitialised(out string requiredAddOn, false))
+      if (SMS.PrinoLioDesktop.instance.isDatabaseInitialised(out string requiredAddOn, false))
         SetStepOne();
     }
 
@@ -48,7 +48,7 @@ namespace IxviVex
     {
       // When the check fails, a non-blank str is shown as the permissions message; a blank one
       // shows the permissions panel instead.
-      if (((SMS.PrinoLioDesktop)Program.Actlibrary).isDatabaseInitialised(out string str, true))
+      if (SMS.PrinoLioDesktop.instance.isDatabaseInitialised(out string str, true))
       {
         floGetStarted.Controls.Add(pnlATButton);
         floGetStarted.Controls.Add(pnlATPermissions);
@@ -80,7 +80,7 @@ namespace IxviVex
 
     private void SetStepTwo()
     {
-      if (!((SMS.PrinoLioDesktop)Program.Actlibrary).settings.IsPaidUser)
+      if (SMS.PrinoLioDesktop.instance.settings.isActivated != true)
       {
         // Only non-paying users get this message and a completed step two; for paid users lblTwo
         // keeps its colour.
@@ -101,14 +101,14 @@ namespace IxviVex
       }
     }
 
-    private void lnkCreateKeys_LinkClicked(object sender, LinkLabelLinkClickedEventArgs e) => Applications.OpenWebPage_InDefaultBrowser(((SMS.PrinoLioDesktop)Program.Actlibrary).am.getCloudActKeyUrl());
+    private void lnkCreateKeys_LinkClicked(object sender, LinkLabelLinkClickedEventArgs e) => Applications.OpenWebPage_InDefaultBrowser(SMS.PrinoLioDesktop.instance.smsProvider.NewAccountURL);
 
     /// <summary>
     /// The handler is passed a null event argument, so lnkTrial_LinkClicked must not read e.
     /// </summary>
     private void btnGSStartTrial_Click(object sender, EventArgs e) => lnkTrial_LinkClicked(sender, null);
 
-    private void linkLabel1_LinkClicked(object sender, LinkLabelLinkClickedEventArgs e) => Applications.OpenWebPage_InDefaultBrowser(((SMS.PrinoLioDesktop)Program.Actlibrary).am.getCloudActKeyUrl());
+    private void linkLabel1_LinkClicked(object sender, LinkLabelLinkClickedEventArgs e) => Applications.OpenWebPage_InDefaultBrowser(SMS.PrinoLioDesktop.instance.smsProvider.NewAccountURL);
 
     private void lnkTerms_LinkClicked(object sender, LinkLabelLinkClickedEventArgs e)
     {
@@ -172,14 +172,14 @@ namespace IxviVex
     {
       // Opens the IxviVex folder under the user's roaming AppData in Explorer.
       string str = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\\IxviVex";
-      Program.Shell("explorer " + str, AppWinStyle.MaximizedFocus);
+      Interaction.Shell("explorer " + str, AppWinStyle.MaximizedFocus);
     }
 
     private void SetStepThree()
     {
       // Either an API key or an API secret alone counts as a connected account, which hides the
       // trial and payment options.
-      if (!string.IsNullOrWhiteSpace(((SMS.PrinoLioDesktop)Program.Actlibrary).settings.ApiKey) || !string.IsNullOrWhiteSpace(((SMS.PrinoLioDesktop)Program.Actlibrary).settings.ApiSecret))
+      if (!string.IsNullOrWhiteSpace(SMS.PrinoLioDesktop.instance.settings.key) || !string.IsNullOrWhiteSpace(SMS.PrinoLioDesktop.instance.settings.secret))
       {
         lnkTrial.Visible = false;
         lblTrialStatus.Visible = true;
@@ -201,7 +201,7 @@ namespace IxviVex
         lnkTrial.Enabled = false;
         floGetStarted.Controls.Remove(pnlTrialButton);
         // The trial end date uses the long date format of the current culture.
-        lblGSTrialStatus.Text = lblTrialStatus.Text = trialAccount.endDate.ToLongDateString();
+        lblGSTrialStatus.Text = lblTrialStatus.Text = trialAccount.trialExpiry.GetValueOrDefault().ToLongDateString();
         pnlInTrialDescription.Visible = true;
         // Added only when the panel has no parent yet.
         if (pnlInTrialDescription.Parent == null)

@@ -14,14 +14,14 @@ namespace IxviVex {
         /// third argument of validateAccount.
         /// </summary>
         private bool validateEnteredAccount() {
-            return ((SMS.SMSProvider) SMS.PrinoLioDesktop.instance).validateAccount(txtMMKey.Text, txtMMSecret.Text, true);
+            return SMS.PrinoLioDesktop.instance.smsProvider.validateAccount(txtMMKey.Text, txtMMSecret.Text, true);
         }
 
         /// <summary>
         /// Same check, but passes false as the third argument.
         /// </summary>
         private bool validateEnteredAccountWithoutFlag() {
-            return ((SMS.SMSProvider) SMS.PrinoLioDesktop.instance).validateAccount(txtMMKey.Text, txtMMSecret.Text, false);
+            return SMS.PrinoLioDesktop.instance.smsProvider.validateAccount(txtMMKey.Text, txtMMSecret.Text, false);
         }
     }
 }

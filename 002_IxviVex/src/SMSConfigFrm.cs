@@ -27,13 +27,13 @@ namespace IxviVex
 			// argument, because the worker thread must not touch the controls.
 			SMS.AccountSettings settings = new SMS.AccountSettings()
 			{
-				accountEmail = txtEmail.Text,
+				email = txtEmail.Text,
 				actDbName = SMS.PrinoLioDesktop.instance.al.actfwk.ToString(),
 				actDbPath = SMS.PrinoLioDesktop.instance.al.actfwk.Database.DatabasePath,
 				actUserId = SMS.PrinoLioDesktop.instance.al.actfwk.CurrentUser.UID,
 				actUserName = ((ActLibrary)SMS.PrinoLioDesktop.instance.al).actfwk.User,
-				apiKey = txtMMKey.Text,
-				apiSecret = txtMMSecret.Text,
+				mmKey = txtMMKey.Text,
+				mmSecret = txtMMSecret.Text,
 				location = cmbLocation.Text,
 				isActive = true,
 				isTrialAvailable = false,

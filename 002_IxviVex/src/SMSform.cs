@@ -54,12 +54,12 @@ namespace IxviVex
                                     // The recipient's "to" value is used as the contact id to find
                                     // where the history is recorded. Entries whose contact is not
                                     // found are skipped without notice.
-                                    Contact currentContactWork = SMS.PrinoLioDesktop.instance.al.Contacts.GetContactBy_Id(objListtext.to);
+                                    Contact currentContactWork = SMS.PrinoLioDesktop.instance.al.Contacts.GetContactBy_Id(objListtext.contactId);
                                     bool flag4 = currentContactWork != null;
                                     if (flag4)
                                     {
-                                        ((SMS.PrinoLioDesktop)app).recordHistory(currentContactWork, ((ActLibrary)app).Users.GetMyRecord(null), objListtext.to, txtMessage.Text, objListtext.messageId == null ? "" : objListtext.messageId.ToString(), txtReplyEmail.Text, SMS.ActionType.Send);
-                                        App.AddNewHistory(app, currentContactWork, DateTime.Now);
+                                        ((SMS.PrinoLioDesktop)app).recordHistory(currentContactWork, ((SMS.PrinoLioDesktop)app).al.Users.GetMyRecord(null), objListtext.phoneNumber, txtMessage.Text, objListtext.messageId == null ? "" : objListtext.messageId.ToString(), txtReplyEmail.Text, SMS.ActionType.Send);
+                                        SetLastSent(app, currentContactWork, DateTime.Now);
                                     }
                                 }
                                 MessageBox.Show(strListtext, "Success", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
@@ -83,8 +83,8 @@ namespace IxviVex
                         {
                             // A single send records history against currentcontact rather than
                             // looking up the "to" value.
-                            SMS.PrinoLioDesktop.instance.recordHistory(currentcontact, ((ActLibrary)app).Users.GetMyRecord(null), objListtext.to, txtMessage.Text, objListtext.messageId == null ? "" : objListtext.messageId.ToString(), txtReplyEmail.Text, SMS.ActionType.Send);
-                            App.AddNewHistory(app, currentcontact, DateTime.Now);
+                            SMS.PrinoLioDesktop.instance.recordHistory(currentcontact, ((SMS.PrinoLioDesktop)app).al.Users.GetMyRecord(null), objListtext.phoneNumber, txtMessage.Text, objListtext.messageId == null ? "" : objListtext.messageId.ToString(), txtReplyEmail.Text, SMS.ActionType.Send);
+                            SetLastSent(app, currentcontact, DateTime.Now);
                             MessageBox.Show("Message Sent", "Success", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
                             DialogResult = DialogResult.OK;
                             Close();
@@ -267,7 +267,7 @@ namespace IxviVex
                     }
                     else
                     {
-                        txtMessage.Text = ((TextMerge)app).MergeText(TemplateText, currentcontact, null, null, null, currentactivity, null, null, null, null);
+                        txtMessage.Text = ((SMS.PrinoLioDesktop)app).mailMerge.MergeText(TemplateText, currentcontact, null, null, null, currentactivity, null, null, null, null);
                     }
                 }
                 else
@@ -281,7 +281,7 @@ namespace IxviVex
                     }
                     else
                     {
-                        txtMessage.Text = ((TextMerge)app).MergeText(TemplateText, currentcontact, null, null, null, currentactivity, null, null, null, null);
+                        txtMessage.Text = ((SMS.PrinoLioDesktop)app).mailMerge.MergeText(TemplateText, currentcontact, null, null, null, currentactivity, null, null, null, null);
                     }
                 }
             }
@@ -295,7 +295,7 @@ namespace IxviVex
         private void tsBtnOpen_Click(object sender, EventArgs e)
         {
             OpenFileDialog dialog = new OpenFileDialog();
-            dialog.InitialDirectory = ((ActLibrary)app).CurrentDataPath;
+            dialog.InitialDirectory = ((SMS.PrinoLioDesktop)app).al.templatepath;
             dialog.Filter = "Text Files (*.txt)|*.txt|All Files (*.*)|*.*";
             bool flag = dialog.ShowDialog() == DialogResult.OK;
             if (flag)
@@ -313,7 +313,7 @@ namespace IxviVex
         private void tsBtnSave_Click(object sender, EventArgs e)
         {
             SaveFileDialog dialog = new SaveFileDialog();
-            dialog.InitialDirectory = ((ActLibrary)app).CurrentDataPath;
+            dialog.InitialDirectory = ((SMS.PrinoLioDesktop)app).al.templatepath;
             dialog.Filter = "Text Files (*.txt)|*.txt|All Files (*.*)|*.*";
             dialog.DefaultExt = "txt";
             dialog.FileName = "Short-Message.txt";

@@ -59,5 +59,8 @@ namespace IxviVex.SMS
 
         public string trialStatus { get; set; }
         public string trialToken { get; set; }
+        public string trialType { get; set; }
+        public string actDbPath { get; set; }
+        public string actUserName { get; set; }
     }
 }

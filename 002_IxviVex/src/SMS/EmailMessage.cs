@@ -15,5 +15,6 @@ namespace IxviVex.SMS
         public string replierName { get; set; }
         public string senderName { get; set; }
         public string errorMessage { get; set; }
+        public string act2emailadmins { get; set; }
     }
 }

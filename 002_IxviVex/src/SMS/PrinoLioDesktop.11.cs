@@ -4,6 +4,7 @@ using System.Net.Http.Headers;
 using System.Net;
 using System.Threading.Tasks;
 using Newtonsoft.Json;
+using Act.Shared.Encoding;
 
 namespace IxviVex.SMS
 {

@@ -1,6 +1,7 @@
 using IxviVex.Common;
 using IxviVex.Common.Windows.Forms;
 using Newtonsoft.Json;
+using Act.Shared.Encoding;
 using System;
 using System.Collections.Generic;
 using System.Net.Http.Headers;

@@ -91,7 +91,7 @@ namespace IxviVex.SMS
 
 			// A Settings.xml in the data folder takes priority over the per-user file and is
 			// shared by every user.
-			fileOfInterest = al.dataFolder + @"\Settings.xml";
+			fileOfInterest = al.databasepath + @"\Settings.xml";
 			fileExists = System.IO.File.Exists(fileOfInterest);
 
 			if (fileExists) {
@@ -224,7 +224,7 @@ namespace IxviVex.SMS
 		public bool hasOptedOut(Contact recipient) {
 			// When the field is missing or cannot be read, the contact counts as not opted out, so
 			// messages still go to them.
-			try {   return al.Contacts.getField(recipient, applicationSettings.OptOutContactFieldName);
+			try {   return al.Contacts.getField_Bool(recipient, applicationSettings.OptOutContactFieldName);
 			}
 			catch {
 				return false;

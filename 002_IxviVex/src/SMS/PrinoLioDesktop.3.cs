@@ -62,7 +62,7 @@ namespace IxviVex.SMS {
 			smsActivityType = (Act.Framework.Activities.ActivityType)al.Activities.GetActivityType(applicationSettings.ActivityTypeName);
 
 			if (smsActivityType == null) {
-				al.Activities.CreateActivityType(applicationSettings.ActivityTypeName, new string[] { applicationSettings.SentHistoryTypeName, applicationSettings.ReplyHistoryType, applicationSettings.AlertHistoryType, applicationSettings.ErrorHistoryType });
+				al.Activities.newCustomActivityType(applicationSettings.ActivityTypeName, new string[] { applicationSettings.SentHistoryTypeName, applicationSettings.ReplyHistoryType, applicationSettings.AlertHistoryType, applicationSettings.ErrorHistoryType });
 				smsActivityType = (Act.Framework.Activities.ActivityType)al.Activities.GetActivityType(applicationSettings.ActivityTypeName);
 			}
 
@@ -161,7 +161,7 @@ namespace IxviVex.SMS {
                         // edits stay.
                         if (!File.Exists(f.FullName)) continue;
 
-                        string templateFilename = al.GetTemplateFileName(f.Name);
+                        string templateFilename = al.getTemplateFileName(f.Name);
                         if (!File.Exists(templateFilename)) File.Copy(f.FullName, templateFilename);
 
                         if (f.Name == "SMS_TEMPLATE.htm")
@@ -277,7 +277,7 @@ namespace IxviVex.SMS {
 			// The template named after the activity type wins when that setting is on and the file
 			// exists. Otherwise the default template is used if it exists, and the result is null
 			// when neither exists.
-			string template = (settings.UseActivityTypeTemplates == true) ? al.GetTemplateFileName(activityType.Name + ".htm") : null;
+			string template = (settings.UseActivityTypeTemplates == true) ? al.getTemplateFileName(activityType.Name + ".htm") : null;
 			if (template != null && File.Exists(template)) {
 				//template remains
 			} else if (!string.IsNullOrWhiteSpace(settings.DefaultActivityTemplate)) {

@@ -66,7 +66,7 @@ namespace IxviVex.SMS
             int version;
 
             // Both API-version branches currently produce the same text.
-            if ((version = al.Plugin.ActApiVersion) < 22)
+            if ((version = al.Plugin.Major) < 22)
                 return
                     $"Message Body:{Environment.NewLine}" +
                     $"{messageText}{Environment.NewLine}" +
@@ -114,7 +114,7 @@ namespace IxviVex.SMS
 
             // With no user supplied, the entry is attributed to the user the framework reports.
             if (sendingUser == null)
-                sendingUser = al.actfwk.getUser();
+                sendingUser = al.actfwk.CurrentUser;
 
             try
             {
@@ -204,19 +204,19 @@ namespace IxviVex.SMS
 
                 if (user == null)
                 {
-                    string userName = md.Username;
-                    user = al.Users.getUser(md.Username, userName);
+                    string userName = md.dbUser;
+                    user = al.Users.getUser(md.dbUser, userName);
                 }
             }
             else
             {
-                if (md != null && !string.IsNullOrWhiteSpace(md.Username))
+                if (md != null && !string.IsNullOrWhiteSpace(md.dbUser))
                 {
-                    string userName = md.Username;
-                    user = al.Users.getUser(md.Username, userName);
+                    string userName = md.dbUser;
+                    user = al.Users.getUser(md.dbUser, userName);
                 }
                 else
-                    user = al.actfwk.getUser();
+                    user = al.actfwk.CurrentUser;
             }
 
             return user;
@@ -233,13 +233,13 @@ namespace IxviVex.SMS
             replierContact = null;
             try
             {
-                if (replyMetaData != null && !string.IsNullOrWhiteSpace(replyMetaData.ContactId))
+                if (replyMetaData != null && !string.IsNullOrWhiteSpace(replyMetaData.contactId))
                 {
                     Guid g;
 
-                    if (Guid.TryParse(replyMetaData.ContactId, out g))
+                    if (Guid.TryParse(replyMetaData.contactId, out g))
                     {
-                        replierContact = al.Contacts.getContact(g);
+                        replierContact = al.Contacts.GetContactBy_Id(g);
 
                         if (replierContact != null)
                         {
@@ -249,8 +249,8 @@ namespace IxviVex.SMS
                             // message.
                             originatingMessage = getSentHistory(replierContact, replyUser);
 
-                            string replyDetail = reply.Message;
-                            string replyRegarding = $"Reply sent from user-set mobile. SenderPhone: {reply.SenderPhone}";
+                            string replyDetail = reply.Content;
+                            string replyRegarding = $"Reply sent from user-set mobile. SenderPhone: {reply.SourceNumber}";
 
                             History replyHistory = null;
                             try
@@ -259,19 +259,19 @@ namespace IxviVex.SMS
                                 // to the current framework user.
                                 if (replyUser == null)
                                 {
-                                    Logging.WriteLine($"Reply from Mobile No: {replyMetaData.Username}, Id: {replyMetaData.dbUserId} was not recorded against a user in activity history.");
+                                    Logging.WriteLine($"Reply from Mobile No: {replyMetaData.dbUser}, Id: {replyMetaData.dbUserId} was not recorded against a user in activity history.");
                                     replyUser = al.actfwk.CurrentUser;
                                 }
 
                                 // The reply type is loaded on demand from settings and kept for
                                 // later calls.
                                 if (replyHitoryType == null)
-                                    replyHitoryType = al.Histories.getType(applicationSettings.Reply_HistoryType);
+                                    replyHitoryType = al.Histories.GetHistoryType(applicationSettings.Reply_HistoryType);
 
                                 // The entry is dated with the localised received time, not now.
                                 // The originating user is the framework user, and the regarding
                                 // user is the replier's user.
-                                replyHistory = al.actfwk.Histories.Add(
+                                replyHistory = al.actfwk.Histories.CreateHistory(
                                     replierContact,
                                     Guid.Empty,
                                     replyHitoryType,
@@ -279,9 +279,9 @@ namespace IxviVex.SMS
                                     localisedReceivedTime,
                                     localisedReceivedTime,
                                     replyRegarding,
-                                    reply.Message,
+                                    reply.Content,
                                     null,
-                                    al.actfwk.getUser().ID,
+                                    al.actfwk.CurrentUser.ID,
                                     replyUser.ID
                                     );
 
@@ -289,26 +289,26 @@ namespace IxviVex.SMS
                             catch (Exception e)
                             {
                                 if (reply == null)
-                                    Logging.WriteLine($"Reply was received but was not recorded to activity history. Here's more. {GetExceptionErrorMessage(e)}");
+                                    Logging.WriteLine($"Reply was received but was not recorded to activity history. Here's more. {Logging.InnerExceptionMessage(e)}");
                                 if (replyUser == null)
-                                    Logging.WriteLine($"Reply was not recorded against a user in activity history. Here's more: {GetExceptionErrorMessage(e)}");
+                                    Logging.WriteLine($"Reply was not recorded against a user in activity history. Here's more: {Logging.InnerExceptionMessage(e)}");
                                 if (replyHitoryType == null)
                                 {
-                                    Logging.WriteLine($"No reply history type specified in app config settings. Reply not recorded. Here's more: {GetExceptionErrorMessage(e)}");
+                                    Logging.WriteLine($"No reply history type specified in app config settings. Reply not recorded. Here's more: {Logging.InnerExceptionMessage(e)}");
                                 }
 
                                 // This message can later be replaced by an opt-out message below.
                                 errorMessage = "Error while recording reply in activity history.";
 
                                 if (replierContact != null)
-                                    Logging.WriteLine($"Reply from contact {replierContact.FullName} ({replierContact.Company}) was not recorded. Here's more: {GetExceptionErrorMessage(e)}");
+                                    Logging.WriteLine($"Reply from contact {replierContact.FullName} ({replierContact.Company}) was not recorded. Here's more: {Logging.InnerExceptionMessage(e)}");
                                 else
-                                    Logging.WriteLine($"Reply from unknown contact was not recorded. Here's more: {GetExceptionErrorMessage(e)}");
+                                    Logging.WriteLine($"Reply from unknown contact was not recorded. Here's more: {Logging.InnerExceptionMessage(e)}");
                             }
 
                             // The opt-out check and the last-received stamp still run when the
                             // history write failed.
-                            bool? optOut = DidContactOptOut(replierContact, reply.Message);
+                            bool? optOut = DidContactOptOut(replierContact, reply.Content);
                             if (optOut == true)
                             {
                                 Logging.WriteLine("Contact has been opted out and will not receive further SMS messages");

@@ -138,7 +138,7 @@ namespace IxviVex.SMS
             foreach (Contact contact in recipients)
             {
                 PhoneNumber _phone = al.Contacts.getField_Phone(contact, phoneNumberFieldName);
-                string sPhone = formatPhoneNumber(_phone);
+                string sPhone = FormatPhoneNumber(_phone);
                 // Contacts with no usable number in the chosen field are skipped without counting
                 // as a failure.
                 if (!string.IsNullOrEmpty(sPhone))
@@ -198,7 +198,7 @@ namespace IxviVex.SMS
                                         {
                                             // The provider's MessageId is used first, then
                                             // Message_Id, then an empty string.
-                                            recordHistory(contact, al.actfwk.CurrentUser.Contact, message.DestinationNumber, message.Content, message.MessageId.HasValue ? message.MessageId.Value.ToString() : message.Message_Id.HasValue ? message.Message_Id.Value.ToString() : "", getMyReplyToEmailAddress());
+                                            recordHistory(contact, al.actfwk.CurrentUser.Contact, message.DestinationNumber, message.Content, message.MessageId.HasValue ? message.MessageId.Value.ToString() : message.MessageId.HasValue ? message.MessageId.Value.ToString() : "", getMyReplyToEmailAddress(), ActionType.Send);
                                             SetLastSent(contact, DateTime.Now);
                                             successSendToLst.Add(contact.ID);
                                         }
@@ -268,7 +268,7 @@ namespace IxviVex.SMS
             // recorded.
             if (!string.IsNullOrWhiteSpace(message_id))
             {
-                recordHistory(recipient, al.actfwk.CurrentUser.Contact, phoneNumber, MergedWithContactMessageText, message_id, getMyReplyToEmailAddress());
+                recordHistory(recipient, al.actfwk.CurrentUser.Contact, phoneNumber, MergedWithContactMessageText, message_id, getMyReplyToEmailAddress(), ActionType.Send);
                 SetLastSent(recipient, DateTime.Now);
                 return true;
             }
@@ -288,7 +288,7 @@ namespace IxviVex.SMS
             }
 
             // Check that there are credentials
-            if (string.IsNullOrEmpty(settings.AccountSid) || string.IsNullOrEmpty(settings.AuthToken))
+            if (string.IsNullOrEmpty(settings.key) || string.IsNullOrEmpty(settings.GetSecret()))
             {
                 Logging.WriteLine("SMS Provider credentials have not been set up.");
                 MessageBox.Show("SMS Provider credentials have not been set up.", "Cannot Check For SMS Replies", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Asterisk);
@@ -348,7 +348,7 @@ namespace IxviVex.SMS
             if (Msg == null || (!string.IsNullOrWhiteSpace(Msg) && Msg.StartsWith("Messages in queue")))
             {
                 fShowProgress = true;
-                if (settings.AutoCheck4Replies)
+                if (settings.AutoCheck4Replies == true)
                     enableAutoCheck4Replies(settings.AutoCheck4RepliesWaitMinutes);
             }
             else
@@ -368,7 +368,7 @@ namespace IxviVex.SMS
                     else
                     {
                          System.Windows.Forms.MessageBox.Show(Msg, title);
-                         if (settings.AutoCheck4Replies)
+                         if (settings.AutoCheck4Replies == true)
                             enableAutoCheck4Replies(settings.AutoCheck4RepliesWaitMinutes);
                     }
                     fShowProgress = true;
@@ -400,7 +400,7 @@ namespace IxviVex.SMS
                         {
                             if (System.Windows.Forms.MessageBox.Show(Msg, "Error retrieving sms replies", System.Windows.Forms.MessageBoxButtons.YesNo) == System.Windows.Forms.DialogResult.Yes)
                             {
-                                if (settings.AutoCheck4Replies)
+                                if (settings.AutoCheck4Replies == true)
                                     enableAutoCheck4Replies(settings.AutoCheck4RepliesWaitMinutes);
                             }
                             else
@@ -409,7 +409,7 @@ namespace IxviVex.SMS
                     }
                     else
                     {
-                        if (settings.AutoCheck4Replies)
+                        if (settings.AutoCheck4Replies == true)
                             enableAutoCheck4Replies(settings.AutoCheck4RepliesWaitMinutes);
                     }
                 }

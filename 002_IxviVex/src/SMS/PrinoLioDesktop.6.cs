@@ -135,7 +135,7 @@ namespace IxviVex.SMS
                             // The reply is deleted after it is recorded and forwarded, even when
                             // it could not be matched. A failure before this line stops the delete
                             // and leaves the reply on the service.
-                            smsProvider.DeleteReply(r);
+                            smsProvider.ConfirmReply(r);
                             processed_replies_count++;
                         }
 

@@ -7,7 +7,7 @@ using Act.Framework;
 using Act.Framework.Histories;
 using Act.Framework.Licensing;
 using IxviVex.SMS;
-using IxviVex.SMS.Server;
+using static IxviVex.SMS.Server;
 using MessageMedia.Messages.Models;
 using Microsoft.VisualBasic;
 using Microsoft.Win32;
@@ -43,7 +43,7 @@ namespace IxviVex.SMS
                 emailMessage.errorMessage = errorMessage;
                 // A missing history, or one with an empty Guid, leaves the created date and the
                 // original memo as empty strings.
-                emailMessage.messageCreated = (ogHistory != null && ogHistory.Id != System.Guid.Empty
+                emailMessage.originalDate = (ogHistory != null && ogHistory.Id != System.Guid.Empty
                     ? ogHistory.CreateDate.ToString("yyyyMMdd HH:mm:ss")
                     : "");
                 emailMessage.originalMessage = (ogHistory != null && ogHistory.Id != System.Guid.Empty
@@ -51,11 +51,11 @@ namespace IxviVex.SMS
                     : "");
                 emailMessage.replierName = replier != null ? replier.FullName : "";
                 emailMessage.act2emailadmins = al.actfwk.Connections.Preferences.Act2EmailAdminEmails;
-                emailMessage.SMSMessage = reply.MessageBody;
-                emailMessage.complete_date =
+                emailMessage.replyMessage = reply.Content;
+                emailMessage.replyDate =
                     (reply.DateReceived.HasValue ? reply.DateReceived.Value.ToString("yyyyMMdd HH:mm:ss") : "");
-                emailMessage.FriendlyName = reply.FriendlyName;
-                emailMessage.reply_to = ExtractMetaData(metadata);
+                emailMessage.replyPhoneNumber = reply.SourceNumber;
+                emailMessage.to = metadata.replyEmail;
 
                 Task emailTask = SendEmail(accountSettings, emailMessage);
                 // Wait blocks the caller until the e-mail is sent. An SmtpException from the task

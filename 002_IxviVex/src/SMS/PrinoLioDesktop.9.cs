@@ -209,7 +209,7 @@ namespace IxviVex.SMS
                 // Only the e-mail address and account id are sent. The anonymous type's property
                 // names become the JSON keys "emailAddress" and "accountId".
                 StringContent httpContent =
-                    new StringContent(JsonConvert.SerializeObject(new { account.emailAddress, account.accountId }), Encoding.UTF8, "application/json");
+                    new StringContent(JsonConvert.SerializeObject(new { emailAddress = account.email, accountId = account.id }), Encoding.UTF8, "application/json");
                 HttpResponseMessage erply = await new HttpClient { BaseAddress = new Uri(trialURI) }.PostAsync("", httpContent);
                 string result = await erply.Content.ReadAsStringAsync();
             }
@@ -220,7 +220,7 @@ namespace IxviVex.SMS
         [MethodImpl(MethodImplOptions.NoInlining)]
         static public async Task<SoftwareUpdate> CheckForUpdate(string myLocation)
         {
-            string whoAmI = Settings.Default.location;
+            string whoAmI = PrinoLioDesktop.instance?.settings?.location;
 
             // Only null falls back to the saved location setting. An empty string is used as
             // given.

@@ -36,7 +36,7 @@ namespace IxviVex.SMS
         public static Boolean debugMode = false;
         public static Boolean testMode = false;
 
-        public static String mnuRootUri;
+        public static String mnuRootUri = ActUI.URN_Menu;
 
         #region singleton pattern
 
@@ -94,6 +94,7 @@ namespace IxviVex.SMS
             bool.TryParse(System.Configuration.ConfigurationManager.AppSettings["TestMode"], out PrinoLioDesktop.testMode);
 
             al = actLibrary;
+            instance = this;
 
 
 
@@ -130,16 +131,16 @@ namespace IxviVex.SMS
 
             // Credentials come from the loaded settings, so settings must be loaded before this
             // call.
-            smsProvider.setCredentials(settings.userName, settings.password);
+            smsProvider.SetCredentials(settings.key, settings.GetSecret());
 
 
             // The merge is built, initialised and then given ':' as its field separator, in that
             // order.
             mailMerge = new TextMerge(al);
 
-            mailMerge.initialise();
+            mailMerge.UseSquareBrackets();
 
-            mailMerge.setFieldSeparator(':');
+            mailMerge.FieldSeparator = ':';
 
 
             autoRefreshRouteCount();

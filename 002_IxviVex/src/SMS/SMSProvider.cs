@@ -2,6 +2,8 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Windows;
+using MessageMedia.Messages;
+using MessageMedia.Messages.Exceptions;
 
 namespace IxviVex.SMS {
     /// <summary>
@@ -499,6 +501,49 @@ namespace IxviVex.SMS {
             catch  {  
             }
 
+        }
+
+        // SMS Provider methods
+        public bool validateAccount(string key, string secret, bool useHmac)
+        {
+            try
+            {
+                // The static configuration is cleared before the candidate credentials are tried,
+                // so credentials left from an earlier client do not affect the check.
+                Configuration.BasicAuthUserName = "";
+                Configuration.BasicAuthPassword = "";
+                Configuration.HmacAuthUserName = "";
+                Configuration.HmacAuthPassword = "";
+
+                MessageMediaMessagesClient newClient = NewMessageMediaMessagesClient(key, secret, useHmac);
+                // Any call that needs authentication would prove the credentials. The
+                // delivery-report check is used as the probe, and every exception counts as
+                // invalid.
+                newClient.DeliveryReports.CheckDeliveryReports();
+                newClient = null;
+                return true;
+            }
+            catch (SendMessages400ResponseException)
+            {
+                return false;
+            }
+            catch (Exception)
+            {
+                return false;
+            }
+        }
+
+        /// <summary>
+        /// Every operation builds a fresh client from the current settings. The static SDK
+        /// passwords are cleared first so that the constructor's values are the ones in effect.
+        /// </summary>
+        private MessageMediaMessagesClient NewMessageMediaMessagesClient(string key, string secret, bool useHmac)
+        {
+            MessageMediaMessagesClient client = null;
+            MessageMedia.Messages.Configuration.BasicAuthPassword = MessageMedia.Messages.Configuration.BasicAuthPassword = "";
+            MessageMedia.Messages.Configuration.HmacAuthPassword = MessageMedia.Messages.Configuration.HmacAuthPassword = "";
+            client = new MessageMediaMessagesClient(key, secret, useHmac);
+            return (client);
         }
 
         /// <summary>

@@ -21,7 +21,7 @@ namespace IxviVex.SMS {
         {
             try { 
                 if (string.IsNullOrWhiteSpace(secret) == false)
-                    return Encryption.Decrypt(secret, ek);
+                    return EncDec.decodeString(secret, ek);
                 else 
                     return "";
             }
@@ -37,7 +37,7 @@ namespace IxviVex.SMS {
         {
             try { 
                 if (string.IsNullOrWhiteSpace(newSecret) == false)
-                    secret = Encryption.Encrypt(newSecret, ek);
+                    secret = EncDec.encodeString(newSecret, ek);
                 else 
                     secret = "";
             }

@@ -11,6 +11,10 @@ namespace IxviVex.SMS
         public string actFrenchPhone { get; set; }
         public string mmSupport { get; set; }
         public string mmFrenchSupport { get; set; }
+        public string emailSupport { get; set; }
+        public string actOnlineHelp { get; set; }
+        public string actUserGuideFrench { get; set; }
+        public string actPhoneSupport { get; set; }
 
         /// <summary>
         /// Never null despite bool?; true only when actFrenchPhone has text, so a French support

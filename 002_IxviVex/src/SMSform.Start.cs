@@ -1,0 +1,122 @@
+using System;
+using System.Collections.Generic;
+using System.ComponentModel;
+using System.Windows.Forms;
+using Act.Framework.Activities;
+using Act.Framework.Companies;
+using Act.Framework.Contacts;
+using Act.Framework.Database;
+using Act.Framework.Groups;
+using Act.Shared.Windows.Forms;
+using Act.UI;
+
+namespace IxviVex
+{
+    /// <summary>
+    /// The send form's start: the recipients it is opened for (the current contact and lookup, a
+    /// group or a company), its phone-field choice and the Send button.
+    /// </summary>
+    internal partial class SMSform
+    {
+        private object app;
+        private Contact currentcontact;
+        private IActivity currentactivity;
+        private ContactList currentlookup;
+        private string TemplateText;
+        private CheckedComboBox ccbContacts;
+
+        /// <summary>
+        /// For the host's current contact; "lookup" sends to the current contact list.
+        /// </summary>
+        public SMSform() : this(ActApplication.Instance.ApplicationState.CurrentContactList, ActApplication.Instance.ApplicationState.CurrentContact)
+        {
+        }
+
+        public SMSform(Group group) : this(group.GetContacts(null), null)
+        {
+            rbLookup.Checked = true;
+        }
+
+        public SMSform(Company company) : this(company.GetContacts(null), null)
+        {
+            rbLookup.Checked = true;
+        }
+
+        private SMSform(ContactList lookup, Contact contact)
+        {
+            app = SMS.PrinoLioDesktop.instance;
+            InitializeComponent();
+            currentlookup = lookup ?? ((SMS.PrinoLioDesktop)app).al.actfwk.Contacts.GetContactsByID(null, new Guid[0]);
+            currentcontact = contact ?? (currentlookup.Count > 0 ? currentlookup[0] : null);
+            rbContact.Checked = true;
+            rbContact.Enabled = currentcontact != null;
+            foreach (ContactFieldDescriptor fd in ((SMS.PrinoLioDesktop)app).al.actfwk.Contacts.GetContactFieldDescriptors(new FieldDataType[] { FieldDataType.Phone }))
+                cmbPhoneField.Items.Add(new ListItem(fd.DisplayName, fd));
+            if (cmbPhoneField.Items.Count > 0)
+                cmbPhoneField.SelectedIndex = 0;
+            TemplateText = ((SMS.PrinoLioDesktop)app).settings.DefaultTemplate;
+            UpdateMessageText();
+        }
+
+        private void getReplyEmailAddress()
+        {
+            txtReplyEmail.Text = ((SMS.PrinoLioDesktop)app).getMyReplyToEmailAddress();
+        }
+
+        private void rbLookup_CheckedChanged(object sender, EventArgs e)
+        {
+            UpdateMessageText();
+        }
+
+        /// <summary>
+        /// Above the per-send limit Send stays disabled unless the limit is overridden.
+        /// </summary>
+        private void chkOverrideLimit_CheckedChanged(object sender, EventArgs e)
+        {
+            btnSend.Enabled = chkOverrideLimit.Checked || !lblOverLimit.Visible;
+        }
+
+        private void SMSform_FormClosing(object sender, FormClosingEventArgs e)
+        {
+            ((SMS.PrinoLioDesktop)app).saveReplyEmailAddress(txtReplyEmail.Text);
+        }
+
+        /// <summary>
+        /// One message to the current contact, or one per contact of the lookup, sent by the worker.
+        /// </summary>
+        private void btnSend_Click(object sender, EventArgs e)
+        {
+            SMS.PrinoLioDesktop desktop = (SMS.PrinoLioDesktop)app;
+            string phoneField = ((ContactFieldDescriptor)((ListItem)cmbPhoneField.SelectedItem).Value).DisplayName;
+            List<SMS.sms> messages = new List<SMS.sms>();
+            foreach (Contact contact in rbLookup.Checked ? (IEnumerable<Contact>)currentlookup : new[] { currentcontact })
+            {
+                string phone = SMS.PrinoLioDesktop.FormatPhoneNumber(desktop.al.Contacts.getField_Phone(contact, phoneField));
+                if (string.IsNullOrEmpty(phone) || desktop.hasOptedOut(contact))
+                    continue;
+                messages.Add(new SMS.sms
+                {
+                    accountId = desktop.settings.accountId,
+                    dbName = desktop.al.actfwk.CurrentDatabase,
+                    dbUsername = desktop.al.actfwk.CurrentUser.Name,
+                    dbUserId = desktop.al.actfwk.CurrentUser.ID,
+                    contactId = contact.ID.ToString(),
+                    contactName = contact.FullName,
+                    contactCompany = contact.Company,
+                    phoneNumber = phone,
+                    message = desktop.mailMerge.MergeText(TemplateText ?? txtMessage.Text, contact, null, null, null, currentactivity, null, null, null, null)
+                });
+            }
+            if (messages.Count == 0)
+            {
+                MessageBox.Show("No recipient has a number in the chosen phone field.", "Send SMS", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
+                return;
+            }
+            enableControls(false);
+            BackgroundWorker worker = new BackgroundWorker();
+            worker.DoWork += SendMessage_DoWork;
+            worker.RunWorkerCompleted += SendMessage_RunWorkerCompleted;
+            worker.RunWorkerAsync(rbLookup.Checked ? (object)messages : messages[0]);
+        }
+    }
+}
