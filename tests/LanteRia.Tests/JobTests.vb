@@ -1,0 +1,79 @@
+Imports Xunit
+
+''' <summary>
+''' One test per job L1-L7, through BravaVio as a caller uses it. The local licensing store is
+''' named from hidden strings (empty here), so every read or write of it throws: those tests pin
+''' the error. IsOnline calls wininet.dll, which Mono lacks.
+''' </summary>
+Public Class JobTests
+    Private Const Mode As BravaVio.LicensingMode = BravaVio.LicensingMode.TimedWindowsUserLicense
+
+    Private Shared Sub AssertStoreError(ByVal ex As Exception)
+        ' MoveLegacyLicensingData rethrows the ArgumentException of .Replace("", "") with a hidden message.
+        Assert.Equal("", ex.Message)
+        Assert.Equal("MoveLegacyLicensingData", ex.TargetSite.Name)
+    End Sub
+
+    <Fact>
+    Public Sub L1_CreateForProductAndMode_TrialRecordNotWritten()
+        Dim licence As BravaVio = NewLicence(Mode)
+        Assert.Equal("PrinoLio", licence.ProductName)
+        Assert.Equal(Mode, licence.Mode)
+        AssertStoreError(Assert.Throws(Of Exception)(Function() licence.GetLicensingData()))
+    End Sub
+
+    <Fact>
+    Public Sub L2_LicenceState_NotLicensed_TrialUnreadable()
+        Dim licence As BravaVio = NewLicence(Mode)
+        Assert.False(licence.IsLicensed())
+        Assert.Equal(0, licence.LicenseDaysLeft)
+        Assert.Equal(DateTimeOffset.MinValue, licence.LicenseExpirationOverride)
+        Assert.False(licence.NeedsRefresh())
+        Assert.Equal("", licence.Serial)
+        Assert.Equal("", licence.LicensedObjectName)
+        AssertStoreError(Assert.Throws(Of Exception)(Function() licence.TrialDaysLeft))
+        AssertStoreError(Assert.Throws(Of Exception)(Function() licence.IsWithinTrialPeriod()))
+    End Sub
+
+    <Fact>
+    Public Sub L3_LookUpKey_EndsInOnlineCheck()
+        Dim licence As BravaVio = NewLicence(Mode)
+        Dim before As Integer = Calls.Count
+        Dim ex As Exception = Assert.Throws(Of Exception)(Function() licence.GetLicensingDataForSerial("MADE-UP-KEY-1234"))
+        Assert.Contains("wininet.dll", ex.Message)
+        Assert.Equal(before, Calls.Count)
+    End Sub
+
+    <Fact>
+    Public Sub L4_RegisterKey_RefusedByServer()
+        Dim licence As BravaVio = NewLicence(Mode)
+        Dim data As New BravaVio.LicensingData With {.Serial = "MADE-UP-KEY-1234", .NumberOfLicenses = 1, .Type = Mode}
+        data.LicensedObjects.Add(New BravaVio.LicensedObject(licence.GetLicensedObjectType(), licence.GetLicensedObjectName(), licence.GetLicensedObject(), "", Environment.MachineName, "", False, DateTimeOffset.Now))
+        Calls.Clear()
+        Assert.False(licence.RegisterSerial(data))
+        Assert.Contains(Calls, Function(c) c.StartsWith("UpdateLicensingData2 ActivatingObject=" & licence.GetLicensedObject()) AndAlso c.EndsWith("-> refused"))
+    End Sub
+
+    <Fact>
+    Public Sub L5_ApplyRenewalCode_EndsInStoreError()
+        Dim licence As BravaVio = NewLicence(Mode)
+        AssertStoreError(Assert.Throws(Of Exception)(Function() licence.ApplyRenewalCode("RENEW-1")))
+    End Sub
+
+    <Fact>
+    Public Sub L6_Unregister_EndsInOnlineCheck()
+        Dim licence As BravaVio = NewLicence(Mode)
+        Assert.Throws(Of DllNotFoundException)(Function() licence.Unregister())
+    End Sub
+
+    <Fact>
+    Public Sub L7_LocalData_ObjectOfTheWindowsUser()
+        Dim licence As BravaVio = NewLicence(Mode)
+        Dim user As String = Environment.UserDomainName & "\" & Environment.UserName
+        Assert.Equal(user, licence.GetLicensedObject())
+        Assert.Equal(user, licence.GetLicensedObjectName())
+        Assert.Equal(BravaVio.LicensedObjectType.WindowsUser, licence.GetLicensedObjectType())
+        licence.RefreshLicensingData(True)
+        AssertStoreError(Assert.Throws(Of Exception)(Function() licence.GetLicensingData()))
+    End Sub
+End Class
