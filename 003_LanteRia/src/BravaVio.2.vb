@@ -31,7 +31,7 @@ Partial Public Class BravaVio
 
             If Not LicensingData Is Nothing Then
 
-                ' Cached data counts only until LastRefreshed plus _gracePeriod. For example, a
+                ' Cached data counts only until LastVerificationDate plus _gracePeriod. For example, a
                 ' refresh at 1 Jan with a 7-day grace period is honoured through 8 Jan; after that
                 ' the result is False whatever the mode.
                 Dim ValidUntil As DateTimeOffset = LicensingData.LastVerificationDate
@@ -53,8 +53,8 @@ Partial Public Class BravaVio
                         Case LicensingMode.TimedACTUserLicense, LicensingMode.PerpetualACTUserLicense
                             If IsInLicensedObjects(GetLicensedObject(), LicensingData.LicensedObjects) = True Then
                                 ' An expiration date that is Nothing or in a year up to 1900
-                                ' counts as unset. In that case expiry is CreationDate plus
-                                ' Duration, e.g. created 1 Mar with 30 days runs through 31 Mar.
+                                ' counts as unset. In that case expiry is InstallDate plus
+                                ' LicenseDuration, e.g. created 1 Mar with 30 days runs through 31 Mar.
                                 If Not LicensingData.LicenseExpirationOverride = Nothing AndAlso LicensingData.LicenseExpirationOverride.Year > 1900 Then
                                     If LicensingData.LicenseExpirationOverride.Ticks >= DateTimeOffset.UtcNow.Ticks Then
                                         returnValue = True
@@ -141,7 +141,7 @@ Partial Public Class BravaVio
     End Function
 
     ''' <summary>
-    ''' Returns False when no local data can be read, and True only once LastRefreshed plus the
+    ''' Returns False when no local data can be read, and True only once LastVerificationDate plus the
     ''' grace period lies in the past.
     ''' </summary>
     Public Function NeedsRefresh() As Boolean
@@ -171,8 +171,8 @@ Partial Public Class BravaVio
     End Function
 
     ''' <summary>
-    ''' Applies only when IsTimed is set. It uses CreationDate plus Duration and ignores
-    ''' ExpirationDate. Unlike the other members, an exception from the local read reaches the
+    ''' Applies only when IsTimed is set. It uses InstallDate plus LicenseDuration and ignores
+    ''' LicenseExpirationOverride. Unlike the other members, an exception from the local read reaches the
     ''' caller.
     ''' </summary>
     Public Function IsWithinTrialPeriod() As Boolean
@@ -277,7 +277,7 @@ Partial Public Class BravaVio
 
             End If
 
-            ' A non-forced refresh only contacts the server once LastRefreshed plus the grace
+            ' A non-forced refresh only contacts the server once LastVerificationDate plus the grace
             ' period has passed.
             If Force = False Then
 
@@ -312,7 +312,7 @@ Partial Public Class BravaVio
                     'Check for any licensing depricated licenses
                     Dim TmpAddCount As Integer = 0
                     ' Walk backwards so that RemoveAt(A) only shifts entries that have already
-                    ' been visited. Cached entries are matched to server entries by UID, ignoring
+                    ' been visited. Cached entries are matched to server entries by ID, ignoring
                     ' case but not surrounding spaces.
                     For A = LicensingData.LicensedObjects.Count - 1 To 0 Step -1
                         Dim TmpLicensedObject As LicensedObject = LicensingData.LicensedObjects(A)
@@ -325,9 +325,9 @@ Partial Public Class BravaVio
                                 Else
 
                                     ' For ACT user licences, a cached entry is dropped when the
-                                    ' server's Property01 contains the cached value but not the
+                                    ' server's DBName contains the cached value but not the
                                     ' other way round. For example, cached "AB" and server "ABC"
-                                    ' is dropped. Because its UID is then missing locally, the add
+                                    ' is dropped. Because its ID is then missing locally, the add
                                     ' pass below puts the server copy back in its place.
                                     If (NewLicensingData.Type = LicensingMode.TimedACTUserLicense Or NewLicensingData.Type = LicensingMode.PerpetualACTUserLicense) AndAlso _
                                         (Not TmpLicensedObject.DBName.ToString.Trim.ToUpper.Contains(TmpNewLicensedObject.DBName.ToString.Trim.ToUpper) And TmpNewLicensedObject.DBName.ToString.Trim.ToUpper.Contains(TmpLicensedObject.DBName.ToString.Trim.ToUpper)) Then
@@ -349,7 +349,7 @@ Partial Public Class BravaVio
 
                     Next
 
-                    ' Second pass: find cached entries whose UID the server no longer lists. They
+                    ' Second pass: find cached entries whose ID the server no longer lists. They
                     ' are collected first and removed by reference afterwards, so the scan never
                     ' runs over a list that is changing.
                     Dim TmpAddLicensesToRemove As New List(Of LicensedObject)
@@ -375,9 +375,9 @@ Partial Public Class BravaVio
                         LicensingData.LicensedObjects.Remove(TmpAddLicensesToRemove(A))
                     Next
 
-                    ' Add pass: server entries with no matching UID in the cache (compared
-                    ' trimmed, ignoring case) are copied in as new objects with Deprecated forced
-                    ' to False. Deprecated server entries are never added.
+                    ' Add pass: server entries with no matching ID in the cache (compared
+                    ' trimmed, ignoring case) are copied in as new objects with ForceDisable forced
+                    ' to False. ForceDisable server entries are never added.
                     For A = 0 To NewLicensingData.LicensedObjects.Count - 1
                         Dim TmpNewLicensedObject As LicensedObject = NewLicensingData.LicensedObjects(A)
                         Dim TmpAdd As Boolean = False
@@ -400,16 +400,16 @@ Partial Public Class BravaVio
                     Next
                 End If
 
-                ' With no entries left, the serial is blanked and Copies set to 0. On the next
-                ' refresh, Copies = 0 sends it down the per-user server lookup again.
+                ' With no entries left, the serial is blanked and NumberOfLicenses set to 0. On the next
+                ' refresh, NumberOfLicenses = 0 sends it down the per-user server lookup again.
                 If LicensingData.LicensedObjects.Count = 0 Then
                     LicensingData.Serial = ""
                     LicensingData.NumberOfLicenses = 0
                     LicensingData.LicensedObjects.Clear()
                 End If
 
-                ' Rebuild the serial from Property03 of each distinct UID.DBName.MachineName
-                ' key, joined with "-". For example, entries with Property03 "X1" and "Y2" give
+                ' Rebuild the serial from SerialNumber of each distinct ID.DBName.MachineName
+                ' key, joined with "-". For example, entries with SerialNumber "X1" and "Y2" give
                 ' "X1-Y2".
                 Dim TmpKeyString As String = ""
                 Dim TmpKeyStringCompare As String = ""
@@ -430,7 +430,7 @@ Partial Public Class BravaVio
                 Next
 
                 ' Only the lengths of the rebuilt and stored serials are compared. When they
-                ' differ, the new serial is stored and Copies is fetched again from the server
+                ' differ, the new serial is stored and NumberOfLicenses is fetched again from the server
                 ' under that serial.
                 If TmpKeyStringCompare.Trim.Length <> LicensingData.Serial.Trim.Length Then
 

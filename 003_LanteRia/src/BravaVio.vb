@@ -335,13 +335,13 @@ Partial Public Class BravaVio
             Dim serialNumber As String = ""
             Try
                 Dim licensingDetails As LicensingData = Nothing
-                ' If the local data cannot be read, GetSerial is still called with Nothing.
+                ' If the local data cannot be read, Serial is still read from Nothing.
                 Try
                     licensingDetails = GetLocalLicensingData(LicensingMode.Unknown)
                 Catch
                 End Try
 
-                ' Any failure here, including in GetSerial or CStr, leaves the empty string as the
+                ' Any failure here, including reading Serial or CStr, leaves the empty string as the
                 ' result.
                 serialNumber = CStr(licensingDetails.Serial)
             Catch
