@@ -54,6 +54,16 @@ Public Class JobTests
         Assert.Contains(Calls, Function(c) c.StartsWith("UpdateLicensingData2 ActivatingObject=" & licence.GetLicensedObject()) AndAlso c.EndsWith("-> refused"))
     End Sub
 
+    ' A key in the "QCS" series is cleaned of substrings held in the hidden table: .Replace("", "") throws.
+    <Fact>
+    Public Sub L4_RegisterQcsKey_EndsInHiddenStrings()
+        Dim licence As BravaVio = NewLicence(Mode)
+        Dim data As New BravaVio.LicensingData With {.Serial = "QCS-1234", .NumberOfLicenses = 1, .Type = Mode}
+        Calls.Clear()
+        Assert.Throws(Of ArgumentException)(Function() licence.RegisterSerial(data))
+        Assert.Empty(Calls)
+    End Sub
+
     <Fact>
     Public Sub L5_ApplyRenewalCode_EndsInStoreError()
         Dim licence As BravaVio = NewLicence(Mode)
