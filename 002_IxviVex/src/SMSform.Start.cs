@@ -54,7 +54,10 @@ namespace IxviVex
                 cmbPhoneField.Items.Add(new ListItem(fd.DisplayName, fd));
             if (cmbPhoneField.Items.Count > 0)
                 cmbPhoneField.SelectedIndex = 0;
-            TemplateText = ((SMS.PrinoLioDesktop)app).settings.DefaultTemplate;
+            // The default template setting is a file (chosen in Account Settings); its text is the template.
+            string template = ((SMS.PrinoLioDesktop)app).settings.DefaultTemplate;
+            if (System.IO.File.Exists(template))
+                TemplateText = System.IO.File.ReadAllText(template);
             UpdateMessageText();
         }
 
