@@ -476,7 +476,7 @@ namespace ZalveZo
             else
             {
                 // ID is stored as text; RefreshAllowedUsers shows it in the userFullName column.
-                licData.LicensedObjects.Add(new BravaVio.LicensedObject() { DBName = sDBName, ID = user.ID.ToString(), Name = user.UserLogOn, Type = BravaVio.LicensedObjectType.ACTUser });
+                licData.LicensedObjects.Add(new BravaVio.LicensedObject() { DBName = sDBName, ID = user.ID.ToString(), Name = user.UserLogOn, Type = BravaVio.LicensedObjectType.User });
 
                 RefreshAllowedUsers();
                 UpdateStatus();
