@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
+using System.Linq;
 using System.Windows.Forms;
 using Act.Framework.Activities;
 using Act.Framework.Companies;
@@ -50,6 +51,8 @@ namespace IxviVex
             currentcontact = contact ?? (currentlookup.Count > 0 ? currentlookup[0] : null);
             rbContact.Checked = true;
             rbContact.Enabled = currentcontact != null;
+            // The designer's two names are placeholders; the database's phone fields replace them.
+            cmbPhoneField.Items.Clear();
             foreach (ContactFieldDescriptor fd in ((SMS.PrinoLioDesktop)app).al.actfwk.Contacts.GetContactFieldDescriptors(new FieldDataType[] { FieldDataType.Phone }))
                 cmbPhoneField.Items.Add(new ListItem(fd.DisplayName, fd));
             if (cmbPhoneField.Items.Count > 0)
@@ -58,6 +61,9 @@ namespace IxviVex
             string template = ((SMS.PrinoLioDesktop)app).settings.DefaultTemplate;
             if (System.IO.File.Exists(template))
                 TemplateText = System.IO.File.ReadAllText(template);
+            lblTrial.Text = ((SMS.PrinoLioDesktop)app).settings.inTrial == true ? ((SMS.PrinoLioDesktop)app).settings.trialAccount.trialStatus : "";
+            // Above the per-send limit the warning and its override show (see chkOverrideLimit_CheckedChanged).
+            lblOverLimit.Visible = chkOverrideLimit.Visible = currentlookup.Count > ((SMS.PrinoLioDesktop)app).settings.maxMessagesPerSend;
             UpdateMessageText();
         }
 
@@ -89,27 +95,7 @@ namespace IxviVex
         /// </summary>
         private void btnSend_Click(object sender, EventArgs e)
         {
-            SMS.PrinoLioDesktop desktop = (SMS.PrinoLioDesktop)app;
-            string phoneField = ((ContactFieldDescriptor)((ListItem)cmbPhoneField.SelectedItem).Value).DisplayName;
-            List<SMS.sms> messages = new List<SMS.sms>();
-            foreach (Contact contact in rbLookup.Checked ? (IEnumerable<Contact>)currentlookup : new[] { currentcontact })
-            {
-                string phone = SMS.PrinoLioDesktop.FormatPhoneNumber(desktop.al.Contacts.getField_Phone(contact, phoneField));
-                if (string.IsNullOrEmpty(phone) || desktop.hasOptedOut(contact))
-                    continue;
-                messages.Add(new SMS.sms
-                {
-                    accountId = desktop.settings.accountId,
-                    dbName = desktop.al.actfwk.CurrentDatabase,
-                    dbUsername = desktop.al.actfwk.CurrentUser.Name,
-                    dbUserId = desktop.al.actfwk.CurrentUser.ID,
-                    contactId = contact.ID.ToString(),
-                    contactName = contact.FullName,
-                    contactCompany = contact.Company,
-                    phoneNumber = phone,
-                    message = desktop.mailMerge.MergeText(TemplateText ?? txtMessage.Text, contact, null, null, null, currentactivity, null, null, null, null)
-                });
-            }
+            List<SMS.sms> messages = getMessages();
             if (messages.Count == 0)
             {
                 MessageBox.Show("No recipient has a number in the chosen phone field.", "Send SMS", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
@@ -120,6 +106,37 @@ namespace IxviVex
             worker.DoWork += SendMessage_DoWork;
             worker.RunWorkerCompleted += SendMessage_RunWorkerCompleted;
             worker.RunWorkerAsync(rbLookup.Checked ? (object)messages : messages[0]);
+        }
+
+        /// <summary>
+        /// One message per recipient with a number in the chosen phone field who has not opted out,
+        /// its text merged for that contact.
+        /// </summary>
+        internal List<SMS.sms> getMessages()
+        {
+            SMS.PrinoLioDesktop desktop = (SMS.PrinoLioDesktop)app;
+            string phoneField = ((ContactFieldDescriptor)((ListItem)cmbPhoneField.SelectedItem).Value).DisplayName;
+            List<SMS.sms> messages = new List<SMS.sms>();
+            foreach (Contact contact in rbLookup.Checked ? currentlookup.Cast<Contact>() : new[] { currentcontact })
+            {
+                // FormatPhoneNumber throws on a blank number, so those contacts are skipped first.
+                Act.Framework.Phones.PhoneNumber number = desktop.al.Contacts.getField_Phone(contact, phoneField);
+                if (number == null || string.IsNullOrWhiteSpace(number.LocalNumber) || desktop.hasOptedOut(contact))
+                    continue;
+                messages.Add(new SMS.sms
+                {
+                    accountId = desktop.settings.accountId,
+                    dbName = desktop.al.actfwk.CurrentDatabase,
+                    dbUsername = desktop.al.actfwk.CurrentUser.Name,
+                    dbUserId = desktop.al.actfwk.CurrentUser.ID,
+                    contactId = contact.ID.ToString(),
+                    contactName = contact.FullName,
+                    contactCompany = contact.Company,
+                    phoneNumber = SMS.PrinoLioDesktop.FormatPhoneNumber(number),
+                    message = desktop.mailMerge.MergeText(TemplateText ?? txtMessage.Text, contact, null, null, null, currentactivity, null, null, null, null)
+                });
+            }
+            return messages;
         }
     }
 }

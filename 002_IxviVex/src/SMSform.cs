@@ -32,6 +32,29 @@ namespace IxviVex
         {
             checked
             {
+                // A worker exception makes e.Result throw, so it is reported first and the form stays
+                // open for a retry.
+                if (e.Error != null)
+                {
+                    MessageBox.Show(e.Error.Message, "SMS Sent Failure", MessageBoxButtons.OK, MessageBoxIcon.Hand);
+                    enableControls(true);
+                    return;
+                }
+                // Null: nothing was sent. A contact list: those a paid send reached (SendSMS has
+                // recorded their histories).
+                if (e.Result == null)
+                {
+                    MessageBox.Show("No message was sent.", "SMS Sent Failure", MessageBoxButtons.OK, MessageBoxIcon.Hand);
+                    enableControls(true);
+                    return;
+                }
+                if (e.Result is ContactList)
+                {
+                    MessageBox.Show(string.Format("{0} message(s) sent", ((ContactList)e.Result).Count), "Success", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
+                    DialogResult = DialogResult.OK;
+                    Close();
+                    return;
+                }
                 bool success = e.Result != null;
                 if (success)
                 {
@@ -104,6 +127,14 @@ namespace IxviVex
         private void SendMessage_DoWork(object sender, DoWorkEventArgs e)
         {
             bool flag = e.Argument is SMS.sms;
+            // An account with its own key sends through the gateway (SendSMS records each history);
+            // the trial send below is for trial accounts only.
+            if (((SMS.PrinoLioDesktop)app).settings.inTrial != true)
+            {
+                List<SMS.sms> messages = flag ? new List<SMS.sms> { (SMS.sms)e.Argument } : (List<SMS.sms>)e.Argument;
+                e.Result = ((SMS.PrinoLioDesktop)app).SendSMS(messages, out ContactList failedToSendTo);
+                return;
+            }
             checked
             {
                 if (flag)

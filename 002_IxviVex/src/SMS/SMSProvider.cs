@@ -207,7 +207,8 @@ namespace IxviVex.SMS {
                 PrinoLioDesktop.instance.settings.key,
                 PrinoLioDesktop.instance.settings.GetSecret(),
                 useHmacAuthenication,
-                this.smsApiUrl);
+                // The address the account was validated at (Settings.smsApiUrl), as single sends use.
+                PrinoLioDesktop.instance.GetMySMSUrl());
 
             var req = new MessageMedia.Messages.Models.SendMessagesRequest()
             {
@@ -302,6 +303,12 @@ namespace IxviVex.SMS {
             {
                 Logging.WriteLine("Error : " + ex.ErrorMessage);
                 throw new Exception(ex.ErrorMessage);
+            }
+            catch (MessageMedia.Messages.Exceptions.APIException ex)
+            {
+                // Other refusals (e.g. 401 for wrong credentials) are logged as the single send logs them.
+                Logging.WriteLine("Error : " + ex.Message + ex.ResponseCode.ToString() + ex.HttpContext);
+                throw;
             }
 
         }
