@@ -746,6 +746,7 @@ namespace IxviVex
 			this.btnOK.Size = new Size(80, 25);
 			this.btnOK.TabIndex = 1;
 			this.btnOK.Text = "OK";
+			this.btnOK.Click += new System.EventHandler(this.btnOK_Click);
 			// 
 			// SMSConfigFrm
 			// 

@@ -26,7 +26,7 @@ namespace IxviVex
             txtMMKey.Text = settings.key;
             txtMMSecret.Text = settings.GetSecret();
             txtEmail.Text = settings.emailAddress;
-            cmbLocation.Text = cmbGSLocation.Text = settings.location;
+            cmbLocation.Text = settings.location;
             chkAutoReplies.Checked = settings.AutoCheck4Replies == true;
             numReplyWait.Value = Math.Max(numReplyWait.Minimum, Math.Min(numReplyWait.Maximum, settings.AutoCheck4RepliesWaitMinutes ?? 5));
             chkEmailReplies.Checked = settings.EmailReplies == true;
@@ -41,6 +41,11 @@ namespace IxviVex
                 SetStepThree();
             }
         }
+
+        /// <summary>
+        /// OK validates the entered account; the worker's completion saves the settings and closes.
+        /// </summary>
+        private void btnOK_Click(object sender, EventArgs e) => ActivateAccount();
 
         /// <summary>
         /// Copies the form into the settings and writes them (to the given file, else the user's).

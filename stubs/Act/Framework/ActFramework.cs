@@ -198,6 +198,7 @@ namespace Act.Framework
             };
             s.WorkgroupPath = Path.Combine(Path.GetDirectoryName(file), A(root, "workgroup", s.Name + "-database files")) + Path.DirectorySeparatorChar;
             System.IO.Directory.CreateDirectory(s.WorkgroupPath);
+            System.IO.Directory.CreateDirectory(Path.Combine(s.WorkgroupPath, "Templates")); // the workgroup's template folder
             foreach (RecordType rt in Enum.GetValues(typeof(RecordType)))
             {
                 s.Fields[rt] = new List<MutableEntityFieldDescriptor>();
