@@ -8,6 +8,7 @@ using System.IO;
 using System.Linq;
 using System.Net;
 using System.Net.Sockets;
+using System.Reflection;
 using System.Text;
 using Act.Framework.Companies;
 using Act.Framework.Contacts;
@@ -63,7 +64,8 @@ public class SendSmsTests : IDisposable
         List<Message> sent = Desktop.smsProvider.SendMessages(messages, out int _);
         foreach (Message m in sent)
         {
-            Contact contact = Desktop.al.Contacts.GetContactBy_Id((string)((JObject)m.Metadata)["contactId"]);
+            MetaData metaData = (MetaData)typeof(PrinoLioDesktop).GetMethod("ExtractMetaData", BindingFlags.NonPublic | BindingFlags.Instance, null, new[] { typeof(Message) }, null).Invoke(Desktop, new object[] { m });
+            Contact contact = Desktop.al.Contacts.GetContactBy_Id(metaData.contactId);
             Desktop.recordHistory(contact, Desktop.al.actfwk.CurrentUser.Contact, m.DestinationNumber, m.Content, m.MessageId.ToString(), Desktop.getMyReplyToEmailAddress(), ActionType.Send);
             Desktop.SetLastSent(contact, DateTime.Now);
         }
