@@ -63,7 +63,9 @@ namespace IxviVex
                 TemplateText = System.IO.File.ReadAllText(template);
             lblTrial.Text = ((SMS.PrinoLioDesktop)app).settings.inTrial == true ? ((SMS.PrinoLioDesktop)app).settings.trialAccount.trialStatus : "";
             // Above the per-send limit the warning and its override show (see chkOverrideLimit_CheckedChanged).
-            lblOverLimit.Visible = chkOverrideLimit.Visible = currentlookup.Count > ((SMS.PrinoLioDesktop)app).settings.maxMessagesPerSend;
+            bool overLimit = currentlookup.Count > ((SMS.PrinoLioDesktop)app).settings.maxMessagesPerSend;
+            lblOverLimit.Visible = chkOverrideLimit.Visible = overLimit;
+            btnSend.Enabled = !overLimit;
             UpdateMessageText();
         }
 
@@ -78,11 +80,11 @@ namespace IxviVex
         }
 
         /// <summary>
-        /// Above the per-send limit Send stays disabled unless the limit is overridden.
+        /// Above the per-send limit (the only time the box shows) Send stays disabled unless the limit is overridden.
         /// </summary>
         private void chkOverrideLimit_CheckedChanged(object sender, EventArgs e)
         {
-            btnSend.Enabled = chkOverrideLimit.Checked || !lblOverLimit.Visible;
+            btnSend.Enabled = chkOverrideLimit.Checked;
         }
 
         private void SMSform_FormClosing(object sender, FormClosingEventArgs e)

@@ -126,6 +126,17 @@ public class SendSmsTests : IDisposable
     }
 
     [Fact]
+    public void ALookupOverThePerSendLimit_CanBeSentOnlyWithTheOverride()
+    {
+        Desktop.settings.maxMessagesPerSend = 1;
+        SMSform form = new SMSform(CompanyNamed("Brandee's Bakery"));
+
+        Assert.False(form.btnSend.Enabled);
+        form.chkOverrideLimit.Checked = true;
+        Assert.True(form.btnSend.Enabled);
+    }
+
+    [Fact]
     public void GatewayRefusingTheCredentials_SendsNothing_RecordsNoHistory_AndIsLogged()
     {
         Contact jonathan = ContactNamed("Jonathan Sanchez");
