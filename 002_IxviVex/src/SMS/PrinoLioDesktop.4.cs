@@ -270,8 +270,9 @@ namespace IxviVex.SMS
 
                                 // The entry is dated with the localised received time, not now.
                                 // The originating user is the framework user, and the regarding
-                                // user is the replier's user.
-                                replyHistory = al.actfwk.Histories.CreateHistory(
+                                // user is the replier's user. Add creates and stores it.
+                                replyHistory = al.Histories.Add(
+                                    al.actfwk,
                                     replierContact,
                                     Guid.Empty,
                                     replyHitoryType,

@@ -336,7 +336,10 @@ namespace IxviVex.SMS
                 { }
             }
 
-            if (e.Result != null)
+            // A worker that threw hands its error here; reading e.Result then would throw.
+            if (e.Error != null)
+                Msg = e.Error.Message;
+            else if (e.Result != null)
                 Msg = e.Result as string;
             else
                 Msg = "";

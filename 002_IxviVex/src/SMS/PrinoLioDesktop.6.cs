@@ -49,12 +49,13 @@ namespace IxviVex.SMS
                             MetaData rMeta = ExtractMetaData(r);
 
                             //is reply for current database?
-                            if (rMeta.dbName != al.actfwk.CurrentDatabase)
+                            // A reply without metadata names no database and is skipped the same way.
+                            if (rMeta?.dbName != al.actfwk.CurrentDatabase)
                             {
                                 // A skipped reply is not deleted and not counted, so it stays on
                                 // the service for a session that has its own database open.
                                 Logging.WriteLine("Reply skipped, not for the current database: " + r.SourceNumber);
-                                Logging.WriteLine(rMeta.ToDebugString());
+                                Logging.WriteLine(rMeta?.ToDebugString());
                                 continue;
                             }
 
@@ -95,10 +96,10 @@ namespace IxviVex.SMS
                             // them even when no match was found.
                             forward_reply.MatchFound = recordReplyHistory(r, rec_date, rMeta, out contact, out ogHistory, out manageName);
 
-                            // A reply is emailed only when its metadata holds a non-empty reply
-                            // address. The forward is attempted whether or not the history was
-                            // recorded.
-                            if (!string.IsNullOrEmpty(rMeta.replyEmail)) //null or empty
+                            // A reply is emailed only when the settings ask for it (EmailReplies)
+                            // and its metadata holds a non-empty reply address. The forward is
+                            // attempted whether or not the history was recorded.
+                            if (settings.EmailReplies == true && !string.IsNullOrEmpty(rMeta.replyEmail)) //null or empty
                             {
                                 //forward as email
                                 bool is_sent = ForwardReply(r, ogHistory, contact, rMeta, forward_reply.MatchFound, manageName);

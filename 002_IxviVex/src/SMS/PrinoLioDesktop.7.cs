@@ -58,13 +58,13 @@ namespace IxviVex.SMS
                 emailMessage.to = metadata.replyEmail;
 
                 Task emailTask = SendEmail(accountSettings, emailMessage);
-                // Wait blocks the caller until the e-mail is sent. An SmtpException from the task
-                // arrives wrapped, so the catch below only sees SMTP errors thrown directly.
+                // Wait blocks the caller until the e-mail is sent; a failed send arrives wrapped
+                // (AggregateException) and ends in the catch below, like a missing account id.
                 emailTask.Wait();
 
                 return true;
             }
-            catch (SmtpException ex)
+            catch (Exception ex)
             {
                 // The inner exception's message is preferred because it usually holds the server's
                 // reason.
@@ -171,6 +171,7 @@ namespace IxviVex.SMS
                                                  ? "\r\n" + exception.StackTrace +
                                                    "\r\n" + settings.ToString()
                                                  : "");
+                        Logging.WriteLine("Automatic check for replies failed: " + messageText);
                     }
                     catch
                     {
