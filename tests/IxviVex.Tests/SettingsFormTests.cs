@@ -124,7 +124,7 @@ public class SettingsFormTests : IDisposable
         Fill(form, Key, Secret);
         Assert.Equal("", Activate(form, Key, Secret));
         Assert.Throws<FileNotFoundException>(() => FormDriver.Call(form, "saveSettings", new object[] { null }));
-        Assert.True(run.Desktop.isStarted(), run.Desktop.settings.key + "/" + run.Desktop.settings.secret + "/" + (PrinoLioDesktop.instance == run.Desktop));
+        Assert.True(run.Desktop.isStarted());
     }
 
     [Fact]
