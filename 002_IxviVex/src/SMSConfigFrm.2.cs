@@ -13,12 +13,12 @@ namespace IxviVex
     private void lnkMMSupport_LinkClicked_Fr(object sender, LinkLabelLinkClickedEventArgs e) => Applications.OpenWebPage_InDefaultBrowser(supportLinks.mmFrenchSupport);
 
     /// <summary>
-    /// Any exception from RemoveLocks is swallowed so a lock problem never stops the form from
-    /// closing.
+    /// A lock handler still waiting is dropped, so a closed form adds no field on a later lock. Any
+    /// exception from RemoveLocks is swallowed so a lock problem never stops the form from closing.
     /// </summary>
     private void SMSConfigFrm_FormClosing(object sender, FormClosingEventArgs e)
     {
-      SMS.PrinoLioDesktop.instance.al.actfwk.Database.AfterDatabaseLock += Database_AfterDatabaseLock;
+      SMS.PrinoLioDesktop.instance.al.actfwk.Database.AfterDatabaseLock -= Database_AfterDatabaseLock;
 
       try
       {

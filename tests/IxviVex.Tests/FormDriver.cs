@@ -20,6 +20,7 @@ internal class FormDriver : IDisposable
     public readonly PrinoLioDesktop Desktop;
     public readonly List<string> Shown = new List<string>();
     readonly Queue<Func<Form, bool>> answers = new Queue<Func<Form, bool>>();
+    readonly Timer timer = new Timer { Interval = 50 };
 
     /// <summary>Chris logged on to a fresh database; its Settings.xml (workgroup) is the settings file.</summary>
     public FormDriver(bool smsActivityType = true, string location = "Australia")
@@ -39,6 +40,7 @@ internal class FormDriver : IDisposable
 
     public void Dispose()
     {
+        timer.Dispose();
         foreach (Form f in Application.OpenForms.Cast<Form>().ToList()) f.Dispose();
         Directory.Delete(Folder, true);
     }
@@ -67,15 +69,13 @@ internal class FormDriver : IDisposable
 
     void Enqueue(Func<Form, bool> answer)
     {
-        if (answers.Count == 0)
+        if (answers.Count == 0 && !timer.Enabled)
         {
-            Timer timer = new Timer { Interval = 50 };
             timer.Tick += (s, e) =>
             {
                 Form modal = Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Modal && f.Visible);
                 if (modal == null || answers.Count == 0 || !answers.Peek()(modal)) return;
                 answers.Dequeue();
-                if (answers.Count == 0) { timer.Stop(); timer.Dispose(); }
             };
             timer.Start();
         }

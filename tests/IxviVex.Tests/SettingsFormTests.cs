@@ -12,8 +12,7 @@ using Xunit;
 public class SettingsFormTests : IDisposable
 {
     const string Key = "KEY-7A1", Secret = "S3cret-42";
-    static int port = 9870;
-    readonly int gatewayPort = ++port;
+    readonly int gatewayPort = FreePort();
     readonly SmsGateway.GatewayServer gateway = new SmsGateway.GatewayServer();
     FormDriver run = new FormDriver();
 
@@ -24,6 +23,15 @@ public class SettingsFormTests : IDisposable
     }
 
     public void Dispose() { run.Dispose(); gateway.Stop(); }
+
+    static int FreePort()
+    {
+        var free = new System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0);
+        free.Start();
+        int port = ((System.Net.IPEndPoint)free.LocalEndpoint).Port;
+        free.Stop();
+        return port;
+    }
 
     static string Activate(SMSConfigFrm form, string key, string secret)
     {
@@ -88,6 +96,21 @@ public class SettingsFormTests : IDisposable
         Assert.False(FormDriver.Get<Button>(form, "btnSMSOptOut").Enabled);
         Assert.False(run.Desktop.al.actDB.isDBLocked);
         Assert.Contains(LanguageStrings.frmSMSConfig_LastReceivedReset, run.Shown);
+    }
+
+    [Fact]
+    public void AccountSettings_ClosedEarlier_DoesNotAddTheOptOutFieldWhenTheNextFormLocks()
+    {
+        SMSConfigFrm earlier = new SMSConfigFrm(false, false);
+        earlier.Show();
+        earlier.Close();
+        SMSConfigFrm form = new SMSConfigFrm(false, false);
+        run.Answer(DialogResult.OK).Answer(DialogResult.OK).Answer(DialogResult.OK);
+
+        FormDriver.Click(form, "btnLastSent_Click");
+
+        Assert.True(run.Desktop.lastSentEnabled());
+        Assert.False(run.Desktop.optOutEnabled());
     }
 
     [Fact]
