@@ -132,6 +132,10 @@ public class SettingsFormTests : IDisposable
     {
         run.Dispose();
         run = new FormDriver(smsActivityType: false);
+        ActUI ui = new ActUI(run.App);
+        string getStarted = PrinoLioDesktop.mnuRootUri + "/SMSGetStarted";
+        ui.CreateMenu(PrinoLioDesktop.mnuRootUri, "SMS", null, false, null, "Contact", true);
+        ui.CreateMenuItem(getStarted, "Get Started", "Setup and configure PrinoLio!", urn => { });
         SMSConfigFrm form = new SMSConfigFrm(true, false);
         Assert.Equal("tabGetStarted", FormDriver.Get<TabControl>(form, "tabConfig").SelectedTab.Name);
         Assert.False(FormDriver.Get<Button>(form, "btnOK").Enabled);
@@ -148,6 +152,8 @@ public class SettingsFormTests : IDisposable
         Assert.Equal("", Activate(form, Key, Secret));
         Assert.Throws<FileNotFoundException>(() => FormDriver.Call(form, "saveSettings", new object[] { null }));
         Assert.True(run.Desktop.isStarted());
+        run.Desktop.AfterStarting();
+        Assert.False(ui.ExistsMenuItem(getStarted));
     }
 
     [Fact]

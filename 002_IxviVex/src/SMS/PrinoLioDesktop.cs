@@ -211,7 +211,7 @@ namespace IxviVex.SMS
 
 
         /// <summary>
-        /// The menu item under mnuRootUri is removed only once the add-in counts as started.
+        /// The "Get Started" menu item under mnuRootUri is removed only once the add-in counts as started.
         /// </summary>
         public void AfterStarting()
         {
@@ -220,7 +220,7 @@ namespace IxviVex.SMS
 
                     ActUI actUI = new ActUI(GetActApplication());
 
-                    actUI.RemoveMenuItem(PrinoLioDesktop.mnuRootUri + "/MenuItem", null);
+                    actUI.RemoveMenuItem(PrinoLioDesktop.mnuRootUri + "/SMSGetStarted", null);
 
             }
         }
