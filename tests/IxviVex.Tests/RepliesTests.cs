@@ -170,8 +170,9 @@ public class RepliesTests : IDisposable
     [Fact]
     public void Reply_IsForwardedOnlyWhenTheSettingsAskForIt_AndAFailedForwardIsLogged_NotFatal()
     {
-        // The forward posts to the mail service's fixed address (api.example), which no test can reach.
-        Desktop.settings.accountId = Guid.NewGuid();
+        // The forward posts to the mail service's fixed address (api.example), which no test may call:
+        // with no account id it fails before posting.
+        Assert.Null(Desktop.settings.accountId);
         Contact jonathan = ContactNamed("Jonathan Sanchez");
         string sent = Send(jonathan, "+447700900011");
         Desktop.settings.EmailReplies = false;
