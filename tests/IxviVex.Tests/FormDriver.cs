@@ -38,6 +38,16 @@ internal class FormDriver : IDisposable
 
     public static string SettingsFile(ActLibrary al) => al.databasepath + "Settings.xml";
 
+    /// <summary>A loopback port free at the time of asking, for a gateway stand-in.</summary>
+    public static int FreePort()
+    {
+        var free = new System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0);
+        free.Start();
+        int port = ((System.Net.IPEndPoint)free.LocalEndpoint).Port;
+        free.Stop();
+        return port;
+    }
+
     public void Dispose()
     {
         timer.Dispose();

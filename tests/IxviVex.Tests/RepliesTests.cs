@@ -8,7 +8,6 @@ using System.ComponentModel;
 using System.IO;
 using System.Linq;
 using System.Net;
-using System.Net.Sockets;
 using System.Reflection;
 using System.Text.RegularExpressions;
 using System.Threading;
@@ -25,7 +24,7 @@ public class RepliesTests : IDisposable
 {
     readonly FormDriver d = new FormDriver();
     readonly GatewayServer gateway = new GatewayServer();
-    readonly string url = "http://127.0.0.1:" + FreePort();
+    readonly string url = "http://127.0.0.1:" + FormDriver.FreePort();
     PrinoLioDesktop Desktop => d.Desktop;
 
     /// <summary>An account at the gateway stand-in, with the opt-out and last-received fields; the log kept in memory.</summary>
@@ -48,14 +47,6 @@ public class RepliesTests : IDisposable
         d.Dispose();
     }
 
-    static int FreePort()
-    {
-        TcpListener free = new TcpListener(IPAddress.Loopback, 0);
-        free.Start();
-        int port = ((IPEndPoint)free.LocalEndpoint).Port;
-        free.Stop();
-        return port;
-    }
 
     Contact ContactNamed(string name) => Desktop.al.actfwk.Contacts.GetContacts(null).Cast<Contact>().Single(c => c.FullName == name);
 
@@ -194,7 +185,7 @@ public class RepliesTests : IDisposable
     [Fact]
     public void GatewayUnreachable_EndsTheCheckInItsError_WhichTheCompletionHandlerTakes()
     {
-        Desktop.SetMySMSUrl("http://127.0.0.1:" + FreePort());
+        Desktop.SetMySMSUrl("http://127.0.0.1:" + FormDriver.FreePort());
 
         (string result, Exception error) = Check();
 

@@ -6,8 +6,6 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
-using System.Net;
-using System.Net.Sockets;
 using System.Reflection;
 using System.Text;
 using Act.Framework.Companies;
@@ -31,10 +29,7 @@ public class SendSmsTests : IDisposable
     /// <summary>An account (key, secret, gateway address) with the last-sent field and a default template.</summary>
     public SendSmsTests()
     {
-        TcpListener free = new TcpListener(IPAddress.Loopback, 0);
-        free.Start();
-        int port = ((IPEndPoint)free.LocalEndpoint).Port;
-        free.Stop();
+        int port = FormDriver.FreePort();
         gateway.Start(port, "KEY1", "SECRET1");
         Desktop.settings.key = "KEY1";
         Desktop.settings.SetSecret("SECRET1");

@@ -12,7 +12,7 @@ using Xunit;
 public class SettingsFormTests : IDisposable
 {
     const string Key = "KEY-7A1", Secret = "S3cret-42";
-    readonly int gatewayPort = FreePort();
+    readonly int gatewayPort = FormDriver.FreePort();
     readonly SmsGateway.GatewayServer gateway = new SmsGateway.GatewayServer();
     FormDriver run = new FormDriver();
 
@@ -23,15 +23,6 @@ public class SettingsFormTests : IDisposable
     }
 
     public void Dispose() { run.Dispose(); gateway.Stop(); }
-
-    static int FreePort()
-    {
-        var free = new System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0);
-        free.Start();
-        int port = ((System.Net.IPEndPoint)free.LocalEndpoint).Port;
-        free.Stop();
-        return port;
-    }
 
     static string Activate(SMSConfigFrm form, string key, string secret)
     {
