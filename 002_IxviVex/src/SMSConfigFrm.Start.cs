@@ -68,12 +68,13 @@ namespace IxviVex
         }
 
         /// <summary>
-        /// Checks the entered key and secret with the gateway: "" when they are accepted, else the
+        /// Checks the entered key and secret with the gateway at the SDK's address, which is stored
+        /// for sends and reply checks when it answers: "" when they are accepted, else the
         /// login-failure text.
         /// </summary>
         private void activateAccount(SMS.AccountSettings account, out string returnValue)
         {
-            returnValue = SMS.PrinoLioDesktop.instance.smsProvider.validateAccount(account.mmKey, account.mmSecret, true)
+            returnValue = SMS.PrinoLioDesktop.instance.smsProvider.validateAccount(account.mmKey, account.mmSecret, true, MessageMedia.Messages.Configuration.BaseUri)
                 ? "" : LanguageStrings.frmSMSConfig_LoginNotSuccessful;
         }
 

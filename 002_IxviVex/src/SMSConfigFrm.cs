@@ -369,7 +369,7 @@ namespace IxviVex
 
 		private void lnkActPhoneSupport_LinkClicked(object sender, LinkLabelLinkClickedEventArgs e)
 		{
-			Applications.OpenWebPage_InDefaultBrowser(supportLinks.actPhoneSupport);
+			Applications.OpenWebPage_InDefaultBrowser(supportLinks.actPhone);
 		}
 
 		private void lnkActPhoneSupport_LinkClicked_Fr(object sender, LinkLabelLinkClickedEventArgs e)

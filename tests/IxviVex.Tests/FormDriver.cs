@@ -48,6 +48,25 @@ internal class FormDriver : IDisposable
         return port;
     }
 
+    /// <summary>
+    /// Account Settings as the user works it: the key and secret typed and OK pressed, with the SDK's address at
+    /// the gateway stand-in; returns the message the activation shows. Its save then stops in
+    /// PrinoLioDesktop.saveSettings, which names WPF, after the page is copied into the settings.
+    /// </summary>
+    public string ActivateAccount(string gatewayUrl, string key, string secret)
+    {
+        MessageMedia.Messages.Configuration.BaseUri = gatewayUrl;
+        SMSConfigFrm form = new SMSConfigFrm(false, false);
+        Get<TextBox>(form, "txtMMKey").Text = key;
+        Get<TextBox>(form, "txtMMSecret").Text = secret;
+        int shown = Shown.Count;
+        Answer(DialogResult.OK);
+        Click(form, "btnOK_Click");
+        DateTime end = DateTime.Now.AddSeconds(20);
+        while ((Shown.Count == shown || !form.Enabled) && DateTime.Now < end) Application.DoEvents();
+        return Shown.Last();
+    }
+
     public void Dispose()
     {
         timer.Dispose();

@@ -27,13 +27,11 @@ public class RepliesTests : IDisposable
     readonly string url = "http://127.0.0.1:" + FormDriver.FreePort();
     PrinoLioDesktop Desktop => d.Desktop;
 
-    /// <summary>An account at the gateway stand-in, with the opt-out and last-received fields; the log kept in memory.</summary>
+    /// <summary>An account activated in Account Settings against the gateway stand-in, with the opt-out and last-received fields; the log kept in memory.</summary>
     public RepliesTests()
     {
         gateway.Start(new Uri(url).Port, "KEY1", "SECRET1");
-        Desktop.settings.key = "KEY1";
-        Desktop.settings.SetSecret("SECRET1");
-        Desktop.SetMySMSUrl(url);
+        Assert.Equal(LanguageStrings.frmSMSConfig_SMSProgramActivated, d.ActivateAccount(url, "KEY1", "SECRET1"));
         Assert.True(Desktop.enableOptOut());
         Assert.True(Desktop.enableLastReceived());
         Logging.StartLogging(Path.Combine(d.Folder, "Logs", "replies.log"), true);
@@ -185,7 +183,7 @@ public class RepliesTests : IDisposable
     [Fact]
     public void GatewayUnreachable_EndsTheCheckInItsError_WhichTheCompletionHandlerTakes()
     {
-        Desktop.SetMySMSUrl("http://127.0.0.1:" + FormDriver.FreePort());
+        gateway.Stop();
 
         (string result, Exception error) = Check();
 

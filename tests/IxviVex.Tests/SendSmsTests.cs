@@ -26,14 +26,12 @@ public class SendSmsTests : IDisposable
     readonly GatewayServer gateway = new GatewayServer();
     PrinoLioDesktop Desktop => d.Desktop;
 
-    /// <summary>An account (key, secret, gateway address) with the last-sent field and a default template.</summary>
+    /// <summary>An account activated in Account Settings against the gateway stand-in, with the last-sent field and a default template.</summary>
     public SendSmsTests()
     {
         int port = FormDriver.FreePort();
         gateway.Start(port, "KEY1", "SECRET1");
-        Desktop.settings.key = "KEY1";
-        Desktop.settings.SetSecret("SECRET1");
-        Desktop.SetMySMSUrl("http://127.0.0.1:" + port);
+        Assert.Equal(LanguageStrings.frmSMSConfig_SMSProgramActivated, d.ActivateAccount("http://127.0.0.1:" + port, "KEY1", "SECRET1"));
         Desktop.settings.DefaultTemplate = Path.Combine(d.Folder, "SMS_TEMPLATE.txt");
         File.WriteAllText(Desktop.settings.DefaultTemplate, "Hello [contact:First Name], your order is ready.");
         Assert.True(Desktop.enableLastSent());

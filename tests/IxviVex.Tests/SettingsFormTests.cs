@@ -48,13 +48,11 @@ public class SettingsFormTests : IDisposable
 
         Assert.Equal("", Activate(form, Key, Secret));
         // The form's saveSettings copies the page into the settings, then calls PrinoLioDesktop.saveSettings,
-        // which names WPF: under Mono it throws there, so the test writes the file as that method does.
+        // which names WPF: under Mono it throws there (StartTests writes and reads the file).
         Assert.Throws<FileNotFoundException>(() => FormDriver.Call(form, "saveSettings", new object[] { null }));
-        string file = FormDriver.SettingsFile(run.Desktop.al);
-        run.Desktop.settings.Save(file);
 
-        Settings saved = Settings.Load(file, out bool _);
-        Assert.DoesNotContain(Secret, File.ReadAllText(file));
+        Settings saved = run.Desktop.settings;
+        Assert.Equal("http://127.0.0.1:" + gatewayPort, run.Desktop.GetMySMSUrl());
         Assert.Equal(Key, saved.key);
         Assert.Equal(Secret, saved.GetSecret());
         Assert.True(saved.AutoCheck4Replies);
@@ -127,6 +125,10 @@ public class SettingsFormTests : IDisposable
         string getStarted = PrinoLioDesktop.mnuRootUri + "/SMSGetStarted";
         ui.CreateMenu(PrinoLioDesktop.mnuRootUri, "SMS", null, false, null, "Contact", true);
         ui.CreateMenuItem(getStarted, "Get Started", "Setup and configure PrinoLio!", urn => { });
+        string checkForReplies = PrinoLioDesktop.mnuRootUri + "/SMSreply";
+        ui.CreateMenuItem(checkForReplies, "Check for Replies", "", urn => { });
+        run.Desktop.hideShowCheckForReplies();
+        Assert.False(run.App.Explorer.CommandBarCollection["TopMenu"].ControlCollection[checkForReplies].IsVisible);
         SMSConfigFrm form = new SMSConfigFrm(true, false);
         Assert.Equal("tabGetStarted", FormDriver.Get<TabControl>(form, "tabConfig").SelectedTab.Name);
         Assert.False(FormDriver.Get<Button>(form, "btnOK").Enabled);
@@ -143,8 +145,10 @@ public class SettingsFormTests : IDisposable
         Assert.Equal("", Activate(form, Key, Secret));
         Assert.Throws<FileNotFoundException>(() => FormDriver.Call(form, "saveSettings", new object[] { null }));
         Assert.True(run.Desktop.isStarted());
-        run.Desktop.AfterStarting();
+        // The completion runs OpenProgram after that save, which under Mono stops in WPF first.
+        run.Desktop.OpenProgram();
         Assert.False(ui.ExistsMenuItem(getStarted));
+        Assert.True(run.App.Explorer.CommandBarCollection["TopMenu"].ControlCollection[checkForReplies].IsVisible);
     }
 
     [Fact]

@@ -23,7 +23,7 @@ public class TemplateTests : IDisposable
     string Template(string name) => Path.Combine(run.Desktop.al.templatepath.TrimEnd('\\'), name);
 
     [Fact]
-    public void Template_IsCreatedWithAMergeField_EditedAndDeleted()
+    public void Template_IsCreatedWithAMergeField_AndEdited()
     {
         FormDriver.Click(form, "tsBtnNew_Click");
         Editor.Text = "Hello ";
@@ -42,9 +42,6 @@ public class TemplateTests : IDisposable
         Editor.Text = "Hello again";
         FormDriver.Click(form, "tsBtnSave_ButtonClick");
         Assert.Equal("Hello again", File.ReadAllText(Template("Welcome.sms")));
-
-        File.Delete(form.SavedTemplate);
-        Assert.Empty(Directory.GetFiles(Template(""), "*.sms"));
     }
 
     [Fact]

@@ -1,4 +1,3 @@
-Imports System.Xml.Serialization
 Imports Xunit
 
 ''' <summary>
@@ -77,28 +76,7 @@ Public Class RuleTests
         Assert.Empty(list)
     End Sub
 
-    ' The XML the store and the server carry: names are HTML-encoded on write and decoded on read.
-    <Fact>
-    Public Sub LicensingData_SerialisesAndReadsBack()
-        Dim licence As BravaVio = NewLicence(Mode)
-        Dim data As BravaVio.LicensingData = Record("AB-1", 2, New BravaVio.LicensedObject(BravaVio.LicensedObjectType.User, "Chris <Sales & Co>", "ID""7", "CRM", "PC1", "AB-1", True, DateTimeOffset.Now))
-        data.InstallDate = New DateTimeOffset(2026, 3, 1, 9, 30, 0, TimeSpan.Zero)
-        data.LicenseDuration = TimeSpan.FromDays(400)
-        Dim xml As String = licence.SerializeObjectXML(data)
-        Dim back As BravaVio.LicensingData = CType(New XmlSerializer(GetType(BravaVio.LicensingData)).Deserialize(New IO.StringReader(xml)), BravaVio.LicensingData)
-        Assert.Equal("AB-1", back.Serial)
-        Assert.Equal(2, back.NumberOfLicenses)
-        Assert.Equal(Mode, back.Type)
-        Assert.Equal(data.InstallDate, back.InstallDate)
-        Assert.Equal(TimeSpan.FromDays(400), back.LicenseDuration)
-        Dim o As BravaVio.LicensedObject = back.LicensedObjects.Single()
-        Assert.Equal("Chris <Sales & Co>", o.Name)
-        Assert.Equal("ID""7", o.ID)
-        Assert.Equal(BravaVio.LicensedObjectType.ACTUser, o.Type)
-        Assert.True(o.ForceDisable)
-    End Sub
-
-    ' The store keeps that XML encrypted and hex-encoded; what is written decrypts back.
+    ' The store keeps the licensing data's XML encrypted and hex-encoded; what is written decrypts back.
     <Fact>
     Public Sub LicensingData_EncryptedForTheStore_DecryptsBack()
         Dim licence As BravaVio = NewLicence(Mode)

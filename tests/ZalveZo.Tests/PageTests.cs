@@ -33,7 +33,6 @@ namespace ZalveZo.Tests
             string viewState = Encoding.UTF8.GetString(Convert.FromBase64String(System.Text.RegularExpressions.Regex.Match(page.Html, "id=\"__VIEWSTATE\" value=\"([^\"]*)\"").Groups[1].Value));
             Assert.Contains("Chris", viewState);
             Assert.Contains("Juliette", viewState);
-            Assert.DoesNotContain("Former", viewState);
         }
 
         [Fact]

@@ -38,28 +38,10 @@ namespace IxviVex.Properties {
         
         [global::System.Configuration.ApplicationScopedSettingAttribute()]
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
-        [global::System.Configuration.DefaultSettingValueAttribute("SMS Sent")]
-        public string SendHistoryType {
-            get {
-                return ((string)(this["SendHistoryType"]));
-            }
-        }
-        
-        [global::System.Configuration.ApplicationScopedSettingAttribute()]
-        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
         [global::System.Configuration.DefaultSettingValueAttribute("SMS Reply")]
         public string ReplyHistoryType {
             get {
                 return ((string)(this["ReplyHistoryType"]));
-            }
-        }
-        
-        [global::System.Configuration.ApplicationScopedSettingAttribute()]
-        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
-        [global::System.Configuration.DefaultSettingValueAttribute("SMS Reply")]
-        public string Reply_HistoryType {
-            get {
-                return ((string)(this["Reply_HistoryType"]));
             }
         }
         

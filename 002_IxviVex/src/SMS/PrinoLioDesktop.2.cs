@@ -76,12 +76,12 @@ namespace IxviVex.SMS
 				// Configured accounts call HideMenuItem with true and set replyCheckingEnabled;
 				// the branch below calls it with false and clears the flag.
 				ActUI a= new ActUI((ActApplication)actApp);
-				a.HideMenuItem(mnuRootUri + "main/checkForReplies", true);
+				a.HideMenuItem(mnuRootUri + "/SMSreply", true);
 				replyCheckingEnabled = true;
 				return;
 			}
 			ActUI mui = new ActUI((ActApplication)actApp);
-			mui.HideMenuItem(mnuRootUri + "main/checkForReplies", false);
+			mui.HideMenuItem(mnuRootUri + "/SMSreply", false);
 			replyCheckingEnabled = false;
 		}
 		/******************************************************************************/
@@ -247,7 +247,7 @@ namespace IxviVex.SMS
 				}
 				else {
 					validationErrors= "The "+ IxviVex.Properties.Settings.Default.ProductName +" "+ IxviVex.Properties.Settings.Default.ProductEdition
-						+" needs the Activity Type: "+ IxviVex.Properties.Settings.Default.SendHistoryType
+						+" needs the Activity Type: "+ IxviVex.Properties.Settings.Default.SentHistoryTypeName
 						+", which cannot be created in a remote database. Please contact "+ IxviVex.Properties.Settings.Default.SupportName
 						+" on "+ IxviVex.Properties.Settings.Default.SupportPhone;
 				}

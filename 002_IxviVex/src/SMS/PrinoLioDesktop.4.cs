@@ -266,7 +266,7 @@ namespace IxviVex.SMS
                                 // The reply type is loaded on demand from settings and kept for
                                 // later calls.
                                 if (replyHitoryType == null)
-                                    replyHitoryType = al.Histories.GetHistoryType(applicationSettings.Reply_HistoryType);
+                                    replyHitoryType = al.Histories.GetHistoryType(applicationSettings.ReplyHistoryType);
 
                                 // The entry is dated with the localised received time, not now.
                                 // The originating user is the framework user, and the regarding

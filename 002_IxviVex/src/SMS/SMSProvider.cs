@@ -390,12 +390,12 @@ namespace IxviVex.SMS {
         }
 
         /// <summary>
-        /// The regional URL replaces apiUrl only when a non-blank apiUrl was passed in; a blank
-        /// apiUrl returns false without any attempt.
+        /// A blank apiUrl is replaced by the region's URL; that URL is tried first, then the
+        /// default one.
         /// </summary>
         public bool validateAccount ( string key, string secret, bool useHmac, string apiUrl, string smsRegion )
         {
-            if (!string.IsNullOrWhiteSpace(apiUrl))
+            if (string.IsNullOrWhiteSpace(apiUrl))
                 apiUrl = GetMessageMediaUrl(smsRegion, out string x);
 
             if (!string.IsNullOrWhiteSpace(apiUrl))  // first we try special url, then do default api url if this doesnt connect.

@@ -14,7 +14,6 @@ namespace IxviVex.SMS
         public string emailSupport { get; set; }
         public string actOnlineHelp { get; set; }
         public string actUserGuideFrench { get; set; }
-        public string actPhoneSupport { get; set; }
 
         /// <summary>
         /// Never null despite bool?; true only when actFrenchPhone has text, so a French support
