@@ -57,14 +57,20 @@ internal class FormDriver : IDisposable
     {
         MessageMedia.Messages.Configuration.BaseUri = gatewayUrl;
         SMSConfigFrm form = new SMSConfigFrm(false, false);
-        Get<TextBox>(form, "txtMMKey").Text = key;
-        Get<TextBox>(form, "txtMMSecret").Text = secret;
+        Fill(form, key, secret);
         int shown = Shown.Count;
         Answer(DialogResult.OK);
         Click(form, "btnOK_Click");
         DateTime end = DateTime.Now.AddSeconds(20);
         while ((Shown.Count == shown || !form.Enabled) && DateTime.Now < end) Application.DoEvents();
         return Shown.Last();
+    }
+
+    /// <summary>The key and secret typed into the settings form.</summary>
+    public static void Fill(SMSConfigFrm form, string key, string secret)
+    {
+        Get<TextBox>(form, "txtMMKey").Text = key;
+        Get<TextBox>(form, "txtMMSecret").Text = secret;
     }
 
     public void Dispose()

@@ -31,18 +31,12 @@ public class SettingsFormTests : IDisposable
         return (string)args[1];
     }
 
-    static void Fill(SMSConfigFrm form, string key, string secret)
-    {
-        FormDriver.Get<TextBox>(form, "txtMMKey").Text = key;
-        FormDriver.Get<TextBox>(form, "txtMMSecret").Text = secret;
-    }
-
     [Fact]
     public void AccountSettings_ValidatesTheKeyWithTheGateway_AndSavesItWithTheSecretEncrypted()
     {
         SMSConfigFrm form = new SMSConfigFrm(false, false);
         Assert.Equal("tabAccount", FormDriver.Get<TabControl>(form, "tabConfig").SelectedTab.Name);
-        Fill(form, Key, Secret);
+        FormDriver.Fill(form, Key, Secret);
         FormDriver.Get<CheckBox>(form, "chkAutoReplies").Checked = true;
         FormDriver.Get<NumericUpDown>(form, "numReplyWait").Value = 12;
 
@@ -141,7 +135,7 @@ public class SettingsFormTests : IDisposable
         Assert.Equal(Color.Black, FormDriver.Get<Label>(form, "lblOne").ForeColor);
         Assert.False(run.Desktop.isStarted());
 
-        Fill(form, Key, Secret);
+        FormDriver.Fill(form, Key, Secret);
         Assert.Equal("", Activate(form, Key, Secret));
         Assert.Throws<FileNotFoundException>(() => FormDriver.Call(form, "saveSettings", new object[] { null }));
         Assert.True(run.Desktop.isStarted());
