@@ -34,7 +34,7 @@ namespace ActTest
         {
             // Hosts whose URL contains "eu." or "us." are signed with HMAC-SHA256, a capitalised
             // "Date" header and a lower-case UTF-8 body MD5. All other hosts use HMAC-SHA1, a
-            // lower-case "date" header and an upper-case ASCII MD5.
+            // lower-case "date" header and an upper-case UTF-8 MD5.
             bool useHMAC256 = (url.Contains("eu.") || url.Contains("us."));
             Dictionary<string, string> headers = new Dictionary<string, string>();
             // RFC 1123 UTC time, e.g. "Tue, 10 Jun 2003 09:41:01 GMT". The same string goes into
@@ -140,7 +140,7 @@ namespace ActTest
         private static string GetMd5HashFor(string input)
         {
             MD5 md5Hasher = MD5.Create();
-            byte[] data = md5Hasher.ComputeHash(Encoding.ASCII.GetBytes(input));
+            byte[] data = md5Hasher.ComputeHash(Encoding.UTF8.GetBytes(input));
 
             // Create a new Stringbuilder to collect the bytes
             // and create a string.
@@ -295,10 +295,14 @@ namespace ActTest
             {
                 string responseJson = response.Content.ReadAsStringAsync().Result;
 
+                if (!response.IsSuccessStatusCode)
+                    return responseJson;
+
                 CheckRepliesResponse responseReplies = JsonConvert.DeserializeObject<CheckRepliesResponse>(responseJson);
 
-                // Returns null when the reply parses as a CheckRepliesResponse, meaning the
-                // credentials are accepted. Otherwise it returns the raw body for display.
+                // Returns null when the status is a success and the reply parses as a
+                // CheckRepliesResponse, meaning the credentials are accepted. Otherwise it
+                // returns the raw body for display.
                 return responseReplies == null ? responseJson : null;
             }
             catch (Exception ex)
@@ -369,9 +373,8 @@ namespace ActTest
                 );
 
             request.Headers.Accept.Add(new System.Net.Http.Headers.MediaTypeWithQualityHeaderValue("application/json"));
-            // AuthenticationHeaderValue adds its own "hmac " scheme in front of a value that
-            // already starts with "hmac", so the header is sent as "hmac hmac username=...".
-            request.Headers.Authorization = new System.Net.Http.Headers.AuthenticationHeaderValue("hmac", headers["Authorization"]);
+            // The Authorization value already starts with the "hmac" scheme, so it is added as is.
+            request.Headers.TryAddWithoutValidation("Authorization", headers["Authorization"]);
             try
             {
                 // Uses "Date" for regional hosts and falls back to "date" for the others. A
