@@ -152,7 +152,7 @@ namespace IxviVex
         public void TickMenuItem(string urn, bool isChecked = true)
         {
 
-            if (this.actapp.Explorer.CommandBarCollection["CommandBar"].ControlCollection[urn] == null)
+            if (this.actapp.Explorer.CommandBarCollection["TopMenu"].ControlCollection[urn] == null)
                 return;
             ((CommandBarButton)this.actapp.Explorer.CommandBarCollection["TopMenu"].ControlCollection[urn]).Checked = isChecked;
         }
@@ -404,7 +404,11 @@ namespace IxviVex
                 else if (commandBarControl.SubItems == null || commandBarControl.SubItems.Length == 0)
                     continue;
                 else
-                    return GetMenuItemObject(urn, commandBarControl.SubItems);
+                {
+                    CommandBarControl found = GetMenuItemObject(urn, commandBarControl.SubItems);
+                    if (found != null)
+                        return found;
+                }
             }
 
             return null;
@@ -441,7 +445,8 @@ namespace IxviVex
                         if (control.SubItems != null && control.SubItems.Length > 0)
                         {   // if the control has sub items, search the subitems
                             result = GetMenuItemObject(urn, control.SubItems);
-                            break;
+                            if (result != null)
+                                break;
                         }
                         else
                         {
@@ -499,7 +504,8 @@ namespace IxviVex
                         if (control.SubItems != null && control.SubItems.Length > 0)
                         {
                             result = GetMenuItem(URN, control.SubItems);
-                            break;
+                            if (result != null)
+                                break;
                         }
                         else
                         {
@@ -526,8 +532,8 @@ namespace IxviVex
         public void RenameMenuItem(string urn, string newText)
         {
             // renames the menu item
-            if (this.actapp.Explorer.CommandBarCollection["CommandBar"].ControlCollection[urn] != null)
-                this.actapp.Explorer.CommandBarCollection["CommandBar"].ControlCollection[urn].Text = newText;
+            if (this.actapp.Explorer.CommandBarCollection["TopMenu"].ControlCollection[urn] != null)
+                this.actapp.Explorer.CommandBarCollection["TopMenu"].ControlCollection[urn].Text = newText;
         }
         #endregion
 
@@ -968,7 +974,7 @@ namespace IxviVex
             //Identify the layout type for the Layout Designer:
             if ((oldLayoutName == "Group Detail"))
             {
-                newLayoutType = LayoutType.Contact;
+                newLayoutType = LayoutType.Group;
             }
             else if ((oldLayoutName == "Company Detail"))
             {
@@ -980,7 +986,7 @@ namespace IxviVex
             }
             else if ((oldLayoutName == "Company List"))
             {
-                newLayoutType = LayoutType.Opportunity;
+                newLayoutType = LayoutType.Company;
             }
 
             // Views not listed above keep the default LayoutType, and nothing is changed for them.
@@ -1040,7 +1046,7 @@ namespace IxviVex
             {
                 return null;
             }
-            else if (control.GetType().ToString() == "MutableObjectInterfaceField")
+            else if (control.GetType().Name == "MutableObjectInterfaceField")
             {
                 // For field controls, the Tag property carries the field descriptor.
                 return Reflection.getProperty(control, "Tag") as MutableEntityFieldDescriptor;
