@@ -896,7 +896,7 @@ namespace IxviVex
                     bool IDCheck = ((string)AS.Items[i].Regarding).StartsWith("SMSSERIESID=");
                     if (IDCheck)
                     {
-                        AS.Items[i].Regarding = string.Format("SMSSERIESID={0}~;{1}", _SeriesID, ((string)AS.Items[i].Regarding).Substring(1));
+                        AS.Items[i].Regarding = string.Format("SMSSERIESID={0}~;{1}", _SeriesID, ((string)AS.Items[i].Regarding).Substring(((string)AS.Items[i].Regarding).IndexOf("~;", StringComparison.Ordinal) + 2));
                     }
                     else
                     {
