@@ -60,17 +60,18 @@ namespace IxviVex
         {
             CompanyList companies = null;
             int value;
+            bool found = false;
             // Get a sorted list of all the companies...
             companies = actfwk.Companies.GetCompanies ( new SortCriteria[] { new SortCriteria ( ac.Companies.getCompanyFieldDescriptor ( fieldName ) , System.ComponentModel.ListSortDirection.Descending ) } );
             // If we found some looking for the highest used value of the field in question...
             value = defaultValue;
             if ( companies != null && companies.Count > 0 )
             {
-                // The list is sorted descending on the field, so the first entry whose value
-                // parses as an integer is taken as the highest and the loop stops there. The sort
-                // is on the field's stored value rather than its number, so for text fields "9"
-                // sorts above "10" and "9" would be chosen. Entries that do not parse, or that
-                // throw while being read, are skipped.
+                // The list is sorted descending on the field, but the sort is on the field's
+                // stored value rather than its number, so for text fields "9" sorts above "10".
+                // Every entry whose value parses as an integer is therefore compared and the
+                // largest is taken as the highest. Entries that do not parse, or that throw while
+                // being read, are skipped.
                 foreach ( Company c in companies )
                 {
                     try
@@ -78,10 +79,10 @@ namespace IxviVex
                         string s = ac.Companies.getField_String ( c , fieldName );
                         int parsed;
                         bool worked = int.TryParse ( s , out parsed );
-                        if ( worked == true )
+                        if ( worked == true && ( found == false || parsed > value ) )
                         {
                             value = parsed;
-                            break;
+                            found = true;
                         }
                     }
                     catch { }
@@ -365,7 +366,7 @@ namespace IxviVex
 					criteria = new Criteria[1];
 					// Dates are passed as strings from DateTime.ToString(), which follows the
 					// current culture.
-					criteria[0] = new Criteria( LogicalOperator.And, 0, 0, column, OperatorEnum.GreaterEqual, ((DateTime)fromDate).ToString() );
+					criteria[0] = new Criteria( LogicalOperator.End, 0, 0, column, OperatorEnum.GreaterEqual, ((DateTime)fromDate).ToString() );
 				}
 				else if (fromDate == null && toDate != null)
 				{
@@ -375,7 +376,7 @@ namespace IxviVex
 				else if (fromDate != null && toDate != null)
 				{
 					// Special case - no difference between the two dates so collapse down to one date lookup....
-					if (((DateTime)fromDate).Date == ((DateTime)toDate).Date)
+					if (((DateTime)fromDate) == ((DateTime)toDate))
 					{
 						criteria = new Criteria[1];
 						criteria[0] = new Criteria( LogicalOperator.End, 0, 0, column, OperatorEnum.EqualTo, ((DateTime)fromDate).ToString() );
