@@ -25,8 +25,8 @@ namespace IxviVex {
         }
 
         /// <summary>
-        /// Sorts descending on fieldName and stops at the first value that parses as an integer.
-        /// The result is that value plus one, left-padded. For example, 41 with padding 5 and '0'
+        /// Sorts descending on fieldName and takes the largest value that parses as an integer, as a
+        /// text field sorts "9" above "10". The result is that value plus one, left-padded. For example, 41 with padding 5 and '0'
         /// gives "00042".
         /// </summary>
         public string nextID(string fieldName, Int32 defaultValue, int paddingCount, Char paddingCharacter) {
@@ -35,12 +35,16 @@ namespace IxviVex {
             );
 
             Int32 counter = defaultValue;
+            bool found = false;
             if ((companies != null) && (companies.Count > 0)) {
                 foreach (Company comp in companies) {
                     try {
                         string s = ac.Companies.getField_String(comp, fieldName, null, "");
-                        if (Int32.TryParse(s, out counter))
-                            break;
+                        Int32 parsed;
+                        if (Int32.TryParse(s, out parsed) && (!found || parsed > counter)) {
+                            counter = parsed;
+                            found = true;
+                        }
                     }
                     catch { }
                 }
@@ -176,15 +180,15 @@ namespace IxviVex {
                 // Dates go in as "dd/MM/yyyy hh:mmtt": a 12-hour clock plus the current culture's
                 // AM/PM designator, so 14:30 is written as 02:30 followed by the PM designator.
                 if ((fromDate != null) && (toDate == null)) 
-                    criteria = new Criteria[] { new Criteria(LogicalOperator.And, 0, 0, criteriaColumn, OperatorEnum.GreaterThanOrEqual, fromDate.Value.ToString("dd/MM/yyyy hh:mmtt")) };
+                    criteria = new Criteria[] { new Criteria(LogicalOperator.Nop, 0, 0, criteriaColumn, OperatorEnum.GreaterThanOrEqual, fromDate.Value.ToString("dd/MM/yyyy hh:mmtt")) };
                 
                 else if ((fromDate == null) && (toDate != null))
                     criteria = new Criteria[] { new Criteria(LogicalOperator.Nop, 0, 0, criteriaColumn, OperatorEnum.LessThanOrEqual, toDate.Value.ToString("dd/MM/yyyy hh:mmtt")) };
                 
                 else if ((fromDate != null) && (toDate != null)) {
-                    // When both bounds fall on the same calendar day, a single Equal test on
+                    // When both bounds are the same moment, a single Equal test on
                     // fromDate is used instead of a range.
-                    if (fromDate.Value.Date == toDate.Value.Date)
+                    if (fromDate.Value == toDate.Value)
                         criteria = new Criteria[] { new Criteria(LogicalOperator.Nop, 0, 0, criteriaColumn, OperatorEnum.Equal, fromDate.Value.ToString("dd/MM/yyyy hh:mmtt")) };
                     else
                         criteria = new Criteria[] {
