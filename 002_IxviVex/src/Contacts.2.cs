@@ -88,12 +88,11 @@ namespace IxviVex
         public string nextID(string _FieldName, int _Default, int _PaddingCount, char _PaddingCharacter)
         {
             ContactList dl;
-            int lastID, newID;
-            bool created;
+            int lastID, newID, parsed;
+            bool created, found = false;
 
-            // Sorting the ID field descending puts the highest stored value first, so the first
-            // entry that parses as an int is taken as the last issued ID; this assumes the field
-            // sorts numerically or is padded to equal width.
+            // The ID field is sorted descending, but a text field sorts "9" above "10", so every
+            // entry that parses as an int is compared and the largest is taken as the last issued ID.
             dl = (ContactList)actfwk.Contacts.GetContacts(new SortCriteria[] { new SortCriteria(getFieldDescriptor(_FieldName), ListSortDirection.Descending) });
             lastID = _Default;
             if ((dl != null) && (dl.Count > 0))
@@ -103,10 +102,9 @@ namespace IxviVex
                     try
                     {
                         string s = getField_String(x, _FieldName, null, "");
-                        // TryParse writes 0 on failure, so lastID only keeps _Default when the
-                        // list is empty; a list with no numeric values leaves lastID at 0.
-                        created = int.TryParse(s, out lastID);
-                        if (created) break;
+                        // lastID keeps _Default when no value is numeric.
+                        created = int.TryParse(s, out parsed) && (!found || parsed > lastID);
+                        if (created) { lastID = parsed; found = true; }
                     }
                     catch { }
                 }
@@ -260,7 +258,7 @@ namespace IxviVex
                 // Dates are passed as yyyy-MM-dd text, so any time of day is dropped from the
                 // bounds.
                 if (fromDate.HasValue && (!toDate.HasValue))
-                    lc = new Criteria[] { new Criteria(LogicalOperator.loAnd, 0, 0, cc, OperatorEnum.otLargerThanOrEqualTo, fromDate.Value.ToString("yyyy-MM-dd")) };
+                    lc = new Criteria[] { new Criteria(LogicalOperator.loEnd, 0, 0, cc, OperatorEnum.otLargerThanOrEqualTo, fromDate.Value.ToString("yyyy-MM-dd")) };
                 else if ((!fromDate.HasValue) && (toDate.HasValue))
                     lc = new Criteria[] { new Criteria(LogicalOperator.loEnd, 0, 0, cc, OperatorEnum.otSmallerThanOrEqualTo, toDate.Value.ToString("yyyy-MM-dd")) };
                 else if (fromDate.HasValue && toDate.HasValue)
@@ -421,7 +419,7 @@ namespace IxviVex
             if (!_Source.CompanyID.Equals(Guid.Empty)) newC.SetCompanyLink(actfwk.Contacts.GetLinkedCompany(_Source));
             // The record is saved before its accessors are set, and the current user is the only
             // accessor given.
-            if (newC.IsLimitedAccess())
+            if (_Source.IsLimitedAccess())
             {
                 Guid[] gIDs;
                 Accessor[] acs;
