@@ -83,6 +83,7 @@ namespace IxviVex
         {
             Act.Framework.Contacts.ContactList _List = actfwk.Contacts.GetContacts(new SortCriteria[] { new SortCriteria(getFieldDescriptor(_FieldName), System.ComponentModel.ListSortDirection.Descending) });
             int _ID = _Default;
+            bool found = false;
 
             if (_List != null && _List.Count > 0)
             {
@@ -91,12 +92,13 @@ namespace IxviVex
                     try
                     {
                         string _IDStr = getField_String(c, _FieldName, null, "");
-                        // TryParse sets _ID to 0 on failure, so if no contact parses, _ID ends at
-                        // 0 rather than _Default; the check below then falls back to _Default
-                        // whenever 1 < _Default.
-                        if (int.TryParse(_IDStr, out _ID))
+                        // Every value that parses is compared, as a text field sorts "9" above
+                        // "10"; the largest is kept, and _ID stays _Default when none parses.
+                        int parsed;
+                        if (int.TryParse(_IDStr, out parsed) && (!found || parsed > _ID))
                         {
-                            break;
+                            _ID = parsed;
+                            found = true;
                         }
                     }
                     catch { }
@@ -219,16 +221,16 @@ namespace IxviVex
                 Act.Framework.Lookups.CriteriaColumn cc = actfwk.Lookups.GetCriteriaColumn(fd);
                 Act.Framework.Lookups.Criteria[] criteria = null;
 
-                // A lone from-date uses And where a single criterion elsewhere uses End. Dates are
+                // A single criterion ends with End. Dates are
                 // passed as text in day/month/year with a 12-hour clock and AM/PM, e.g. 5 March
                 // 2024 14:30 becomes "05/03/2024 02:30PM".
-                if (fromDate.HasValue && !toDate.HasValue) criteria = new[] { new Act.Framework.Lookups.Criteria(Act.Framework.Lookups.LogicalOperator.And, 0, 0, cc, Act.Framework.Lookups.OperatorEnum.GreaterThanEquals, fromDate.Value.ToString("dd/MM/yyyy hh:mmtt")) };
+                if (fromDate.HasValue && !toDate.HasValue) criteria = new[] { new Act.Framework.Lookups.Criteria(Act.Framework.Lookups.LogicalOperator.End, 0, 0, cc, Act.Framework.Lookups.OperatorEnum.GreaterThanEquals, fromDate.Value.ToString("dd/MM/yyyy hh:mmtt")) };
                 else if (!fromDate.HasValue && toDate.HasValue) criteria = new[] { new Act.Framework.Lookups.Criteria(Act.Framework.Lookups.LogicalOperator.End, 0, 0, cc, Act.Framework.Lookups.OperatorEnum.LessThanEquals, toDate.Value.ToString("dd/MM/yyyy hh:mmtt")) };
                 else if (fromDate.HasValue && toDate.HasValue)
                 {
-                    // When both dates fall on the same day, a single partial match on the
+                    // When both dates are the same date and time, a single partial match on the
                     // from-date string is used in place of the two-bound range.
-                    if (fromDate.Value.Date == toDate.Value.Date) criteria = new[] { new Act.Framework.Lookups.Criteria(Act.Framework.Lookups.LogicalOperator.End, 0, 0, cc, Act.Framework.Lookups.OperatorEnum.PartialMatch, fromDate.Value.ToString("dd/MM/yyyy hh:mmtt")) };
+                    if (fromDate.Value == toDate.Value) criteria = new[] { new Act.Framework.Lookups.Criteria(Act.Framework.Lookups.LogicalOperator.End, 0, 0, cc, Act.Framework.Lookups.OperatorEnum.PartialMatch, fromDate.Value.ToString("dd/MM/yyyy hh:mmtt")) };
                     else criteria = new[] { new Act.Framework.Lookups.Criteria(Act.Framework.Lookups.LogicalOperator.And, 0, 0, cc, Act.Framework.Lookups.OperatorEnum.GreaterThanEquals, fromDate.Value.ToString("dd/MM/yyyy hh:mmtt"))
                                                     , new Act.Framework.Lookups.Criteria(Act.Framework.Lookups.LogicalOperator.End, 0, 0, cc, Act.Framework.Lookups.OperatorEnum.LessThanEquals, toDate.Value.ToString("dd/MM/yyyy hh:mmtt")) };
                 }
@@ -362,10 +364,10 @@ namespace IxviVex
                 _Contact.SetCompanyLink(actfwk.Contacts.GetLinkedCompany(_Source));
             }
 
-            // For a limited-access copy, the current user's accessors are read first, access is
+            // For a limited-access source, the current user's accessors are read first, access is
             // opened to Everyone and saved, and then the accessors are applied. The final Update
             // saves the copied fields in every case.
-            if (_Contact.IsLimitedAccess())
+            if (_Source.IsLimitedAccess())
             {
                 Act.Framework.MutableEntities.Accessor[] accessors = actfwk.Contacts.GetAccessors(new Guid[] { actfwk.CurrentUser.ID });
                 _Contact.AccessType = Act.Framework.MutableEntities.AccessType.Everyone;
