@@ -77,7 +77,7 @@ namespace IxviVex
             var osv = System.Environment.OSVersion.Version; // major = 6 = Vista and up; 10 = Win 10
             if (osv.Major >= 6)
             {
-                if (osv.Minor >= 2)
+                if ((osv.Major > 6) || (osv.Minor >= 2))
                 {
                     // On Windows 8 and later (version 6.2 up) the dialling rules are read from the
                     // 32-bit registry view path instead.
