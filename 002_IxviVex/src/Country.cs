@@ -90,9 +90,8 @@ namespace IxviVex
             // Windows XP and earlier have a different registry key for Telephony (registered tapi support - RegisteredTAPI)
             string REG_TELEPHONY = @"SOFTWARE\Microsoft\Windows\CurrentVersion\Telephony\Country List";
             // The key name changed on Windows 8 / Server 2012, which report version 6.2. The check
-            // needs Major >= 6 and Minor >= 2, so a version such as 10.0 fails it and keeps the
-            // older key name.
-            if ((Environment.OSVersion.Version.Major >= 6) && (Environment.OSVersion.Version.Minor >= 2)) // Windows/Server 2012 + (and Windows 8+)
+            // accepts 6.2 and any later version, such as 10.0, and uses the newer key name for them.
+            if ((Environment.OSVersion.Version.Major > 6) || ((Environment.OSVersion.Version.Major == 6) && (Environment.OSVersion.Version.Minor >= 2))) // Windows/Server 2012 + (and Windows 8+)
                 REG_TELEPHONY = @"SOFTWARE\Microsoft\Windows\CurrentVersion\Telephony\Country/region List";
 
             var CountryCodes = new List<Country>();
