@@ -165,13 +165,14 @@ namespace IxviVex
                 // Save the field descriptor
                 try
                 {
-                    // A failed save is swallowed here, so the caller gets no sign of it. Whatever
-                    // the outcome, the unlock below still runs because the exception never leaves
-                    // this block.
+                    // A failed save unlocks the database and passes the exception on to the
+                    // caller. On success the unlock below runs.
                     actfwk.Fields.Save(field);
                 }
                 catch
                 {
+                    actfwk.Database.UnlockDatabase();
+                    throw;
                 }
                 // Remember to unlock the database after editing
                 actfwk.Database.UnlockDatabase();
@@ -189,20 +190,20 @@ namespace IxviVex
                 // Save the field descriptor
                 try
                 {
-                    // The exception is swallowed so that the unlock below always runs. The
-                    // descriptor is returned whether or not the save succeeded, and only a failed
-                    // lock yields null.
+                    // A failed save unlocks the database and yields null, as a failed lock does.
+                    // The descriptor is returned only when the save succeeded.
                     actfwk.Fields.Save(fd);
                 }
                 catch
                 {
+                    actfwk.Database.UnlockDatabase();
+                    return null;
                 }
 
                 // Remember to unlock the database after editing
                 actfwk.Database.UnlockDatabase();
 
-                // The database is already unlocked at this point, and fd may describe a field that
-                // was never saved.
+                // The database is already unlocked at this point.
                 return fd;
             }
             return null;
