@@ -115,14 +115,19 @@ namespace IxviVex
         {
             if (LockActDatabase(lockreason))
             {
-                FieldDescriptor fd = NewField(name, RecordType.Contact, FieldDataType.Character, isPrimary, isTracked, isReadonly);
-                // The length attribute is set after the first save, so the second save is what
-                // stores it.
-                fd.Attributes[FieldProperty.Length] = new LengthAttribute(maxCharacters);
-                actfwk.Fields.Save(fd);
-
-                // Save the results - and release the lock
-                actfwk.Database.UnlockDatabase();
+                try
+                {
+                    FieldDescriptor fd = NewField(name, RecordType.Contact, FieldDataType.Character, isPrimary, isTracked, isReadonly);
+                    // The length attribute is set after the first save, so the second save is what
+                    // stores it.
+                    fd.Attributes[FieldProperty.Length] = new LengthAttribute(maxCharacters);
+                    actfwk.Fields.Save(fd);
+                }
+                finally
+                {
+                    // Save the results - and release the lock
+                    actfwk.Database.UnlockDatabase();
+                }
             }
         }
 
@@ -130,14 +135,19 @@ namespace IxviVex
         {
             if (LockActDatabase("Create new field - " + name))
             {
-                FieldDescriptor fd = NewField(name, RecordType.Contact, ft, isPrimary, isTracked, isReadonly);
-                actfwk.Fields.Save(fd);
-
-                // Save the results - and release the lock
-                actfwk.Database.UnlockDatabase();
-                // Returns null when the lock cannot be obtained, so callers must check for it
-                // before using the field.
-                return fd;
+                try
+                {
+                    FieldDescriptor fd = NewField(name, RecordType.Contact, ft, isPrimary, isTracked, isReadonly);
+                    actfwk.Fields.Save(fd);
+                    // Returns null when the lock cannot be obtained, so callers must check for it
+                    // before using the field.
+                    return fd;
+                }
+                finally
+                {
+                    // Save the results - and release the lock
+                    actfwk.Database.UnlockDatabase();
+                }
             }
             else 
                 return null;
@@ -233,8 +243,8 @@ namespace IxviVex
                 var TeamAccessList = new List<FieldSecurityAccessListItem>();
                 if ((readwriteTeams != null) && (readwriteTeams.Length > 0))
                 {
-                    // Only the read-write teams are processed, and each is granted Write access;
-                    // readonlyTeams is never read.
+                    // Each read-write team is granted Write access;
+                    // read-only teams are handled below.
                     foreach (string TeamReadOnly in readwriteTeams)
                     {
                         // Team names that cannot be found are skipped quietly.
@@ -249,6 +259,23 @@ namespace IxviVex
                                 (FieldSecurityAccessListItem)Reflection.invokeConstructor(typeof(FieldSecurityAccessListItem),
                                     new Type[] { fd.GetType(), typeof(string), typeof(string), typeof(char), typeof(int) },
                                     new object[] { fd, t.ID.ToString("d"), t.Name, 'D', (int)(FieldSecurityAccessEnum.Write) }
+                                )
+                            );
+                        }
+                    }
+                }
+
+                if ((readonlyTeams != null) && (readonlyTeams.Length > 0))
+                {
+                    foreach (string TeamReadOnly in readonlyTeams)
+                    {
+                        Team t = actfwk.Teams.GetTeam(TeamReadOnly);
+                        if (t != null)
+                        {
+                            TeamAccessList.Add(
+                                (FieldSecurityAccessListItem)Reflection.invokeConstructor(typeof(FieldSecurityAccessListItem),
+                                    new Type[] { fd.GetType(), typeof(string), typeof(string), typeof(char), typeof(int) },
+                                    new object[] { fd, t.ID.ToString("d"), t.Name, 'D', (int)(FieldSecurityAccessEnum.Read) }
                                 )
                             );
                         }
