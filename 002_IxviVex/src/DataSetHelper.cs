@@ -40,7 +40,7 @@ namespace IxviVex
 
             // Select with the column as its sort expression puts equal values next to each other,
             // so comparing each row only with the previous one removes all duplicates.
-            foreach (DataRow Row in _SourceTable.Select("", _FilterColumnName))
+            foreach (DataRow Row in _SourceTable.Select("", "[" + _FilterColumnName.Replace("\\", "\\\\").Replace("]", "\\]") + "]"))
             {
                 // The null check only matters for the first row, because after that LastValue
                 // always holds a cell value, which is never a C# null.
