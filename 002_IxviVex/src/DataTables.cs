@@ -15,16 +15,20 @@ namespace IxviVex
             if (isValidColumn(row, column))
             {
                 var cell = GetCellValue(row, column);
-                // A DBNull cell is not null, so it reaches the string branch, and "cell as string"
-                // hands StringToBoolean a null.
+                // A DBNull cell is not null, so it is checked for separately and returns
+                // defaultValue.
                 if (cell != null)
                 {
                     if (cell is bool)
                         return (bool)cell;
                     else if ((cell is int) || (cell is decimal) || (cell is double))
-                        return Converters.NumberToBoolean(cell, false);
+                        return Converters.NumberToBoolean(cell, defaultValue);
+                    else if ((cell is long) || (cell is float) || (cell is short) || (cell is byte) || (cell is uint) || (cell is ulong) || (cell is ushort) || (cell is sbyte))
+                        return Converters.NumberToBoolean(Convert.ToDouble(cell), defaultValue);
+                    else if (cell is DBNull)
+                        return defaultValue;
                     else
-                        return Converters.StringToBoolean(cell as string, null, false);
+                        return Converters.StringToBoolean(cell as string, null, defaultValue);
                 }
             }
             return defaultValue;
@@ -84,6 +88,10 @@ namespace IxviVex
                     }
                     // We didn't get a value, so try to work out what we've got instead...
                     decimal result;
+                    if ((cell is int) || (cell is long) || (cell is short) || (cell is byte) || (cell is uint) || (cell is ulong) || (cell is ushort) || (cell is sbyte))
+                        return Convert.ToDecimal(cell);
+                    if (((cell is double) || (cell is float)) && decimal.TryParse(Convert.ToDouble(cell).ToString("R", CultureInfo.InvariantCulture), NumberStyles.Float, CultureInfo.InvariantCulture, out result))
+                        return result;
                     string strCurrency = cell as string;
                     if (!(string.IsNullOrWhiteSpace(strCurrency)))
                     {
