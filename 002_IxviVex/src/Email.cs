@@ -308,14 +308,14 @@ namespace IxviVex
             int idx1_tmp;
             int idx2_tmp;
             imagePath = string.Empty;
-            // The match includes the leading space and quote; skipping five characters (space, s,
-            // r, c, =) lands on the quote, so the returned path begins with the quote character.
+            // The match includes the leading space and quote; skipping six characters (space, s,
+            // r, c, =, quote) lands just past the quote, so the returned path starts after it.
             if ((index_tmp = messageBody.IndexOf(" src=\"../images/", index)) != -1)
             {
-                idx1_tmp = index_tmp + 5;
+                idx1_tmp = index_tmp + 6;
                 // If no closing quote follows, idx2_tmp is -1 and Substring throws.
                 idx2_tmp = messageBody.IndexOf(@"""", idx1_tmp);
-                // index moves only past " src=", so the next search restarts inside this same path
+                // index moves only past the opening quote, so the next search restarts inside this same path
                 // unless the caller removes or replaces it.
                 index = idx1_tmp;
                 imagePath = messageBody.Substring(idx1_tmp, idx2_tmp - idx1_tmp);
