@@ -38,8 +38,8 @@ namespace IxviVex
             if (fd == null)
                 throw new Exception("The field descriptor " + fd.DisplayName + " is not allowable.");
 
-            // Descending sort on the id field puts the highest value first, so the first parseable
-            // value found is the one used and the loop stops there.
+            // Descending sort on the id field puts the highest value first, but a text field sorts
+            // "9" above "10", so every parseable value is compared.
             SortCriteria[] srtby_Id = { new SortCriteria(fd, System.ComponentModel.ListSortDirection.Descending) };
 
             GroupList groups;
@@ -71,10 +71,8 @@ namespace IxviVex
                     if (int.TryParse(s, out i))
                     {
                         // A found number below initialNumber keeps the initial value, so
-                        // initialNumber acts as a floor; either way the loop ends at the first
-                        // parseable value.
-                        if (i >= initialNumber) nextId = (i + 1).ToString().PadLeft(valueLength, padChar);
-                        break;
+                        // initialNumber acts as a floor; each larger number raises it.
+                        if (i >= initialNumber) { nextId = (i + 1).ToString().PadLeft(valueLength, padChar); initialNumber = i + 1; }
                     }
                 }
             }
@@ -89,10 +87,11 @@ namespace IxviVex
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
         public string nextId(string fieldName, int defaultValue, int paddingCount, char paddingCharacter)
         {
-            // Sorted descending so the first parseable value is treated as the current maximum;
-            // the sort order of the field's stored text decides which value that is.
+            // Sorted descending, but a text field sorts "9" above "10", so every parseable value is
+            // compared and the largest is the current maximum.
             GroupList foundGroups = actfwk.Groups.GetGroups(new SortCriteria[] { new SortCriteria(getFieldDescriptor(fieldName), System.ComponentModel.ListSortDirection.Descending) });
             int nextValue = defaultValue;
+            bool found = false;
 
             if ((foundGroups != null) && (foundGroups.Count > 0))
             {
@@ -104,11 +103,9 @@ namespace IxviVex
                         // stop the search.
                         string s = getField_String(g, fieldName);
 
-                        // A failed TryParse sets nextValue to 0, so if no group parses, the result
-                        // is based on 0, not on defaultValue; defaultValue survives only when
-                        // there are no groups.
-                        if (int.TryParse(s, out nextValue))
-                            break;
+                        // nextValue keeps defaultValue when no group parses.
+                        int parsed;
+                        if (int.TryParse(s, out parsed) && (!found || parsed > nextValue)) { nextValue = parsed; found = true; }
                     }
                     catch { }
                 }
@@ -248,7 +245,7 @@ namespace IxviVex
                 // yyyy-MM-dd text, so the time of day is ignored.
                 if ((fromDate != null) && (!toDate.HasValue))
                     crit = new Criteria[]{
-                   new Criteria(LogicalOperator.And, 0, 0,
+                   new Criteria(LogicalOperator.None, 0, 0,
                        cc, OperatorEnum.Date_Greater_Than_Equal, fromDate.Value.ToString("yyyy-MM-dd"))
                 };
                 else

@@ -43,9 +43,9 @@ namespace IxviVex
 
             // Get the ids list, highest first
             SortCriteria[] sortIdHighFirst = new SortCriteria[] { new SortCriteria(fd, System.ComponentModel.ListSortDirection.Descending) };
-            // The ids are sorted highest first, so the first value that parses as a number decides
-            // the result. With no prefix, every non-blank value is read; otherwise only values
-            // beginning with the prefix are read.
+            // The ids are sorted highest first, but a text field sorts "9" above "10", so every value
+            // that parses as a number is compared. With no prefix, every non-blank value is read;
+            // otherwise only values beginning with the prefix are read.
             GroupList idsList = (prefix == string.Empty ? actfwk.Lookups.LookupGroupsReplace(ValueEnum.IsNotNull, OperatorEnum.NotBlank, fd). GetGroups(sortIdHighFirst)
                                                     : actfwk.Lookups.LookupGroupsReplace(prefix, OperatorEnum.BeginsWith, fd)
                                                         .GetGroups(sortIdHighFirst));
@@ -65,18 +65,16 @@ namespace IxviVex
 
                     if (int.TryParse(idStr, out idInt))
                     {
-                        // If the highest numeric id is below initialNumber, the loop stops and
-                        // initialNumber is kept. Ids are never issued below the starting number.
+                        // Ids below initialNumber are passed over, so ids are never issued below the
+                        // starting number; each larger id raises that floor.
                         if (idInt >= initialNumber)
                         {
                             // For example, an id of 42 with valueLength 4 and padChar '0' gives
                             // "0043". PadLeft never truncates, so longer numbers keep all their
                             // digits.
                             nextIdStr = (idInt + 1).ToString().PadLeft(valueLength, padChar);
-                            break;
+                            initialNumber = idInt + 1;
                         }
-                        else
-                            break; 
                     }
                 }
             }
@@ -89,10 +87,11 @@ namespace IxviVex
 
         public string nextId(string fieldName, int defaultValue, int paddingCount, char paddingCharacter)
         {
-            // All groups are sorted descending by the field, so the first parseable value should
-            // be the highest.
+            // All groups are sorted descending by the field, but a text field sorts "9" above "10",
+            // so every parseable value is compared and the highest kept.
             GroupList groups = actfwk.Groups.GetGroups(new SortCriteria[] { new SortCriteria(getFieldDescriptor(fieldName), System.ComponentModel.ListSortDirection.Descending) });
             int idInt = defaultValue;
+            bool found = false;
             if (groups != null && groups.Count > 0)
             {
                 foreach (Group g in groups)
@@ -102,9 +101,11 @@ namespace IxviVex
                     try
                     {
                         string idStr = getField_String(g, fieldName, null, "");
-                        if (int.TryParse(idStr, out idInt))
+                        int parsedId;
+                        if (int.TryParse(idStr, out parsedId) && (!found || parsedId > idInt))
                         {
-                            break;
+                            idInt = parsedId;
+                            found = true;
                         }
                     }
                     catch { }
@@ -211,9 +212,9 @@ namespace IxviVex
                     criteria = new Criteria[] { new Criteria(LogicalOperator.And, 0, 0, crtCol, OperatorEnum.IsLessThanOrEqual, toDate.Value.ToString("dd/MM/yyyy hh:mmtt")) };
                 else if (fromDate.HasValue && toDate.HasValue)
                 {
-                    // When both dates fall on the same calendar day, only an exact match on
-                    // fromDate is requested, and toDate is not used.
-                    if (fromDate.Value.Date == toDate.Value.Date)
+                    // When both dates are the same moment, only an exact match on fromDate is
+                    // requested, and toDate is not used.
+                    if (fromDate.Value == toDate.Value)
                         criteria = new Criteria[] { new Criteria(LogicalOperator.And, 0, 0, crtCol, OperatorEnum.IsExactly, fromDate.Value.ToString("dd/MM/yyyy hh:mmtt")) };
                     else
                         criteria = new Criteria[] { new Criteria(LogicalOperator.Or, 0, 0, crtCol, OperatorEnum.IsGreaterThanOrEqual, fromDate.Value.ToString("dd/MM/yyyy hh:mmtt")),
