@@ -241,10 +241,9 @@ namespace IxviVex
 			// exactly) and its start date on the same calendar day all match; the window runs from
 			// midnight to the next midnight.
 			var hisList = GetContactHistories(_Contact, new List<HistoryType>() { _HistoryType }, _Regarding: _Regarding, _FromDate: _StartTime.Date, _ToDate: _StartTime.Date.AddDays(1));
-			// When such an entry already exists, nothing is created and null is returned, so
-			// callers must handle a null result. _DailyLimit itself is not used in the check, so
-			// at most one matching entry per day is created.
-			if (hisList != null && hisList.Count > 0)
+			// When the number of such entries has reached _DailyLimit, nothing is created and null
+			// is returned, so callers must handle a null result.
+			if (hisList != null && hisList.Count >= _DailyLimit)
 				return null;
 			// The contact is wrapped in a one-element list because NewHistory links through lists;
 			// companies, groups and deals are left unlinked.

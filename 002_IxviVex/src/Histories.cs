@@ -239,10 +239,10 @@ namespace IxviVex
         {
             // Check if there is another existing history (of the same type) on the same contact on the same day.
             AH.HistoryList existingHistories = this.GetContactHistories(_Contact, new List<AH.HistoryType>() { _HistoryType }, _Regarding, _StartTime.Date, _StartTime.Date.AddDays(1));
-            // Any match on the same day blocks creation, whatever the value of _DailyLimit, which
-            // this method never reads. The Regarding text also takes part in the match, so the
-            // same type with different Regarding text is not a duplicate.
-            if (existingHistories != null && existingHistories.Count > 0)
+            // Creation is blocked once the day's matches reach _DailyLimit. The Regarding text also
+            // takes part in the match, so the same type with different Regarding text is not a
+            // duplicate.
+            if (existingHistories != null && existingHistories.Count >= _DailyLimit)
             {
                 // Do NOT create a history as there is already one for the current day.
                 return null;
