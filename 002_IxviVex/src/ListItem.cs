@@ -54,7 +54,7 @@ namespace IxviVex
 
     public override int GetHashCode()
     {
-      return base.GetHashCode();
+      return Display == null ? 0 : Display.GetHashCode();
     }
 
     /// <summary>
