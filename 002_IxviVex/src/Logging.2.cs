@@ -104,9 +104,10 @@ namespace IxviVex
         [MethodImpl(MethodImplOptions.NoInlining)]
         public static void SetFilename(string filename, bool DailyLogFiles = false, bool addTimestamp = true)
         {
-            // A bare file name gives an empty directory. The Directory.CreateDirectory call then
-            // throws, and the path is built with a leading separator.
+            // A bare file name gives an empty directory, so the current directory is used instead.
             string dir = Path.GetDirectoryName(filename);
+            if (string.IsNullOrEmpty(dir))
+                dir = ".";
 
             bool createDir = !Directory.Exists(dir);
             if (true)
@@ -315,12 +316,12 @@ namespace IxviVex
         public static void WriteError(string text, bool? timestamped = null)
         {
             // The error file is opened lazily on the first error, and only once a filename has
-            // been set. Opening with append false truncates an error file left from an earlier run
-            // with the same name.
+            // been set. Opening in append mode keeps errors already recorded in a file with the
+            // same name.
             bool openStream = wtrError == null && !string.IsNullOrWhiteSpace(ErrorFilename);
             if (openStream)
             {
-                wtrError = new StreamWriter(ErrorFilename, false);
+                wtrError = new StreamWriter(ErrorFilename, true);
                 wtrError.AutoFlush = true;
             }
 

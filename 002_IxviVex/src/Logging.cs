@@ -61,6 +61,8 @@ namespace IxviVex
             var basepath = Path.GetFileNameWithoutExtension(filename);
             var ext = Path.GetExtension(filename);
             var path = Path.GetDirectoryName(filename);
+            if (string.IsNullOrEmpty(path))
+                path = ".";
 
             // Ensure directory
             if (!Directory.Exists(path))
@@ -208,14 +210,14 @@ namespace IxviVex
         }
 
         /// <summary>
-        /// The error file is opened lazily on the first error and overwrites any existing file. It
-        /// is only created if SetFilename has run.
+        /// The error file is opened lazily on the first error and appended to. It is only created
+        /// if SetFilename has run.
         /// </summary>
         public static void WriteError(string text, bool? timestamped = null)
         {
             if (wtrError == null && !string.IsNullOrWhiteSpace(ErrorFilename))
             {
-                wtrError = new StreamWriter(ErrorFilename, append: false);
+                wtrError = new StreamWriter(ErrorFilename, append: true);
                 wtrError.AutoFlush = true;
             }
 
