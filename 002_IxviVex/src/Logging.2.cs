@@ -351,10 +351,9 @@ namespace IxviVex
         public static void Write(string text, bool? timestamped = null, bool? isError = false, bool? isVerbose = false)
         {
             string formattedText = formatText(text, timestamped);
-            // VerboseLog is created only in StartLogging, so verbose output before then throws a
-            // NullReferenceException.
+            // VerboseLog is created only in StartLogging, so verbose output before then is not kept.
             if (isVerbose == true)
-                VerboseLog.Append(formattedText);
+                VerboseLog?.Append(formattedText);
 
             bool shouldWrite = wtr != null;
             if (shouldWrite)
@@ -401,7 +400,7 @@ namespace IxviVex
         {
             string formattedText = formatText(text, timestamped);
             if (isVerbose == true)
-                VerboseLog.AppendLine(formattedText);
+                VerboseLog?.AppendLine(formattedText);
 
             bool shouldWrite = wtr != null;
             if (shouldWrite)

@@ -245,7 +245,7 @@ namespace IxviVex
 
             // always store verbose messages to the verbose log
             if (isVerbose ?? false)
-                VerboseLog.Append(formattedText);
+                VerboseLog?.Append(formattedText);
 
             // don't write to log file if it's verbose, and we don't need to, or if it's not verbose
             if (wtr != null && (((isVerbose ?? false) && VerboseLogging) || !(isVerbose ?? false)))
@@ -279,7 +279,7 @@ namespace IxviVex
 
             // always store verbose messages to the verbose log
             if (isVerbose ?? false)
-                VerboseLog.AppendLine(formattedText);
+                VerboseLog?.AppendLine(formattedText);
 
             // don't write to log file if it's verbose, and we don't need to, or if it's not verbose
             if (wtr != null && write)
