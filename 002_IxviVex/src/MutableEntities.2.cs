@@ -171,7 +171,7 @@ namespace IxviVex
             int i;
             MutableEntityFieldDescriptor fd;
 
-            ffd = null;
+            ffd = getFieldDescriptors(recordType);
             i = 0;
             
             while (i < ffd.Length)
