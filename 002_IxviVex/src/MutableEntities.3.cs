@@ -191,7 +191,7 @@ namespace IxviVex
                 else if (f)
                     s = d.ToString(stringFormat);
                 else if (fd.ACTFieldType == FieldDataType.DateTime)
-                    s = d.ToString("t");
+                    s = d.ToString("g");
                 else if (fd.ACTFieldType == FieldDataType.Time)
                     s = d.ToShortTimeString();
                 else
