@@ -1264,9 +1264,9 @@ namespace IxviVex
 		private void addField_Decimal(string fieldName, string fieldAlias, Act.Framework.Database.FieldDataType fieldType, bool allowBlank, bool isPrimaryField, bool generateHistory, decimal defaultValue, int leftPrecision, int rightPrecision, Act.Framework.Database.PickListAttribute dropdownList)
 		{
 			Act.Framework.Database.FieldDescriptor fd = newFieldDescriptor(fieldName, fieldAlias, fieldType, allowBlank, isPrimaryField, generateHistory);
-			// Precision, default and pick list are applied only to Decimal, so addField_Currency
-			// saves a currency field without its 16,2 precision or its default.
-			if (fieldType == Act.Framework.Database.FieldDataType.Decimal)
+			// Precision, default and pick list are applied only to Decimal and Currency; other
+			// types are saved without them.
+			if (fieldType == Act.Framework.Database.FieldDataType.Decimal || fieldType == Act.Framework.Database.FieldDataType.Currency)
 			{
 				fd.Attributes[Act.Framework.Database.FieldProperty.DecimalPrecision] = new Act.Framework.Database.DecimalPrecisionAttribute(leftPrecision, rightPrecision);
 				fd.Attributes[Act.Framework.Database.FieldProperty.DefaultValue] = new Act.Framework.Database.DefaultValueAttribute(defaultValue);
@@ -1360,9 +1360,9 @@ namespace IxviVex
 			Act.Framework.MutableEntities.MutableEntityFieldDescriptor[] descriptors = GetPrimaryFieldDescriptors();
 			foreach (Act.Framework.MutableEntities.MutableEntityFieldDescriptor descriptor in descriptors)
 			{
-				// Only a null value counts as missing. An empty string, or a DBNull returned for a
-				// field, passes this check.
-				if (descriptor.GetValue(entity) == null)
+				// A null value, a DBNull or an empty string counts as missing.
+				object fieldValue = descriptor.GetValue(entity);
+				if (fieldValue == null || fieldValue == System.DBNull.Value || fieldValue.ToString() == string.Empty)
 					emptyFields.Add(descriptor.DisplayName);
 			}
 			return emptyFields.Count == 0;
