@@ -82,10 +82,10 @@ namespace IxviVex {
 		public CustomEntityFieldDescriptor getOpportunityProductFieldDescriptor(string _FieldName) {
 			try {
 				foreach (DBFieldDescriptor fd in actfwk.Products.OpportunityProductManager.GetFieldDescriptors()) {
-					// The display-name test calls ToLower on fd.DisplayName with no null check; an
+					// The display-name test skips descriptors without a display name; an
 					// exception here lands in the empty catch and ends the search.
 					if (fd.TableName + "." + fd.ColumnName == _FieldName // i.e. [TblProducts.BidNumber]
-						|| (fd.DisplayName).ToLower() == _FieldName.ToLower()) {
+						|| (fd.DisplayName != null && (fd.DisplayName).ToLower() == _FieldName.ToLower())) {
 						return (CustomEntityFieldDescriptor)fd;
 					}
 				}
