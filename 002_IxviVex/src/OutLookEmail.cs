@@ -217,10 +217,10 @@ namespace IxviVex
 
             catch (Exception ex)
             {
-                // Failures are only shown, not rethrown, and only when a user session is
-                // interactive; the message is still sent with whatever recipients were added
-                // before the failure.
+                // Failures are shown when a user session is interactive, then rethrown so no
+                // message goes out with only part of its recipients or attachments.
                 if (Environment.UserInteractive) MessageBox.Show("ActEmail: Adding to address to mail message failed. - " + ex.Message, ex.GetType().ToString());
+                throw;
             }
 
             try
@@ -246,9 +246,10 @@ namespace IxviVex
 
             catch (Exception ex)
             {
-                // Send failures are swallowed the same way, so a non-interactive caller gets no
-                // signal that nothing was sent.
+                // Send failures are handled the same way, so every caller learns that nothing
+                // was sent.
                 if (Environment.UserInteractive) MessageBox.Show("ActEmail: Sending mail message failed. - " + ex.Message, ex.GetType().ToString());
+                throw;
             }
         }
         #endregion
