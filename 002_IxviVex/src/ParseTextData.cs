@@ -86,8 +86,9 @@ namespace IxviVex
                 // Trimming applies to every field, so leading and trailing spaces in values are
                 // lost on import.
                 reader.TrimWhiteSpace = true;
-                // ReadFields returns null on an empty file, and the foreach below then throws.
+                // ReadFields returns null on an empty file, which gives an empty table.
                 fields = reader.ReadFields();
+                if (fields == null) { return dt; }
                 hasHeaders = firstRowIsHeaders;
 
                 if (hasHeaders == true)
@@ -189,16 +190,15 @@ namespace IxviVex
                     else
                     {
                         // Blank or whitespace-only lines give an empty field array and are
-                        // skipped. A row with more fields than there are columns makes Rows.Add
-                        // throw, so every data row must fit within the column count set by the
-                        // first line.
-                        if (fields.Length > 0) { dt.Rows.Add(fields); }
+                        // skipped. A row with more fields than there are columns adds columns
+                        // for the extra fields before the row is added.
+                        if (fields.Length > 0) { AddRaggedRow(dt, fields); }
                     }                    
                 }
                 else
                 {
                     // The first line read sets the column count and is kept as a data row. Later
-                    // lines only add rows.
+                    // lines add rows, and add columns when they hold more fields.
                     if (hasHeaders == false)
                     {
                         fs = fields;
@@ -214,7 +214,7 @@ namespace IxviVex
                     }
                     else
                     {
-                        if (fields.Length > 0) { dt.Rows.Add(fields); }
+                        if (fields.Length > 0) { AddRaggedRow(dt, fields); }
                     }
                 }
 
@@ -222,6 +222,19 @@ namespace IxviVex
             }
 
             return dt;
+        }
+
+        private static void AddRaggedRow(DataTable dt, string[] fields)
+        {
+            int n = dt.Columns.Count;
+
+            while (dt.Columns.Count < fields.Length)
+            {
+                string cName = string.Format("Column{0}", ++n);
+                if (!dt.Columns.Contains(cName)) { dt.Columns.Add(cName, Type.GetType("System.String")); }
+            }
+
+            dt.Rows.Add(fields);
         }
 
         private static string[] SepearateColumns(string line, char fieldDelimiter)
@@ -238,9 +251,16 @@ namespace IxviVex
 
             if (goAdd == true)
             {
-                // A plain split, so quoted fields that contain the delimiter are cut apart on this
-                // path, unlike the TextFieldParser path.
-                lst.AddRange(line.Split(new char[] { fieldDelimiter }, StringSplitOptions.None));
+                // Quoted fields are read as on the TextFieldParser path. A line with unbalanced
+                // quotes falls back to a plain split.
+                using (TextFieldParser parser = new TextFieldParser(new StringReader(line)))
+                {
+                    parser.SetDelimiters(fieldDelimiter.ToString());
+                    parser.HasFieldsEnclosedInQuotes = true;
+                    parser.TrimWhiteSpace = false;
+                    try { lst.AddRange(parser.ReadFields()); }
+                    catch (MalformedLineException) { lst.AddRange(line.Split(new char[] { fieldDelimiter }, StringSplitOptions.None)); }
+                }
             }
 
             retVal = lst.ToArray();
@@ -279,8 +299,8 @@ namespace IxviVex
                     }
 
                     // Carriage returns become spaces so a value cannot start a new line on its
-                    // own. Line feeds are kept, and delimiters and quotes inside values are not
-                    // escaped, so a value holding either will shift the columns on re-import.
+                    // own. Line feeds are kept, and callers quote values that hold a delimiter,
+                    // a quote or a line feed.
                     if (!(string.IsNullOrWhiteSpace(retVal)))
                     {
                         retVal = retVal.Replace("\r", " ");
@@ -289,6 +309,16 @@ namespace IxviVex
             }
 
             return retVal;
+        }
+
+        private static string QuoteField(string value, char fieldDelimiter)
+        {
+            if (value.IndexOf(fieldDelimiter) >= 0 || value.IndexOf('"') >= 0 || value.IndexOf('\n') >= 0)
+            {
+                return "\"" + value.Replace("\"", "\"\"") + "\"";
+            }
+
+            return value;
         }
         #endregion
 
@@ -313,7 +343,7 @@ namespace IxviVex
                                 // Each field is prefixed with the delimiter and the first
                                 // character is dropped with Substring(1) when the line is written.
                                 // For example ",a,b" is written as "a,b".
-                                sb.Append(string.Format("{0}{1}", fieldDelimiter, FormatStringValue(dataGridViewColumn.HeaderText, false)));
+                                sb.Append(string.Format("{0}{1}", fieldDelimiter, QuoteField(FormatStringValue(dataGridViewColumn.HeaderText, false), fieldDelimiter)));
                             }
                         }
 
@@ -332,7 +362,7 @@ namespace IxviVex
                         {
                             if (dataGridViewColumn.Name != "Select")
                             {
-                                sb.Append(string.Format("{0}{1}", fieldDelimiter, FormatStringValue(dataGridViewRow.Cells[dataGridViewColumn.Index].Value, false)));
+                                sb.Append(string.Format("{0}{1}", fieldDelimiter, QuoteField(FormatStringValue(dataGridViewRow.Cells[dataGridViewColumn.Index].Value, false), fieldDelimiter)));
                             }
                         }
 
@@ -365,7 +395,7 @@ namespace IxviVex
 
             foreach (DataColumn dc in row.Table.Columns)
             {
-                sb.AppendFormat("{0}{1}", fieldDelimiter, FormatStringValue(dc.ColumnName));
+                sb.AppendFormat("{0}{1}", fieldDelimiter, QuoteField(FormatStringValue(dc.ColumnName), fieldDelimiter));
             }
 
             // The row only gives access to its table, so the headings here match those of the
@@ -390,7 +420,7 @@ namespace IxviVex
 
             foreach (DataColumn dc in table.Columns)
             {
-                sb.AppendFormat("{0}{1}", fieldDelimiter, FormatStringValue(dc.ColumnName));
+                sb.AppendFormat("{0}{1}", fieldDelimiter, QuoteField(FormatStringValue(dc.ColumnName), fieldDelimiter));
             }
 
             if (sb.Length > 0) { return sb.ToString().Substring(1); }
@@ -410,7 +440,7 @@ namespace IxviVex
 
             foreach (DataColumn dc in row.Table.Columns)
             {
-                sb.Append(string.Format("{0}{1}", fieldDelimiter, FormatStringValue(row[dc], false)));
+                sb.Append(string.Format("{0}{1}", fieldDelimiter, QuoteField(FormatStringValue(row[dc], false), fieldDelimiter)));
             }
 
             // A table with no columns makes Substring(1) throw on the empty builder.
