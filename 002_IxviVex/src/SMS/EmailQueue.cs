@@ -37,14 +37,21 @@ namespace IxviVex.SMS
             foreach (ReplyEmailItem replyItem in emailQ)
             {
                 Q.WriteLine("{0},{1},{2},{3},{4}",
-                    replyItem.LastAttempt,
-                    replyItem.SendTo,
-                    replyItem.EmailSubject,
-                    replyItem.EmailBody,
-                    replyItem.Error);
+                    CsvField(replyItem.LastAttempt),
+                    CsvField(replyItem.SendTo),
+                    CsvField(replyItem.EmailSubject),
+                    CsvField(replyItem.EmailBody),
+                    CsvField(replyItem.Error));
             }
             Q.Flush();
             Q.Close();
+        }
+
+        private static string CsvField(object value)
+        {
+            string s = value == null ? "" : value.ToString();
+            if (s.IndexOfAny(new[] { ',', '"', '\r', '\n' }) < 0) return s;
+            return "\"" + s.Replace("\"", "\"\"") + "\"";
         }
     }
 }
