@@ -68,11 +68,10 @@ namespace IxviVex.SMS
                             case "USERNAME":
                                 s.key = (child.InnerText);
                                 break;
-                            // The decoded legacy password is assigned directly, without SetSecret,
-                            // so GetSecret will try to decrypt plain text and return an empty
-                            // string when that fails.
+                            // The decoded legacy password is stored through SetSecret, so GetSecret
+                            // can decrypt it later.
                             case "PASSWORD":
-                                s.secret = decodePassword(child.InnerText);
+                                s.SetSecret(decodePassword(child.InnerText));
                                 break;
 
                             case "ACTIVATION":
