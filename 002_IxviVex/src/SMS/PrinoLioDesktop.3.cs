@@ -111,16 +111,18 @@ namespace IxviVex.SMS {
 			}
 
 			if (replyHitoryType == null) {
-				// Same rule for All clearing; each of Reply, Alert and Error checks allUsed as it
-				// stood before this loop, so several new types can all receive All.
+				// Same rule for All clearing; once Reply, Alert or Error takes All, the later new
+				// types fall back to None.
 				var iclearType = allUsed ? Act.Framework.Histories.HistoryClearType.None : Act.Framework.Histories.HistoryClearType.All;
 				bareHistoryTypes[e++] = new Act.Framework.Activities.BareCustomHistoryType(applicationSettings.ReplyHistoryType, "SMS Reply", iclearType, false);
+				allUsed = true;
 				changed = true;
 			}
 
 			if (alertHistoryType == null) {
 				var iclearType = allUsed ? Act.Framework.Histories.HistoryClearType.None : Act.Framework.Histories.HistoryClearType.All;
 				bareHistoryTypes[e++] = new Act.Framework.Activities.BareCustomHistoryType(applicationSettings.AlertHistoryType, "Reply Alerts", iclearType, false);
+				allUsed = true;
 				changed = true;
 			}
 
