@@ -317,7 +317,7 @@ namespace IxviVex.SMS
             #region // save account to csAccount
 
             // save account settings
-            AccountSettings csAccount = new AccountSettings();
+            AccountSettings csAccount = account;
 
             string json = JsonConvert.SerializeObject(csAccount, Formatting.Indented);
 
