@@ -312,9 +312,8 @@ namespace IxviVex.SMS
                 Configuration.HmacAuthUserName = "";
                 Configuration.HmacAuthPassword = "";
 
-                // The authentication mode comes from the instance setting, not from the caller, so
-                // this check does not force basic authentication.
-                MessageMediaMessagesClient newClient = NewMessageMediaMessagesClient(key, secret, useHmacAuthenication);
+                // Basic authentication is forced here, regardless of the instance setting.
+                MessageMediaMessagesClient newClient = NewMessageMediaMessagesClient(key, secret, false);
                 newClient.DeliveryReports.CheckDeliveryReports();
                 return true;
             }
