@@ -116,6 +116,8 @@ namespace SMSActPlugin
 
 		private void tsBtnNew_Click(object sender, EventArgs e)
 		{
+			if (beenEdited && !saveTemplate())
+				return;
 			isNew = true;
 			richTextBox1.Text = string.Empty;
 			// Clearing the text raises TextChanged, so beenEdited is reset afterwards.
@@ -147,8 +149,8 @@ namespace SMSActPlugin
         }
 
 		/// <summary>
-		/// Returns false only when the user picks Cancel. Both Yes and No return true, even if a
-		/// Save As dialog was then cancelled.
+		/// Returns false when the user picks Cancel, or picks Yes and the template is not then
+		/// saved (for example, the Save As dialog is cancelled). No returns true.
 		/// </summary>
 		private bool saveTemplate()
 		{
@@ -159,7 +161,7 @@ namespace SMSActPlugin
 					saveNewTemplate();
 				else 
 					saveExistingTemplate();
-				return true;
+				return !beenEdited;
 			}
 			else if (dr == DialogResult.No)
 				return true;
@@ -252,8 +254,8 @@ namespace SMSActPlugin
                 if (beenEdited)
                 {
                     bool cancel = saveTemplate();
-                    // saveTemplate returns false only for Cancel. In that case the close is
-                    // aborted, so the user keeps editing.
+                    // saveTemplate returns false for Cancel or when a chosen save did not happen.
+                    // In that case the close is aborted, so the user keeps editing.
                     if (!cancel)        // clicked Cancel to close box
                         e.Cancel = true;
 
