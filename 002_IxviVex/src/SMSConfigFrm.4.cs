@@ -202,8 +202,9 @@ namespace IxviVex {
 
             try
             {
-              // The returned flag is not examined; only an exception counts as a failed check.
+              // A false flag is raised as an exception, so either failure reaches the error display.
               rc = this.smsProvider.validateAccount(settings.key, settings.secret); ;
+              if (rc == false) throw new ApplicationException("account validation failed");
               label_Account.Text = "connection ok";
               label_Account.ForeColor = Color.Black;
               this.SignUpMessage.Visible = false;
@@ -228,6 +229,7 @@ namespace IxviVex {
             try
             {
               rc = this.smsProvider.validateAccount(settings.key, settings.secret); ;
+              if (rc == false) throw new ApplicationException("account validation failed");
               label_Account.Text = $@"connection ok";
               label_Account.ForeColor = Color.Black;
               this.SignUpMessage.Visible = false;
