@@ -78,6 +78,7 @@ namespace IxviVex
 			}
 			catch(Exception ex)
 			{
+				ACTBox.Show(string.Format(LanguageStrings.frmSMSConfig_ActivationFailedWithReason, ex.Message), LanguageStrings.frmSMSConfig_ActivationFailure);
 			}
 			finally
 			{

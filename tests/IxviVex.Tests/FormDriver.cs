@@ -51,7 +51,8 @@ internal class FormDriver : IDisposable
     /// <summary>
     /// Account Settings as the user works it: the key and secret typed and OK pressed, with the SDK's address at
     /// the gateway stand-in; returns the message the activation shows. Its save then stops in
-    /// PrinoLioDesktop.saveSettings, which names WPF, after the page is copied into the settings.
+    /// PrinoLioDesktop.saveSettings, which names WPF, after the page is copied into the settings, and the form
+    /// reports that failure in a second message.
     /// </summary>
     public string ActivateAccount(string gatewayUrl, string key, string secret)
     {
@@ -59,11 +60,11 @@ internal class FormDriver : IDisposable
         SMSConfigFrm form = new SMSConfigFrm(false, false);
         Fill(form, key, secret);
         int shown = Shown.Count;
-        Answer(DialogResult.OK);
+        Answer(DialogResult.OK).Answer(DialogResult.OK);
         Click(form, "btnOK_Click");
         DateTime end = DateTime.Now.AddSeconds(20);
         while ((Shown.Count == shown || !form.Enabled) && DateTime.Now < end) Application.DoEvents();
-        return Shown.Last();
+        return Shown[shown];
     }
 
     /// <summary>The key and secret typed into the settings form.</summary>
