@@ -179,7 +179,7 @@ namespace SmsGateway
         }
 
         /// <summary>
-        /// Basic: "key:secret". HMAC ("hmac" may come doubled): username = key; the signature is
+        /// Basic: "key:secret". HMAC: username = key; the signature is
         /// Base64(HMAC-SHA1/SHA256(secret, the listed headers as "name: value" lines, request-line
         /// as "METHOD path HTTP/1.1", joined by "\n")); a body needs a matching signed Content-MD5.
         /// </summary>
@@ -191,8 +191,8 @@ namespace SmsGateway
                 try { return Encoding.UTF8.GetString(Convert.FromBase64String(auth.Substring(6).Trim())) == key + ":" + secret; }
                 catch (FormatException) { return false; }
             }
-            while (auth.StartsWith("hmac ", StringComparison.OrdinalIgnoreCase))
-                auth = auth.Substring(5).TrimStart();
+            if (!auth.StartsWith("hmac username=", StringComparison.OrdinalIgnoreCase))
+                return false;
             var p = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
             foreach (Match m in Regex.Matches(auth, "([A-Za-z]+)=\"([^\"]*)\""))
                 p[m.Groups[1].Value] = m.Groups[2].Value;

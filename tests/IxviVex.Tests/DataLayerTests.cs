@@ -120,9 +120,21 @@ public class DataLayerTests : IDisposable
             Logging.WriteLine("Gateway refused", false, isError: true);
         }
         finally { Logging.EndLogging(); }
+        // An error after the log has ended goes to the same error file, after the earlier one.
+        Logging.WriteError("Reply check failed", false);
+        Logging.EndLogging();
 
         Assert.StartsWith(Path.Combine(folder, "Logs", "ixvivex_"), Logging.Filename);
         Assert.Equal(new[] { "Checked 3 replies", "Gateway refused" }, File.ReadAllLines(Logging.Filename));
-        Assert.Equal(new[] { "Gateway refused" }, File.ReadAllLines(Path.ChangeExtension(Logging.Filename, null) + "_Error.log"));
+        Assert.Equal(new[] { "Gateway refused", "Reply check failed" }, File.ReadAllLines(Path.ChangeExtension(Logging.Filename, null) + "_Error.log"));
+    }
+
+    [Fact]
+    public void NewContactField_WhoseSaveFails_LeavesTheDatabaseUnlocked()
+    {
+        DBFields fields = new DBFields(al.actfwk);
+
+        Assert.Throws<InvalidOperationException>(() => fields.newContactField("Email", Act.Framework.Database.FieldDataType.Character, false, false, false));
+        Assert.False(al.actDB.isDBLocked);
     }
 }

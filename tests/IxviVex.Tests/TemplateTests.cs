@@ -45,6 +45,23 @@ public class TemplateTests : IDisposable
     }
 
     [Fact]
+    public void UnsavedEdits_AreOfferedForSaving_BeforeNewClearsThem_AndACancelledSaveAsKeepsTheFormOpen()
+    {
+        FormDriver.Click(form, "tsBtnNew_Click");
+        Editor.Text = "Draft";
+        run.Answer(DialogResult.Cancel);
+        FormDriver.Click(form, "tsBtnNew_Click");
+        Assert.Equal("Draft", Editor.Text);
+        Assert.Contains("Save template?", run.Shown[0]);
+
+        run.Answer(DialogResult.Yes).FileName(null);
+        var closing = new FormClosingEventArgs(CloseReason.UserClosing, false);
+        FormDriver.Call(form, "frmEditTemplate_FormClosing", form, closing);
+        Assert.True(closing.Cancel);
+        Assert.Equal("Draft", Editor.Text);
+    }
+
+    [Fact]
     public void SaveAs_OntoAnExistingTemplateName_AsksFirst_AndClosingTheQuestionKeepsTheOldFile()
     {
         File.WriteAllText(Template("Clash.sms"), "old");
