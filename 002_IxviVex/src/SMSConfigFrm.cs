@@ -4,7 +4,7 @@ using System.Windows.Forms;
 using Act.Framework;
 using Act.Framework.Database;
 using ACT.Core.Extensions;
-using MessageMediaMessages;
+using MessageMedia.Messages;
 using Timer = System.Timers.Timer;
 using System.Net.Http;
 using SMSActPlugin;

@@ -8,7 +8,6 @@ using System.Runtime.CompilerServices;
 using System.Text;
 using System.Windows.Forms;
 
-using MessageMediaMessages.Standard;
 using Microsoft.VisualBasic;
 
 using Act.Framework.Activities;

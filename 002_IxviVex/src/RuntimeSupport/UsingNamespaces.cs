@@ -6,8 +6,5 @@ namespace IxviVex.SMSApplication { }
 namespace IxviVex.SMSLibrary { }
 namespace ACT.UC.UM { }
 namespace ACT.Core.Extensions { }
-namespace MessageMediaMessages.Models { }
-namespace MessageMediaMessages.Helpers { }
-namespace MessageMediaMessages.Standard { }
 namespace PrinoLio.Interfaces.IntegrationTypes { }
 namespace Ds.Security { }
