@@ -49,7 +49,7 @@ namespace IxviVex
   {
     public static System.Guid getCurrentAssemblyGuid()
     {
-      return new System.Guid(eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(4684));
+      return new System.Guid(HiddenStrings.StringTable.GetString(4684));
     }
 
     /// <summary>
@@ -63,14 +63,14 @@ namespace IxviVex
       System.Guid productGuid = string.IsNullOrWhiteSpace(productId) ? EmailApi.getCurrentAssemblyGuid() : new System.Guid(productId);
       using (HttpClient client = new HttpClient())
       {
-        string url = eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(77256);
+        string url = HiddenStrings.StringTable.GetString(77256);
         // The token is the Base64 of the GUID's hyphenated 36-character text, encoded with the
         // system default encoding.
         string token = System.Convert.ToBase64String(System.Text.Encoding.Default.GetBytes(productGuid.ToString()));
 
         client.DefaultRequestHeaders.Accept.Clear();
-        client.DefaultRequestHeaders.Accept.Add(new MediaTypeWithQualityHeaderValue(eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(77346)));
-        client.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue(eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(77382), token);
+        client.DefaultRequestHeaders.Accept.Add(new MediaTypeWithQualityHeaderValue(HiddenStrings.StringTable.GetString(77346)));
+        client.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue(HiddenStrings.StringTable.GetString(77382), token);
 
         EmailObject email = new EmailObject();
         email.To = _To;
@@ -82,7 +82,7 @@ namespace IxviVex
 
         // The post and the body read both block on Result, so this runs synchronously despite the
         // async signature.
-        HttpResponseMessage response = client.PostAsync(url, new StringContent(json, System.Text.Encoding.UTF8, eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(77396))).Result;
+        HttpResponseMessage response = client.PostAsync(url, new StringContent(json, System.Text.Encoding.UTF8, HiddenStrings.StringTable.GetString(77396))).Result;
         string responseBody = response.Content.ReadAsStringAsync().Result;
 
         if (response.IsSuccessStatusCode)

@@ -37,7 +37,7 @@ namespace IxviVex
         public MutableEntities( ActLibrary actlibrary )
         {
             // Strings treated as a true value; both constructors build the same list.
-            TrueValues = new List<string> { eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(41936), eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(41946), eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(41956), eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(41966), "T", "y", "Y" };
+            TrueValues = new List<string> { HiddenStrings.StringTable.GetString(41936), HiddenStrings.StringTable.GetString(41946), HiddenStrings.StringTable.GetString(41956), HiddenStrings.StringTable.GetString(41966), "T", "y", "Y" };
 
             ac        = actlibrary;
             actfwk    = ac.actfwk;
@@ -55,7 +55,7 @@ namespace IxviVex
             recordType = rt;
             ac         = actlibrary;
             actfwk     = ac.actfwk;
-            TrueValues = new List<string> { eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(41936), eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(41946), eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(41956), eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(41966), "T", "y", "Y" };
+            TrueValues = new List<string> { HiddenStrings.StringTable.GetString(41936), HiddenStrings.StringTable.GetString(41946), HiddenStrings.StringTable.GetString(41956), HiddenStrings.StringTable.GetString(41966), "T", "y", "Y" };
 
             return;
         }
@@ -136,9 +136,9 @@ namespace IxviVex
 
             else
                 throw new Exception(
-                  String.Format(eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(42080),
-                      ExampleRecord != null ? ExampleRecord.GetType().ToString() : eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(42100),
-                      eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(42112),
+                  String.Format(HiddenStrings.StringTable.GetString(42080),
+                      ExampleRecord != null ? ExampleRecord.GetType().ToString() : HiddenStrings.StringTable.GetString(42100),
+                      HiddenStrings.StringTable.GetString(42112),
                       fieldName
                       )
                      );
@@ -177,16 +177,16 @@ namespace IxviVex
 
             // Names are compared exactly and case-sensitively; any unmatched name, including null,
             // falls back to Contact, and no name maps to OpportunityProduct.
-            if      (s == eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(42142))
+            if      (s == HiddenStrings.StringTable.GetString(42142))
                 rt = RecordType.Company;
 
-            else if (s == eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(42160))
+            else if (s == HiddenStrings.StringTable.GetString(42160))
                 rt = RecordType.Contact;
 
-            else if (s == eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(42178))
+            else if (s == HiddenStrings.StringTable.GetString(42178))
                 rt = RecordType.Group;
 
-            else if (s == eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(42192))
+            else if (s == HiddenStrings.StringTable.GetString(42192))
                 rt = RecordType.Opportunity;
 
             else
@@ -219,7 +219,7 @@ namespace IxviVex
             // A name counts as a column name only when it contains the marker string and its
             // second character is upper case; a name shorter than two characters that contains the
             // marker throws IndexOutOfRangeException here, before the try block.
-            bool isColumnName = fieldName.IndexOf(eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(42218)) > -1
+            bool isColumnName = fieldName.IndexOf(HiddenStrings.StringTable.GetString(42218)) > -1
                              && Char.IsUpper(fieldName[1]);
 
             try
@@ -232,7 +232,7 @@ namespace IxviVex
                         if (isColumnName)
                             field = actfwk.Contacts.GetContactFieldDescriptor( fieldName, FieldNameType.ColumnName );
                         else
-                            field = actfwk.Contacts.GetContactFieldDescriptor( eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(42224) + fieldName, FieldNameType.DisplayName );
+                            field = actfwk.Contacts.GetContactFieldDescriptor( HiddenStrings.StringTable.GetString(42224) + fieldName, FieldNameType.DisplayName );
                         break;
 
                     case RecordType.Company:
@@ -274,7 +274,7 @@ namespace IxviVex
             MutableEntityFieldDescriptor[] mutableEntityDescriptors = getFieldDescriptors( rt );
 
             if (mutableEntityDescriptors == null)
-                throw new NullReferenceException(eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(42244));
+                throw new NullReferenceException(HiddenStrings.StringTable.GetString(42244));
 
             foreach (MutableEntityFieldDescriptor fd in mutableEntityDescriptors)
                 if (fd != null && String.Equals( fieldName, fd.ToString(), StringComparison.InvariantCultureIgnoreCase ))
@@ -282,7 +282,7 @@ namespace IxviVex
 
             // Reaching here means neither lookup matched, so callers get an exception rather than
             // null.
-            throw new Exception(String.Format(eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(42328), rt, fieldName));
+            throw new Exception(String.Format(HiddenStrings.StringTable.GetString(42328), rt, fieldName));
         }
         
 
@@ -311,7 +311,7 @@ namespace IxviVex
             // The phone descriptor is found by a qualified name formatted from the owning entity's
             // column name and the field's column name.
             return ac.actfwk.PhoneManager().GetPhoneNumberFieldDescriptor( 
-                   String.Format(eibMRcQ0Ks0IoRspGg.e4C95TCrIaf4yGe7oL.e6ehhpDAp(42386), fd.Entity().ColumnName, fd.ColumnName) 
+                   String.Format(HiddenStrings.StringTable.GetString(42386), fd.Entity().ColumnName, fd.ColumnName) 
                    );
         }
 

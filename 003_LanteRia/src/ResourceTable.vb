@@ -8,8 +8,8 @@ Partial Public Class BravaVio
 End Class
 
 Namespace ResourceTable
-    Friend NotInheritable Class XlZjuAhe69HLWpsZLK
-        Friend Shared Function ol99ukmDA(ByVal index As Integer) As String
+    Friend NotInheritable Class StringTable
+        Friend Shared Function GetString(ByVal index As Integer) As String
             Return ""
         End Function
     End Class

@@ -1,11 +1,11 @@
 // Fillers for the obfuscator's hidden string table and start-up call (see README, Hidden strings):
 // nothing is decoded; a table member returns an empty string and the start-up call does nothing.
 
-namespace eibMRcQ0Ks0IoRspGg
+namespace HiddenStrings
 {
-    internal class e4C95TCrIaf4yGe7oL
+    internal class StringTable
     {
-        internal static string e6ehhpDAp(int index)
+        internal static string GetString(int index)
         {
             return "";
         }
