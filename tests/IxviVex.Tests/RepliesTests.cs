@@ -1,4 +1,4 @@
-// P4 (Check for Replies) and P5 (automatic check) below the WPF-bound methods. PrinoLioDesktop.CheckForReplies
+// Check for Replies and the automatic check below the WPF-bound methods. PrinoLioDesktop.CheckForReplies
 // names WPF, so the tests run what it starts after its trial and credential checks: the worker BgwReplies_DoWork,
 // then its completion handler, against the gateway stand-in. Replies are queued at the gateway for messages sent
 // through SMSProvider.SendMessages (the plug-in's metadata) or, for other senders, through SinchSMS.

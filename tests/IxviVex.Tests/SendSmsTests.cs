@@ -1,4 +1,4 @@
-// P2 (Send SMS) and P3 (database initialisation) below the WPF-bound methods. ActPluginMain.mnuSendSMS
+// Send SMS and database initialisation below the WPF-bound methods. ActPluginMain.mnuSendSMS
 // and PrinoLioDesktop.SendSMS(List<sms>, out ContactList) name WPF, so the tests take the send form's
 // messages to the gateway stand-in through SMSProvider.SendMessages (what SendSMS calls) and record
 // each accepted message as SendSMS then does (recordHistory, SetLastSent).

@@ -1,4 +1,4 @@
-// P1 Get Started, P7 Account Settings, P8 Help & Support: SMSConfigFrm as mnuGetStarted, mnuPreferences and
+// Get Started, Account Settings, Help & Support: SMSConfigFrm as mnuGetStarted, mnuPreferences and
 // mnuHelp open it (below addPrinoLioMenus, which names WPF), over the Act! and SMS gateway stand-ins.
 using System;
 using System.ComponentModel;

@@ -1,4 +1,4 @@
-// P0 (load, logon, logoff) below the WPF-bound methods of ActPluginMain: what actapp_AfterLogon
+// The plug-in's load, logon and logoff below the WPF-bound methods of ActPluginMain: what actapp_AfterLogon
 // builds (PrinoLioDesktop, the SMS menu, the toolbar button) and what actapp_BeforeLogoff removes.
 using System;
 using System.IO;

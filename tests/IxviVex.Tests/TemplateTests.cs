@@ -1,4 +1,4 @@
-// P6 Manage Templates: frmEditTemplate as mnuEditTemplates opens it (below addPrinoLioMenus, which names WPF),
+// Manage Templates: frmEditTemplate as mnuEditTemplates opens it (below addPrinoLioMenus, which names WPF),
 // writing .sms files in the database's template folder through the file dialogs.
 using System;
 using System.IO;

@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary>
-''' One test per job L1-L7, through BravaVio as a caller uses it. The local licensing store is
+''' One test per use of BravaVio, as a caller uses it. The local licensing store is
 ''' named from hidden strings (empty here), so every read or write of it throws: those tests pin
 ''' the error. IsOnline calls wininet.dll, which Mono lacks.
 ''' </summary>
@@ -15,7 +15,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub L1_CreateForProductAndMode_TrialRecordNotWritten()
+    Public Sub CreateForProductAndMode_TrialRecordNotWritten()
         Dim licence As BravaVio = NewLicence(Mode)
         Assert.Equal("PrinoLio", licence.ProductName)
         Assert.Equal(Mode, licence.Mode)
@@ -23,7 +23,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub L2_LicenceState_NotLicensed_TrialUnreadable()
+    Public Sub LicenceState_NotLicensed_TrialUnreadable()
         Dim licence As BravaVio = NewLicence(Mode)
         Assert.False(licence.IsLicensed())
         Assert.Equal(0, licence.LicenseDaysLeft)
@@ -36,7 +36,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub L3_LookUpKey_EndsInOnlineCheck()
+    Public Sub LookUpKey_EndsInOnlineCheck()
         Dim licence As BravaVio = NewLicence(Mode)
         Dim before As Integer = Calls.Count
         Dim ex As Exception = Assert.Throws(Of Exception)(Function() licence.GetLicensingDataForSerial("MADE-UP-KEY-1234"))
@@ -45,7 +45,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub L4_RegisterKey_RefusedByServer()
+    Public Sub RegisterKey_RefusedByServer()
         Dim licence As BravaVio = NewLicence(Mode)
         Dim data As New BravaVio.LicensingData With {.Serial = "MADE-UP-KEY-1234", .NumberOfLicenses = 1, .Type = Mode}
         data.LicensedObjects.Add(New BravaVio.LicensedObject(licence.GetLicensedObjectType(), licence.GetLicensedObjectName(), licence.GetLicensedObject(), "", Environment.MachineName, "", False, DateTimeOffset.Now))
@@ -56,7 +56,7 @@ Public Class JobTests
 
     ' A key in the "QCS" series is cleaned of substrings held in the hidden table: .Replace("", "") throws.
     <Fact>
-    Public Sub L4_RegisterQcsKey_EndsInHiddenStrings()
+    Public Sub RegisterQcsKey_EndsInHiddenStrings()
         Dim licence As BravaVio = NewLicence(Mode)
         Dim data As New BravaVio.LicensingData With {.Serial = "QCS-1234", .NumberOfLicenses = 1, .Type = Mode}
         Calls.Clear()
@@ -65,19 +65,19 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub L5_ApplyRenewalCode_EndsInStoreError()
+    Public Sub ApplyRenewalCode_EndsInStoreError()
         Dim licence As BravaVio = NewLicence(Mode)
         AssertStoreError(Assert.Throws(Of Exception)(Function() licence.ApplyRenewalCode("RENEW-1")))
     End Sub
 
     <Fact>
-    Public Sub L6_Unregister_EndsInOnlineCheck()
+    Public Sub Unregister_EndsInOnlineCheck()
         Dim licence As BravaVio = NewLicence(Mode)
         Assert.Throws(Of DllNotFoundException)(Function() licence.Unregister())
     End Sub
 
     <Fact>
-    Public Sub L7_LocalData_ObjectOfTheWindowsUser()
+    Public Sub LocalData_ObjectOfTheWindowsUser()
         Dim licence As BravaVio = NewLicence(Mode)
         Dim user As String = Environment.UserDomainName & "\" & Environment.UserName
         Assert.Equal(user, licence.GetLicensedObject())

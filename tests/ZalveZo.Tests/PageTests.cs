@@ -20,7 +20,7 @@ namespace ZalveZo.Tests
         static Browser Delete(Browser page) => page.Post("Wizard1$btnDelete", "Delete");
 
         [Fact]
-        public void W1_Open_ShowsTitleTrialStateDaysLeftPurchaseLinkAndLoadsUsers()
+        public void Open_ShowsTitleTrialStateDaysLeftPurchaseLinkAndLoadsUsers()
         {
             var page = new Browser(server.BaseUrl + "Default.aspx");
 
@@ -36,7 +36,7 @@ namespace ZalveZo.Tests
         }
 
         [Fact]
-        public void W2_NextWithEmptyOrRefusedKey_AlertsAndStaysOnTheKeyStep()
+        public void NextWithEmptyOrRefusedKey_AlertsAndStaysOnTheKeyStep()
         {
             var page = new Browser(server.BaseUrl + "Default.aspx").Post("Wizard1$StartNavigationTemplateContainerID$StartNextButton", "Next");
 
@@ -50,7 +50,7 @@ namespace ZalveZo.Tests
         }
 
         [Fact]
-        public void W3_AddUser_ThenSelectAndDeleteTheRow()
+        public void AddUser_ThenSelectAndDeleteTheRow()
         {
             var page = Add(Seats("seats=2&held=Allison@ActDemo"), "Juliette");
             Assert.Equal(2, page.Rows.Count);
@@ -63,7 +63,7 @@ namespace ZalveZo.Tests
         }
 
         [Fact]
-        public void W4_Finish_RegistrationRefused_CouldNotBeActivated()
+        public void Finish_RegistrationRefused_CouldNotBeActivated()
         {
             var page = Add(Seats("seats=1"), "Chris").Post("Wizard1$FinishNavigationTemplateContainerID$FinishButton", "Finish");
 
