@@ -1,5 +1,5 @@
 // Stands in for the vendor's licence server: the LanteRia SOAP service that the licensing
-// library (003_LanteRia, class LanteRia.LanteRia) calls. It listens on 127.0.0.1 and refuses
+// library (LanteRia, class LanteRia.LanteRia) calls. It listens on 127.0.0.1 and refuses
 // every call: Login hands out no token, RefreshToken answers false, and every other operation
 // answers a WebServiceResponse with Success false and an error message. It never grants anything.
 using System;

@@ -10,7 +10,7 @@ namespace ZalveZo.Tests
     using System.Text.RegularExpressions;
 
     /// <summary>
-    /// Serves a copy of the page's site (plus Seats.aspx, see SeatsPage) through 001_ZalveZo/start.sh:
+    /// Serves a copy of the page's site (plus Seats.aspx, see SeatsPage) through ZalveZo/start.sh:
     /// the licence-server stand-in, fastcgi-mono-server4 and nginx on 127.0.0.1.
     /// </summary>
     public sealed class PageServer : IDisposable
@@ -23,8 +23,8 @@ namespace ZalveZo.Tests
             // The test assembly's own folder (Location may be a shadow copy).
             string self = new Uri(typeof(PageServer).Assembly.CodeBase).LocalPath, root = Path.GetDirectoryName(self);
             while (!File.Exists(Path.Combine(root, "BackEnd.sln"))) root = Path.GetDirectoryName(root);
-            string src = Path.Combine(root, "001_ZalveZo", "src"), site = Path.Combine(temp, "site");
-            script = Path.Combine(root, "001_ZalveZo", "start.sh");
+            string src = Path.Combine(root, "ZalveZo", "src"), site = Path.Combine(temp, "site");
+            script = Path.Combine(root, "ZalveZo", "start.sh");
 
             Directory.CreateDirectory(Path.Combine(site, "bin"));
             foreach (var name in new[] { "Default.aspx", "Global.asax", "web.config" })
