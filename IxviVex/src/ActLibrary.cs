@@ -749,8 +749,7 @@ namespace IxviVex
             for (int i = 0; i < Data.Length; ++i)
             {
                 char c = Data[i];
-                bool flag = !INVALIDPATHCHARACTERS.Contains(c);
-                if (flag)
+                if (!INVALIDPATHCHARACTERS.Contains(c))
                 {
                     Filename = Filename + c;
                 }
@@ -771,8 +770,7 @@ namespace IxviVex
             for (int i = 0; i < Data.Length; ++i)
             {
                 char c = Data[i];
-                bool flag = INVALIDPATHCHARACTERS.Contains(c);
-                if (flag)
+                if (INVALIDPATHCHARACTERS.Contains(c))
                 {
                     Filename = Filename + REPLACE_CHAR;
                 }
@@ -1227,8 +1225,7 @@ namespace IxviVex
             }
             else
             {
-                bool flag = _EmailAddress.ToString() != string.Empty;
-                if (flag)
+                if (_EmailAddress.ToString() != string.Empty)
                 {
                     
                         string pattern = @"^([0-9a-zA-Z]([-\.\w]*[0-9a-zA-Z])*@([0-9a-zA-Z][-\w]*[0-9a-zA-Z]\.)+[a-zA-Z]{2,9})$";

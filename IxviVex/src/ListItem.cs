@@ -63,14 +63,12 @@ namespace IxviVex
     public override bool Equals(object obj)
     {
       ListItem li = obj as ListItem;
-      bool isnull = li == null;
-      if (isnull)
+      if (li == null)
       {
         return false;
       }
 
-      bool result = Display == li.Display;
-      return result;
+      return Display == li.Display;
     }
   }
 

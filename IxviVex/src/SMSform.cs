@@ -54,22 +54,18 @@ namespace IxviVex
                     Close();
                     return;
                 }
-                bool success = e.Result != null;
-                if (success)
+                if (e.Result != null)
                 {
-                    bool flag = e.Result is List<SMS.sms>;
-                    if (flag)
+                    if (e.Result is List<SMS.sms>)
                     {
                         List<SMS.sms> lstListtext = e.Result as List<SMS.sms>;
-                        bool flag3 = lstListtext != null && lstListtext.Count > 0;
-                        if (flag3)
+                        if (lstListtext != null && lstListtext.Count > 0)
                         {
                             string strListtext = lstListtext[0].sendStatus;
                             // Only the first entry's status is inspected, because
                             // SendMessage_DoWork stores the batch result on index 0 only. An empty
                             // status or one containing "statusCode=201" counts as success.
-                            bool flag2 = string.IsNullOrEmpty(strListtext) || strListtext.Contains("statusCode=201");
-                            if (flag2)
+                            if (string.IsNullOrEmpty(strListtext) || strListtext.Contains("statusCode=201"))
                             {
                                 foreach (SMS.sms objListtext in lstListtext)
                                 {
@@ -77,8 +73,7 @@ namespace IxviVex
                                     // where the history is recorded. Entries whose contact is not
                                     // found are skipped without notice.
                                     Contact currentContactWork = SMS.PrinoLioDesktop.instance.al.Contacts.GetContactBy_Id(objListtext.contactId);
-                                    bool flag4 = currentContactWork != null;
-                                    if (flag4)
+                                    if (currentContactWork != null)
                                     {
                                         ((SMS.PrinoLioDesktop)app).recordHistory(currentContactWork, ((SMS.PrinoLioDesktop)app).al.Users.GetMyRecord(null), objListtext.phoneNumber, txtMessage.Text, objListtext.messageId == null ? "" : objListtext.messageId.ToString(), txtReplyEmail.Text, SMS.ActionType.Send);
                                         SetLastSent(app, currentContactWork, DateTime.Now);
@@ -100,8 +95,7 @@ namespace IxviVex
                     else if (e.Result is SMS.sms)
                     {
                         SMS.sms objListtext = e.Result as SMS.sms;
-                        bool flag2 = string.IsNullOrEmpty(objListtext.sendStatus) || objListtext.sendStatus.Contains("statusCode=201");
-                        if (flag2)
+                        if (string.IsNullOrEmpty(objListtext.sendStatus) || objListtext.sendStatus.Contains("statusCode=201"))
                         {
                             // A single send records history against currentcontact rather than
                             // looking up the "to" value.
@@ -125,34 +119,31 @@ namespace IxviVex
         [MethodImpl(MethodImplOptions.NoInlining)]
         private void SendMessage_DoWork(object sender, DoWorkEventArgs e)
         {
-            bool flag = e.Argument is SMS.sms;
+            bool singleMessage = e.Argument is SMS.sms;
             // An account with its own key sends through the gateway (SendSMS records each history);
             // the trial send below is for trial accounts only.
             if (((SMS.PrinoLioDesktop)app).settings.inTrial != true)
             {
-                List<SMS.sms> messages = flag ? new List<SMS.sms> { (SMS.sms)e.Argument } : (List<SMS.sms>)e.Argument;
+                List<SMS.sms> messages = singleMessage ? new List<SMS.sms> { (SMS.sms)e.Argument } : (List<SMS.sms>)e.Argument;
                 e.Result = ((SMS.PrinoLioDesktop)app).SendSMS(messages, out ContactList failedToSendTo);
                 return;
             }
             checked
             {
-                if (flag)
+                if (singleMessage)
                 {
                     SMS.sms objListtext = e.Argument as SMS.sms;
-                    bool success = objListtext != null;
-                    if (success)
+                    if (objListtext != null)
                     {
                         // Exceptions thrown here do not reach the UI thread directly; the worker
                         // reports them when it completes.
-                        bool flag3 = currentcontact == null;
-                        if (flag3)
+                        if (currentcontact == null)
                         {
                             throw new Exception("Unable to locate contact specified in send message request");
                         }
                         // The opt-out check runs before anything is sent, so an opted-out contact
                         // never gets a single message.
-                        bool flag2 = ((SMS.PrinoLioDesktop)app).hasOptedOut(currentcontact);
-                        if (flag2)
+                        if (((SMS.PrinoLioDesktop)app).hasOptedOut(currentcontact))
                         {
                             throw new Exception("Unable to send message because recipient has opted out of receiving SMS messages.");
                         }
@@ -165,19 +156,16 @@ namespace IxviVex
                 }
                 else
                 {
-                    bool flag4 = !(e.Argument is List<SMS.sms>);
-                    if (!flag4)
+                    if (e.Argument is List<SMS.sms>)
                     {
                         List<SMS.sms> lstListtext = e.Argument as List<SMS.sms>;
                         // The whole list is sent in one call, and the returned status applies to
                         // the batch as a whole.
                         String result = SMS.PrinoLioDesktop.SendTrial(lstListtext, ((SMS.PrinoLioDesktop)app).settings.trialAccount).Result;
 
-                        bool flag5 = lstListtext != null;
-                        if (flag5)
+                        if (lstListtext != null)
                         {
-                            bool flag6 = lstListtext.Count > 0;
-                            if (flag6)
+                            if (lstListtext.Count > 0)
                             {
                                 // Only the first entry carries the batch status. The completion
                                 // handler reads index 0 alone.
@@ -217,8 +205,7 @@ namespace IxviVex
             UpdateCharacterCount();
             // Typed edits are kept as the template only in lookup mode. Otherwise the template is
             // dropped, so a later UpdateMessageText call does not replace what the user typed.
-            bool flag = !string.IsNullOrEmpty(TemplateText);
-            if (flag)
+            if (!string.IsNullOrEmpty(TemplateText))
             {
                 if (rbLookup.Checked)
                 {
@@ -285,11 +272,9 @@ namespace IxviVex
             txtMessage.TextChanged -= txtMessage_TextChanged;
             if (!string.IsNullOrEmpty(TemplateText))
             {
-                bool flag = ccbContacts != null && ccbContacts.Visible;
-                if (flag)
+                if (ccbContacts != null && ccbContacts.Visible)
                 {
-                    bool flag2 = ccbContacts.CheckedItems.Count > 1;
-                    if (flag2)
+                    if (ccbContacts.CheckedItems.Count > 1)
                     {
                         // With more than one checked contact the template stays unmerged, because
                         // no single contact's fields apply to all recipients.
@@ -304,8 +289,7 @@ namespace IxviVex
                 {
                     // Lookup mode, or an activity with more than one contact, also keeps the raw
                     // template for the same reason.
-                    bool flag3 = rbLookup.Checked || (currentactivity != null && currentlookup != null && currentlookup.Count > 1);
-                    if (flag3)
+                    if (rbLookup.Checked || (currentactivity != null && currentlookup != null && currentlookup.Count > 1))
                     {
                         txtMessage.Text = TemplateText;
                     }
@@ -327,8 +311,7 @@ namespace IxviVex
             OpenFileDialog dialog = new OpenFileDialog();
             dialog.InitialDirectory = ((SMS.PrinoLioDesktop)app).al.templatepath;
             dialog.Filter = "Text Files (*.txt)|*.txt|All Files (*.*)|*.*";
-            bool flag = dialog.ShowDialog() == DialogResult.OK;
-            if (flag)
+            if (dialog.ShowDialog() == DialogResult.OK)
             {
                 // The whole file becomes the template and is then merged for the current contact
                 // where merging applies.
@@ -347,8 +330,7 @@ namespace IxviVex
             dialog.Filter = "Text Files (*.txt)|*.txt|All Files (*.*)|*.*";
             dialog.DefaultExt = "txt";
             dialog.FileName = "Short-Message.txt";
-            bool flag = dialog.ShowDialog() == DialogResult.OK;
-            if (flag)
+            if (dialog.ShowDialog() == DialogResult.OK)
             {
                 // Passing false overwrites an existing file instead of appending to it.
                 StreamWriter writer = new StreamWriter(dialog.FileName, false);
