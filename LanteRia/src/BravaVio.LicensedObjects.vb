@@ -169,7 +169,7 @@ Partial Public Class BravaVio
         End Sub
 
         Private Shared Function GetResourceString(ByVal index As Integer) As String
-            Return CStr(ResourceTable.StringTable.GetString(index))
+            Return ResourceTable.StringTable.GetString(index)
         End Function
 
     End Class

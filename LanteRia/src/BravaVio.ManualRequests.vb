@@ -151,18 +151,18 @@ Partial Public Class BravaVio
     <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)> _
     Friend Function SerializeObjectXML(ByVal Input As Object) As String
         ' Input must not be Nothing, since its run-time type drives the serializer.
-        Dim x As New XmlSerializer(Input.GetType())
-        Dim y As New IO.MemoryStream
-        x.Serialize(y, Input)
-        Return StreamToString(y)
+        Dim serializer As New XmlSerializer(Input.GetType())
+        Dim buffer As New IO.MemoryStream
+        serializer.Serialize(buffer, Input)
+        Return StreamToString(buffer)
     End Function
 
     <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)> _
     Private Sub RefreshToken()
         Dim CurrentTime As DateTimeOffset = DateTimeOffset.Now
-        ' A never-set _lastRefreshTime2 has zero ticks, so the first call always passes the
+        ' A never-set _lastTokenRefreshTime has zero ticks, so the first call always passes the
         ' 20-minute check. For example, 19.9 minutes skips the refresh and 20.0 minutes runs it.
-        Dim Elapsed As TimeSpan = TimeSpan.FromTicks(CurrentTime.Ticks - _lastRefreshTime2.Ticks)
+        Dim Elapsed As TimeSpan = TimeSpan.FromTicks(CurrentTime.Ticks - _lastTokenRefreshTime.Ticks)
 
         If Elapsed.TotalMinutes >= 20 Then
             Dim bravaVioServer As New LanteRia.LanteRia

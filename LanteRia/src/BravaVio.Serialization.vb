@@ -125,10 +125,10 @@ Partial Public Class BravaVio
         ''' </summary>
         <XmlElement("Name")> Public Property NameForXML As String
             Get
-                Return CStr(HtmlEncodeValue(Name))
+                Return HtmlEncodeValue(Name)
             End Get
             Set(value As String)
-                Name = CStr(HtmlDecodeValue(value))
+                Name = HtmlDecodeValue(value)
             End Set
         End Property
         Public Property Type As LicensedObjectType
@@ -136,30 +136,30 @@ Partial Public Class BravaVio
         <XmlIgnore> Public Property ID As String
         <XmlElement("ID")> Public Property IDForXML As String
             Get
-                Return CStr(HtmlEncodeValue(ID))
+                Return HtmlEncodeValue(ID)
             End Get
             Set(value As String)
-                ID = CStr(HtmlDecodeValue(value))
+                ID = HtmlDecodeValue(value)
             End Set
         End Property
 
         <XmlIgnore> Public Property DBName As String
         <XmlElement("DBName")> Public Property DBNameForXML As String
             Get
-                Return CStr(HtmlEncodeValue(DBName))
+                Return HtmlEncodeValue(DBName)
             End Get
             Set(value As String)
-                DBName = CStr(HtmlDecodeValue(value))
+                DBName = HtmlDecodeValue(value)
             End Set
         End Property
 
         <XmlIgnore> Public Property MachineName As String
         <XmlElement("MachineName")> Public Property MachineNameForXML As String
             Get
-                Return CStr(HtmlEncodeValue(MachineName))
+                Return HtmlEncodeValue(MachineName)
             End Get
             Set(value As String)
-                MachineName = CStr(HtmlDecodeValue(value))
+                MachineName = HtmlDecodeValue(value)
             End Set
         End Property
 
@@ -167,10 +167,10 @@ Partial Public Class BravaVio
         <XmlIgnore> Public Property SerialNumber As String
         <XmlElement("SerialNumber")> Public Property SerialNumberForXML As String
             Get
-                Return CStr(HtmlEncodeValue(SerialNumber))
+                Return HtmlEncodeValue(SerialNumber)
             End Get
             Set(value As String)
-                SerialNumber = CStr(HtmlDecodeValue(value))
+                SerialNumber = HtmlDecodeValue(value)
             End Set
         End Property
     End Class

@@ -16,7 +16,7 @@ Partial Public Class BravaVio
     'Variable holding the default trial duration
     Private ExpiryOffset As TimeSpan = New TimeSpan(DateTime.Now.AddMonths(1).Ticks - DateTime.Now.Ticks)
     Private ClientIdentifier As String = ""
-    Private _lastRefreshTime2 As DateTimeOffset = DateTimeOffset.MinValue
+    Private _lastTokenRefreshTime As DateTimeOffset = DateTimeOffset.MinValue
     Private _lastRefreshTime As DateTimeOffset = DateTimeOffset.MinValue
     Private _configValue As String = ""
     ''' <summary>
@@ -26,10 +26,9 @@ Partial Public Class BravaVio
     Private _serialValue As String = ""
     Private _fallbackLicensedObject As String = ""
 
-    Private Function TrustAllCertificateCallback(sender As Object, cert As X509Certificate, chain As X509Chain, errors As SslPolicyErrors) As Boolean
-        ' The name does not match the behaviour. A certificate is accepted only when
-        ' SslPolicyErrors is None, so any name, chain or missing-certificate error rejects the
-        ' connection.
+    Private Function AcceptValidCertificateCallback(sender As Object, cert As X509Certificate, chain As X509Chain, errors As SslPolicyErrors) As Boolean
+        ' A certificate is accepted only when SslPolicyErrors is None, so any name, chain or
+        ' missing-certificate error rejects the connection.
         Return errors = SslPolicyErrors.None
     End Function
 
@@ -71,7 +70,7 @@ Partial Public Class BravaVio
             ' ServicePointManager settings are process-wide. They replace revocation checking and
             ' the validation callback for every HTTPS request in the AppDomain, not only the
             ' licensing calls.
-            ServicePointManager.ServerCertificateValidationCallback = AddressOf TrustAllCertificateCallback
+            ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptValidCertificateCallback
         Catch Err As Exception
         End Try
 
@@ -109,7 +108,7 @@ Partial Public Class BravaVio
 
         Try
             ServicePointManager.CheckCertificateRevocationList = False
-            ServicePointManager.ServerCertificateValidationCallback = AddressOf TrustAllCertificateCallback
+            ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptValidCertificateCallback
         Catch Err As Exception
         End Try
 
@@ -146,7 +145,7 @@ Partial Public Class BravaVio
 
         Try
             ServicePointManager.CheckCertificateRevocationList = False
-            ServicePointManager.ServerCertificateValidationCallback = AddressOf TrustAllCertificateCallback
+            ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptValidCertificateCallback
         Catch Err As Exception
         End Try
 

@@ -99,8 +99,7 @@ Partial Module SharedUtilities
             Input = DecodeHex(Input)
         End If
 
-        Dim ITArray() As Byte
-        ITArray = StringToByteArray(Input)
+        Dim cipherBytes() As Byte = StringToByteArray(Input)
 
         ' The decryptor is built once, from the key and IV in force at the first Decrypt call, and
         ' then reused. Later changes to EncryptionKey or EncryptionIV affect Encrypt but not
@@ -112,7 +111,7 @@ Partial Module SharedUtilities
         End If
 
         Try
-            Return ByteArrayToString(CachedDecryptor.TransformFinalBlock(ITArray, 0, ITArray.Length))
+            Return ByteArrayToString(CachedDecryptor.TransformFinalBlock(cipherBytes, 0, cipherBytes.Length))
         Catch ex As Exception
             Return Input
         End Try
@@ -623,8 +622,7 @@ Partial Module SharedUtilities
         If GStr(check).Trim.Length <> 0 Then
             Return check
         Else
-            check = ret
-            Return check
+            Return ret
         End If
 
     End Function
@@ -656,8 +654,7 @@ Partial Module SharedUtilities
         If GStr(check).Trim.Length <> 0 Then
             Return check
         Else
-            check = ret
-            Return check
+            Return ret
         End If
 
     End Function
@@ -781,17 +778,17 @@ Partial Module SharedUtilities
     ''' </summary>
     <System.Runtime.CompilerServices.MethodImpl(MethodImplOptions.NoInlining)> _
     Friend Function MD5(ByVal Seed As String) As String
-        Dim X As Integer
-        Dim bt() As Byte
-        Dim serv() As Byte
+        Dim i As Integer
+        Dim seedBytes() As Byte
+        Dim hash() As Byte
 
-        bt = Encoding.ASCII.GetBytes(Seed)
+        seedBytes = Encoding.ASCII.GetBytes(Seed)
 
-        serv = (New System.Security.Cryptography.MD5CryptoServiceProvider).ComputeHash(bt)
+        hash = (New System.Security.Cryptography.MD5CryptoServiceProvider).ComputeHash(seedBytes)
 
-        Dim Builder As New System.Text.StringBuilder(serv.Length)
-        For X = 0 To serv.Length - 1
-            Builder.Append(serv(X).ToString("x2"))
+        Dim Builder As New System.Text.StringBuilder(hash.Length)
+        For i = 0 To hash.Length - 1
+            Builder.Append(hash(i).ToString("x2"))
         Next
 
         Return Builder.ToString()
@@ -808,14 +805,14 @@ Partial Module SharedUtilities
     <System.Runtime.CompilerServices.MethodImpl(MethodImplOptions.NoInlining)> _
     Friend Function GetRegistryName(ByVal Input As String) As String
         Dim ctr As Integer
-        Dim ouvalue As New StringBuilder()
+        Dim registryName As New StringBuilder()
 
         For ctr = 0 To Input.Length - 1
             If Char.IsLetterOrDigit(Input(ctr)) Then
-                ouvalue.Append(Input(ctr))
+                registryName.Append(Input(ctr))
             End If
         Next
-        Return ouvalue.ToString
+        Return registryName.ToString
     End Function
 
 #End Region
@@ -825,8 +822,8 @@ Partial Module SharedUtilities
     <System.Runtime.CompilerServices.MethodImpl(MethodImplOptions.NoInlining)> _
     Friend Function GetConnectionString(ByVal ACTFM As Object) As String
         Try
-            Dim PrivateFields As System.Reflection.FieldInfo
-            Dim FieldArray() As System.Reflection.FieldInfo
+            Dim field As System.Reflection.FieldInfo
+            Dim fields() As System.Reflection.FieldInfo
             Dim ctr As Integer
 
             ' While the cached key equals the MasterDatabase of the object passed in, the cached
@@ -835,23 +832,23 @@ Partial Module SharedUtilities
                 ' The search depends on the private fields of DataConnection's own type. It takes
                 ' the first field whose current value is a SqlConnection, so a change in that
                 ' type's layout changes what is found.
-                FieldArray = ACTFM.DataConnection.GetType.GetFields(Reflection.BindingFlags.NonPublic _
+                fields = ACTFM.DataConnection.GetType.GetFields(Reflection.BindingFlags.NonPublic _
                 Or Reflection.BindingFlags.Instance)
 
                 ctr = 0
-                While ctr < FieldArray.Length
-                    PrivateFields = FieldArray(ctr)
+                While ctr < fields.Length
+                    field = fields(ctr)
 
                     ' Type.ToString gives the mixed-case full type name, so this upper-case
                     ' literal matches only because Option Compare Text makes = ignore case. Under
                     ' Option Compare Binary no field would match and the function would return "".
-                    If PrivateFields.GetValue(ACTFM.DataConnection).GetType.ToString = "SYSTEM.DATA.SQLCLIENT.SQLCONNECTION" Then
+                    If field.GetValue(ACTFM.DataConnection).GetType.ToString = "SYSTEM.DATA.SQLCLIENT.SQLCONNECTION" Then
                         ' String.Replace is ordinal and ignores Option Compare Text, so only the
                         ' exact text "Pooling=False" is removed. For example, "Data
                         ' Source=S;Pooling=False;" becomes "Data Source=S;;" and pooling falls
                         ' back to its default. If that connection was opened without Persist
                         ' Security Info, the string read here no longer holds the password.
-                        CachedConnectionString = PrivateFields.GetValue(ACTFM.DataConnection).ConnectionString.ToString().Replace("Pooling=False", "")
+                        CachedConnectionString = field.GetValue(ACTFM.DataConnection).ConnectionString.ToString().Replace("Pooling=False", "")
                         Return CachedConnectionString
                     End If
                     ctr += 1
