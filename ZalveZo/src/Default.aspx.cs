@@ -24,7 +24,7 @@ namespace ZalveZo
         private const String CurrentWizardStepViewStateKey = "CurrentWizardStep";
 
         private BravaVio serial;
-        private Object serialOrigin;
+        private Object framework;
         private String currentWizardStep;
         private BravaVio.LicensingData licData;
         private List<Act.Framework.Users.User> g_ActiveUsers;
@@ -89,14 +89,14 @@ namespace ZalveZo
             // The page cannot work without both the licensing object and the framework from the
             // session; either missing ends the request with an exception.
             serial = Session["BravaVio"] as BravaVio;
-            serialOrigin = ((Act.Web.Framework.Core.SessionManager)ACTSessionManager).Framework;
+            framework = ((Act.Web.Framework.Core.SessionManager)ACTSessionManager).Framework;
 
             if (serial == null)
             {
                 throw new ArgumentNullException(Strings.Default__aba);
             }
 
-            if (serialOrigin == null)
+            if (framework == null)
             {
                 throw new ArgumentNullException(Strings.Default_Table);
             }
@@ -190,7 +190,7 @@ namespace ZalveZo
                 {
                     // No key entered, stay on the serial entry step.
                     Wizard1.ActiveStepIndex--;
-                    results("Operation Cancelled");
+                    ShowAlert("Operation Cancelled");
                 }
                 else if (!CheckSerial())
                 {
@@ -204,11 +204,11 @@ namespace ZalveZo
             currentWizardStep = Wizard1.ActiveStep.Name;
         }
 
-        private void results(string v)
+        private void ShowAlert(string text)
         {
             // Encoding lets messages containing quotes or line breaks (such as the NewLine in the
             // Finish error) sit inside the JavaScript string literal.
-            string message = HttpUtility.JavaScriptStringEncode(v);
+            string message = HttpUtility.JavaScriptStringEncode(text);
             // The fixed key means only one alert is registered per request; a second call with the
             // same key and type is not added again.
             ScriptManager.RegisterStartupScript(this, this.GetType(), "MyKey", "alert(\"" + message + "\");", true);
@@ -238,11 +238,11 @@ namespace ZalveZo
                 // invalid key; any other error is shown with its raw message appended.
                 if (ex.Message.ToUpper().Contains(Strings.ActivationWizardForm_CheckSerial_))
                 {
-                    results(String.Format(Strings.ActivationWizardForm_CheckSerial_The_license_key__0__appears_to_be_invalid__Please_try_again_, tbLicenseKey.Text));
+                    ShowAlert(String.Format(Strings.ActivationWizardForm_CheckSerial_The_license_key__0__appears_to_be_invalid__Please_try_again_, tbLicenseKey.Text));
                 }
                 else
                 {
-                    results(String.Format(Strings.ActivationWizardForm_CheckSerial_, tbLicenseKey.Text) + ex.Message);
+                    ShowAlert(String.Format(Strings.ActivationWizardForm_CheckSerial_, tbLicenseKey.Text) + ex.Message);
                 }
 
                 serialUpdated = false;
@@ -258,7 +258,7 @@ namespace ZalveZo
             // Exit the wizard if a valid serial number was not found.
             if (licData == null)
             {
-                results(String.Format(Strings.ActivationWizardForm_CheckSerial_The_license_key__0__appears_to_be_invalid__Please_try_again_, tbLicenseKey.Text));
+                ShowAlert(String.Format(Strings.ActivationWizardForm_CheckSerial_The_license_key__0__appears_to_be_invalid__Please_try_again_, tbLicenseKey.Text));
                 serialUpdated = false;
                 return serialUpdated;
             }
@@ -335,10 +335,9 @@ namespace ZalveZo
 
         private void RefreshAllowedUsers()
         {
-            DataTable dt = default(DataTable);
-            dt = new System.Data.DataTable();
+            DataTable dt = new DataTable();
             int liIndex;
-            DataRow dr = default(DataRow);
+            DataRow dr;
 
             // Create the columns.
             dt.Columns.Add("userName");
@@ -406,7 +405,7 @@ namespace ZalveZo
                 // Register the serial.
                 if (!serial.RegisterSerial(licData))
                 {
-                    results(Strings.ActivationWizardForm_wizardControl1_FinishClick_The_license_could_not_be_activated_);
+                    ShowAlert(Strings.ActivationWizardForm_wizardControl1_FinishClick_The_license_could_not_be_activated_);
                     e.Cancel = true;
                 }
                 else
@@ -416,7 +415,7 @@ namespace ZalveZo
             }
             catch (Exception ex)
             {
-                results(Strings.ActivationWizardForm_wizardControl1_FinishClick_The_license_could_not_be_activated_ + Environment.NewLine + Strings.Error_ + ex.Message);
+                ShowAlert(Strings.ActivationWizardForm_wizardControl1_FinishClick_The_license_could_not_be_activated_ + Environment.NewLine + Strings.Error_ + ex.Message);
                 e.Cancel = true;
             }
         }
@@ -470,7 +469,7 @@ namespace ZalveZo
             if (licData.LicensedObjects.FirstOrDefault(x => x.Name.ToLower() == user.UserLogOn.ToLower()
                 && x.DBName.ToLower() == sDBName.ToLower()) != null)
             {
-                results(String.Format(Strings.ActivationWizardForm_btnAddUser_Click_The_user__0__has_already_been_activated_for_the_database__1_,
+                ShowAlert(String.Format(Strings.ActivationWizardForm_btnAddUser_Click_The_user__0__has_already_been_activated_for_the_database__1_,
                                         user.UserLogOn, sDBName));
             }
             else
