@@ -110,11 +110,8 @@ namespace IxviVex
                 dir = ".";
 
             bool createDir = !Directory.Exists(dir);
-            if (true)
-            {
-                if (createDir)
-                    Directory.CreateDirectory(dir);
-            }
+            if (createDir)
+                Directory.CreateDirectory(dir);
 
             string fNameMain = Path.GetFileNameWithoutExtension(filename);
 
@@ -227,11 +224,8 @@ namespace IxviVex
         {
             bool templateEmpty = string.IsNullOrWhiteSpace(logFileNameTemplate);
             bool cont = !templateEmpty;
-            if (true)
-            {
-                if (!cont)
-                    return;
-            }
+            if (!cont)
+                return;
 
             int cnt = 0;
             FileInfo fi = new FileInfo(currentLogFilename);
@@ -247,31 +241,25 @@ namespace IxviVex
             foreach (FileInfo fileInfo in logFilenames)
             {
                 bool isOld = fileInfo.CreationTimeUtc < dt;
-                if (true)
-                {
-                    if (!isOld)
-                        continue;
+                if (!isOld)
+                    continue;
 
-                    try
-                    {
-                        fileInfo.Delete();
-                        cnt = cnt + 1;
-                    }
-                    catch
-                    {
-                        // A file that cannot be deleted is skipped without logging, and it is not
-                        // counted.
-                        continue;
-                    }
+                try
+                {
+                    fileInfo.Delete();
+                    cnt = cnt + 1;
+                }
+                catch
+                {
+                    // A file that cannot be deleted is skipped without logging, and it is not
+                    // counted.
+                    continue;
                 }
             }
-            if (true)
-            {
-                // The count is written through WriteLine, so it is logged only when a writer or
-                // CurrentLog is active.
-                if (cnt > 0)
-                    WriteLine($"{cnt} old log file{(cnt == 1 ? "" : "s")} deleted");
-            }
+            // The count is written through WriteLine, so it is logged only when a writer or
+            // CurrentLog is active.
+            if (cnt > 0)
+                WriteLine($"{cnt} old log file{(cnt == 1 ? "" : "s")} deleted");
 
             return;
         }
@@ -288,26 +276,20 @@ namespace IxviVex
             // True when a partial line is pending, not when this is the first line;
             // whitespace-only text counts as no pending line.
             bool firstLine = !string.IsNullOrWhiteSpace(currentLine);
-            if (true)
-            {
-                if (firstLine)
-                    return text;
-            }
+            if (firstLine)
+                return text;
 
             // An explicit true or false wins; null falls back to DefaultIncludeTimestamp, and a
             // null default means no timestamp.
             bool ts = timestamped == true || (timestamped == null && DefaultIncludeTimestamp == true);
-            if (true)
+            if (ts)
             {
-                if (ts)
-                {
-                    // The prefix looks like "yyyy-MM-dd HH:mm:ss - ", in local time.
-                    string formatted = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + " - ";
-                    return formatted + text;
-                }
-                else
-                    return text;
+                // The prefix looks like "yyyy-MM-dd HH:mm:ss - ", in local time.
+                string formatted = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + " - ";
+                return formatted + text;
             }
+            else
+                return text;
         }
 
         #region WRITERS
@@ -333,11 +315,8 @@ namespace IxviVex
             if (storeLine)
                 ErrorLog.AppendLine(text);
 
-            if (true)
-            {
-                if (WriteToConsole)
-                    Console.Out.WriteLine("ERR: " + text);
-            }
+            if (WriteToConsole)
+                Console.Out.WriteLine("ERR: " + text);
 
             if (wtrError != null)
                 wtrError.WriteLine(text);
@@ -358,36 +337,27 @@ namespace IxviVex
             bool shouldWrite = wtr != null;
             if (shouldWrite)
             {
-                if (true)
+                if (isVerbose == true && VerboseLogging)
                 {
-                    if (isVerbose == true && VerboseLogging)
-                    {
-                        wtr.Write(formattedText);
-                        currentLine += formattedText;
-                    }
-                    else if (isVerbose != true)
-                    {
-                        wtr.Write(formattedText);
-                        currentLine += formattedText;
-                    }
+                    wtr.Write(formattedText);
+                    currentLine += formattedText;
+                }
+                else if (isVerbose != true)
+                {
+                    wtr.Write(formattedText);
+                    currentLine += formattedText;
                 }
             }
             bool storeLine = storeCurrentLog && CurrentLog != null;
             if (storeLine)
                 CurrentLog.Append(formattedText);
 
-            if (true)
-            {
-                if (isError == true)
-                    WriteError(text, timestamped);
-            }
+            if (isError == true)
+                WriteError(text, timestamped);
 
-            if (true)
-            {
-                // The console gets the text without a timestamp.
-                if (WriteToConsole)
-                    Console.Out.Write(text);
-            }
+            // The console gets the text without a timestamp.
+            if (WriteToConsole)
+                Console.Out.Write(text);
         }
         /// <summary>
         /// Same routing as Write, but ends the line and clears currentLine so the next call starts
@@ -405,18 +375,15 @@ namespace IxviVex
             bool shouldWrite = wtr != null;
             if (shouldWrite)
             {
-                if (true)
+                if (isVerbose == true && VerboseLogging)
                 {
-                    if (isVerbose == true && VerboseLogging)
-                    {
-                        wtr.WriteLine(formattedText);
-                        currentLine = "";
-                    }
-                    else if (isVerbose != true)
-                    {
-                        wtr.WriteLine(formattedText);
-                        currentLine = "";
-                    }
+                    wtr.WriteLine(formattedText);
+                    currentLine = "";
+                }
+                else if (isVerbose != true)
+                {
+                    wtr.WriteLine(formattedText);
+                    currentLine = "";
                 }
             }
 
@@ -426,22 +393,13 @@ namespace IxviVex
             if (storeLine)
                 CurrentLog.AppendLine(formattedText);
 
-            if (true)
-            {
-                if (isError == true)
-                    WriteError(text, timestamped);
-            }
+            if (isError == true)
+                WriteError(text, timestamped);
 
-            if (true)
+            if (toConsole != false)
             {
-                if (toConsole != false)
-                {
-                    if (true)
-                    {
-                        if (WriteToConsole || toConsole == true)
-                            Console.Out.WriteLine(text);
-                    }
-                }
+                if (WriteToConsole || toConsole == true)
+                    Console.Out.WriteLine(text);
             }
         }
 
@@ -500,15 +458,12 @@ namespace IxviVex
         public static void Failed(Exception ex = null)
         {
             bool hasException = ex != null;
-            if (true)
+            if (hasException)
             {
-                if (hasException)
-                {
-                    WriteLine($"We're doomed! : {InnerExceptionMessage(ex)}", false);
-                }
-                else
-                    WriteLine("We're doomed!", false);
+                WriteLine($"We're doomed! : {InnerExceptionMessage(ex)}", false);
             }
+            else
+                WriteLine("We're doomed!", false);
 
             return;
         }
@@ -528,11 +483,8 @@ namespace IxviVex
         {
             StringBuilder sb = new StringBuilder();
             bool hasException = ex != null;
-            if (true)
-            {
-                if (!hasException)
-                    return sb.ToString();
-            }
+            if (!hasException)
+                return sb.ToString();
 
             // A message that equals the type name is skipped. The exception's own type is never
             // printed; types are added only for the inner levels.
