@@ -245,10 +245,10 @@ namespace IxviVex
                 {
                     // Each read-write team is granted Write access;
                     // read-only teams are handled below.
-                    foreach (string TeamReadOnly in readwriteTeams)
+                    foreach (string teamName in readwriteTeams)
                     {
                         // Team names that cannot be found are skipped quietly.
-                        Team t = actfwk.Teams.GetTeam(TeamReadOnly);
+                        Team t = actfwk.Teams.GetTeam(teamName);
                         if (t != null)
                         {
                             // The item has no public constructor that fits, so it is built through
@@ -267,9 +267,9 @@ namespace IxviVex
 
                 if ((readonlyTeams != null) && (readonlyTeams.Length > 0))
                 {
-                    foreach (string TeamReadOnly in readonlyTeams)
+                    foreach (string teamName in readonlyTeams)
                     {
-                        Team t = actfwk.Teams.GetTeam(TeamReadOnly);
+                        Team t = actfwk.Teams.GetTeam(teamName);
                         if (t != null)
                         {
                             TeamAccessList.Add(

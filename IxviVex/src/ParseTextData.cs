@@ -279,15 +279,12 @@ namespace IxviVex
             // Null and empty values are written as an empty string.
             string retVal = "";
             string s;
-            bool isNullOrEmpty;
 
             if (fieldValue != null)
             {
                 s = fieldValue.ToString();
-                // Despite its name, this flag is true when the text is not empty.
-                isNullOrEmpty = !(string.IsNullOrEmpty(s));
 
-                if (isNullOrEmpty == true)
+                if (!string.IsNullOrEmpty(s))
                 {
                     if (removeRTFHTML == true)
                     {

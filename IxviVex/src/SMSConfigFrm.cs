@@ -31,7 +31,7 @@ namespace IxviVex
 				actDbName = SMS.PrinoLioDesktop.instance.al.actfwk.ToString(),
 				actDbPath = SMS.PrinoLioDesktop.instance.al.actfwk.Database.DatabasePath,
 				actUserId = SMS.PrinoLioDesktop.instance.al.actfwk.CurrentUser.UID,
-				actUserName = ((ActLibrary)SMS.PrinoLioDesktop.instance.al).actfwk.User,
+				actUserName = SMS.PrinoLioDesktop.instance.al.actfwk.User,
 				mmKey = txtMMKey.Text,
 				mmSecret = txtMMSecret.Text,
 				location = cmbLocation.Text,
@@ -154,8 +154,8 @@ namespace IxviVex
 				|| (messageBoxIcon != MessageBoxIcon.Question))
 				return;
 
-			((ActLibrary)SMS.PrinoLioDesktop.instance.al).actfwk.Database.AfterDatabaseLock += Database_AfterDatabaseLock;
-			((ActLibrary)SMS.PrinoLioDesktop.instance.al).actfwk.Database.ForceLocking(DatabaseLockReason.UserAction);
+			SMS.PrinoLioDesktop.instance.al.actfwk.Database.AfterDatabaseLock += Database_AfterDatabaseLock;
+			SMS.PrinoLioDesktop.instance.al.actfwk.Database.ForceLocking(DatabaseLockReason.UserAction);
 
 
 			return;
@@ -167,7 +167,7 @@ namespace IxviVex
 		/// </summary>
 		private void Database_AfterDatabaseLock(object sender, DatabaseLockInformation databaseLockInformation)
 		{
-            ((ActLibrary)SMS.PrinoLioDesktop.instance.al).actfwk.Database.AfterDatabaseLock -= Database_AfterDatabaseLock;
+            SMS.PrinoLioDesktop.instance.al.actfwk.Database.AfterDatabaseLock -= Database_AfterDatabaseLock;
 
 			AddSMSOptOut();
 		}
@@ -240,7 +240,7 @@ namespace IxviVex
 		/// </summary>
 		private void Database_AfterDatabaseLock_LastSmsSent(object sender, DatabaseLockInformation databaseLockInformation)
 		{
-			((ActLibrary)SMS.PrinoLioDesktop.instance.al).actfwk.Database.AfterDatabaseLock -= Database_AfterDatabaseLock_LastSmsSent;
+			SMS.PrinoLioDesktop.instance.al.actfwk.Database.AfterDatabaseLock -= Database_AfterDatabaseLock_LastSmsSent;
 
 			AddLastSMSSent();
 		}
@@ -285,9 +285,9 @@ namespace IxviVex
 			messageBoxIcon = MessageBoxIcon.Question;
 
 			// This uses the same lock and user-count rule as the other reset buttons.
-			if(!((ActLibrary)SMS.PrinoLioDesktop.instance.al).actfwk.Database.CanILockImmediately())
+			if(!SMS.PrinoLioDesktop.instance.al.actfwk.Database.CanILockImmediately())
 			{
-				if(((ActLibrary)SMS.PrinoLioDesktop.instance.al).actDB.NumberOfLoggedInUsers is int connectedUsers && connectedUsers > 1)
+				if(SMS.PrinoLioDesktop.instance.al.actDB.NumberOfLoggedInUsers is int connectedUsers && connectedUsers > 1)
 				{
 					queryDescription = $"{LanguageStrings.frmSMSConfig_ResetLastReceivedQueryAsk} {string.Format(LanguageStrings.frm_ConnectedUsers, $"{connectedUsers:n0}")}";
 
@@ -302,8 +302,8 @@ namespace IxviVex
 				|| messageBoxIcon != MessageBoxIcon.Question)
 				return;
 
-            ((ActLibrary)SMS.PrinoLioDesktop.instance.al).actfwk.Database.AfterDatabaseLock += Database_AfterDatabaseLock_LastSmsReceived;
-            ((ActLibrary)SMS.PrinoLioDesktop.instance.al).actfwk.Database.ForceLocking(DatabaseLockReason.UserAction);
+            SMS.PrinoLioDesktop.instance.al.actfwk.Database.AfterDatabaseLock += Database_AfterDatabaseLock_LastSmsReceived;
+            SMS.PrinoLioDesktop.instance.al.actfwk.Database.ForceLocking(DatabaseLockReason.UserAction);
 
             return;
 		}
@@ -313,7 +313,7 @@ namespace IxviVex
 		/// </summary>
 		private void Database_AfterDatabaseLock_LastSmsReceived(object sender, DatabaseLockInformation databaseLockInformation)
 		{
-            ((ActLibrary)SMS.PrinoLioDesktop.instance.al).actfwk.Database.AfterDatabaseLock -= Database_AfterDatabaseLock_LastSmsReceived;
+            SMS.PrinoLioDesktop.instance.al.actfwk.Database.AfterDatabaseLock -= Database_AfterDatabaseLock_LastSmsReceived;
 
             AddLastSMSReceived();
 		}
@@ -354,7 +354,7 @@ namespace IxviVex
 
 		private void btnTemplates_Edit_Click(object sender, EventArgs e)
 		{
-			frmEditTemplate f = new frmEditTemplate((ActLibrary)SMS.PrinoLioDesktop.instance.al);
+			frmEditTemplate f = new frmEditTemplate(SMS.PrinoLioDesktop.instance.al);
 			f.ShowDialog();
 		}
 

@@ -108,7 +108,7 @@ namespace ActTest
             {
                 // The method is inferred from the body: POST when the body is non-empty, GET
                 // otherwise. It must match the method actually sent.
-                hmacMessage = $"Date: {dateHeader}\n" + contentSignature + $"{(string.IsNullOrEmpty(body) ? "GET" : "POST")} {url.Replace(baseUrl, ("" + "" + ""))} HTTP/1.1";
+                hmacMessage = $"Date: {dateHeader}\n" + contentSignature + $"{(string.IsNullOrEmpty(body) ? "GET" : "POST")} {url.Replace(baseUrl, "")} HTTP/1.1";
                 string secret = HmacAuthPassword;
                 System.Text.ASCIIEncoding encoding = new System.Text.ASCIIEncoding();
                 // The secret and message are converted with ASCII, so any non-ASCII character
@@ -123,14 +123,14 @@ namespace ActTest
             }
             else
             {
-                hmacMessage = $"date: {dateHeader}\n" + contentSignature + $"{(string.IsNullOrEmpty(body) ? "GET" : "POST")} {url.Replace(baseUrl, "" + "" + "")} HTTP/1.1";
+                hmacMessage = $"date: {dateHeader}\n" + contentSignature + $"{(string.IsNullOrEmpty(body) ? "GET" : "POST")} {url.Replace(baseUrl, "")} HTTP/1.1";
                 string secret = HmacAuthPassword;
                 System.Text.ASCIIEncoding encoding = new System.Text.ASCIIEncoding();
                 byte[] keyByte = encoding.GetBytes(secret);
-                using (var hmacsha256 = new HMACSHA1(keyByte))
+                using (var hmacSha1 = new HMACSHA1(keyByte))
                 {
                     byte[] messageBytes = encoding.GetBytes(hmacMessage);
-                    byte[] hashmessage = hmacsha256.ComputeHash(messageBytes);
+                    byte[] hashmessage = hmacSha1.ComputeHash(messageBytes);
                     return Convert.ToBase64String(hashmessage);
                 }
             }
@@ -219,8 +219,6 @@ namespace ActTest
             // with a synchronization context.
             HttpResponseMessage response = PostHttpResponse(HttpMethod.Post, _queryUrl, _headers, body).Result;
 
-            HttpStatusCode responseStatusCode = response.StatusCode;
-            string statusCode = responseStatusCode.ToString();
 
             try
             {
@@ -253,8 +251,6 @@ namespace ActTest
 
             HttpResponseMessage response = PostHttpResponse(HttpMethod.Post, _queryUrl, _headers, body).Result;
 
-            HttpStatusCode responseStatusCode = response.StatusCode;
-            string statusCode = responseStatusCode.ToString();
 
             try
             {
@@ -288,8 +284,6 @@ namespace ActTest
 
             HttpResponseMessage response = PostHttpResponse(HttpMethod.Get, _queryUrl, _headers, null).Result;
 
-            HttpStatusCode responseStatusCode = response.StatusCode;
-            string statusCode = responseStatusCode.ToString();
             // Read response as a string.
             try
             {
@@ -330,8 +324,6 @@ namespace ActTest
 
             HttpResponseMessage response = PostHttpResponse(HttpMethod.Get, _queryUrl, _headers, null).Result;
 
-            HttpStatusCode responseStatusCode = response.StatusCode;
-            string statusCode = responseStatusCode.ToString();
             // Read response as a string.
             try
             {

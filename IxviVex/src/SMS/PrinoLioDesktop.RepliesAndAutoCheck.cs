@@ -83,31 +83,31 @@ namespace IxviVex.SMS
         [MethodImpl(MethodImplOptions.NoInlining)]
         private MetaData ExtractMetaData(MessageMedia.Messages.Models.Reply reply)
         {
-            MetaData reply_to = new MetaData();
-            bool logrmd = reply.Metadata != null;
-            string logrmds = logrmd ? reply.Metadata.ToString() : "";
+            MetaData metaData = new MetaData();
+            bool hasMetadata = reply.Metadata != null;
+            string metadataJson = hasMetadata ? reply.Metadata.ToString() : "";
             // Metadata is round-tripped through its string form into MetaData. With no metadata,
             // the result is null rather than an empty object.
-            if (logrmd)
-                reply_to = JsonConvert.DeserializeObject<MetaData>(logrmds);
+            if (hasMetadata)
+                metaData = JsonConvert.DeserializeObject<MetaData>(metadataJson);
             else
-                reply_to = null;
-            return reply_to;
+                metaData = null;
+            return metaData;
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
         private MetaData ExtractMetaData(MessageMedia.Messages.Models.Message sentMessage)
         {
-            MetaData reply_to = new MetaData();
+            MetaData metaData = new MetaData();
 
-            bool logrmd = sentMessage.Metadata != null;
-            string logrmds = logrmd ? sentMessage.Metadata.ToString() : "";
-            if (logrmd)
-                reply_to = JsonConvert.DeserializeObject<MetaData>(logrmds);
+            bool hasMetadata = sentMessage.Metadata != null;
+            string metadataJson = hasMetadata ? sentMessage.Metadata.ToString() : "";
+            if (hasMetadata)
+                metaData = JsonConvert.DeserializeObject<MetaData>(metadataJson);
             else
-                reply_to = null;
+                metaData = null;
 
-            return reply_to;
+            return metaData;
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
@@ -125,9 +125,9 @@ namespace IxviVex.SMS
             if (!waitMinutes.HasValue) waitMinutes = settings.AutoCheck4RepliesWaitMinutes;
             // Timer intervals are in milliseconds, so minutes are multiplied by 60 and by 1000.
             // For example, 5 minutes gives 300000.
-            double seconds = Convert.ToDouble((waitMinutes * 60 * 1000));
-            if (autoreplies_timer == null) autoreplies_timer = new System.Timers.Timer(seconds);
-            else autoreplies_timer.Interval = seconds;
+            double intervalMilliseconds = Convert.ToDouble((waitMinutes * 60 * 1000));
+            if (autoreplies_timer == null) autoreplies_timer = new System.Timers.Timer(intervalMilliseconds);
+            else autoreplies_timer.Interval = intervalMilliseconds;
             // Removing the handler before adding it keeps exactly one subscription, however many
             // times this method is called on the same timer.
             autoreplies_timer.Elapsed -= autoreplies_timer_Elapsed;

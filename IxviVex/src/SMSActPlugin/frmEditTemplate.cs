@@ -253,10 +253,9 @@ namespace SMSActPlugin
 			{
                 if (beenEdited)
                 {
-                    bool cancel = saveTemplate();
                     // saveTemplate returns false for Cancel or when a chosen save did not happen.
                     // In that case the close is aborted, so the user keeps editing.
-                    if (!cancel)        // clicked Cancel to close box
+                    if (!saveTemplate())        // clicked Cancel to close box
                         e.Cancel = true;
 
                 }
