@@ -241,11 +241,12 @@ namespace IxviVex
                 // when no team is found.
                 actfwk.Fields.SecuritySetDefaultAccess(fd, defaultAccess);
                 var TeamAccessList = new List<FieldSecurityAccessListItem>();
-                if ((readwriteTeams != null) && (readwriteTeams.Length > 0))
+                // Each read-write team is granted Write access, then each read-only team Read access.
+                foreach (var (teams, access) in new[] { (readwriteTeams, FieldSecurityAccessEnum.Write), (readonlyTeams, FieldSecurityAccessEnum.Read) })
                 {
-                    // Each read-write team is granted Write access;
-                    // read-only teams are handled below.
-                    foreach (string teamName in readwriteTeams)
+                    if ((teams == null) || (teams.Length == 0))
+                        continue;
+                    foreach (string teamName in teams)
                     {
                         // Team names that cannot be found are skipped quietly.
                         Team t = actfwk.Teams.GetTeam(teamName);
@@ -258,24 +259,7 @@ namespace IxviVex
                             TeamAccessList.Add(
                                 (FieldSecurityAccessListItem)Reflection.invokeConstructor(typeof(FieldSecurityAccessListItem),
                                     new Type[] { fd.GetType(), typeof(string), typeof(string), typeof(char), typeof(int) },
-                                    new object[] { fd, t.ID.ToString("d"), t.Name, 'D', (int)(FieldSecurityAccessEnum.Write) }
-                                )
-                            );
-                        }
-                    }
-                }
-
-                if ((readonlyTeams != null) && (readonlyTeams.Length > 0))
-                {
-                    foreach (string teamName in readonlyTeams)
-                    {
-                        Team t = actfwk.Teams.GetTeam(teamName);
-                        if (t != null)
-                        {
-                            TeamAccessList.Add(
-                                (FieldSecurityAccessListItem)Reflection.invokeConstructor(typeof(FieldSecurityAccessListItem),
-                                    new Type[] { fd.GetType(), typeof(string), typeof(string), typeof(char), typeof(int) },
-                                    new object[] { fd, t.ID.ToString("d"), t.Name, 'D', (int)(FieldSecurityAccessEnum.Read) }
+                                    new object[] { fd, t.ID.ToString("d"), t.Name, 'D', (int)access }
                                 )
                             );
                         }
