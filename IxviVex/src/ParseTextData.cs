@@ -308,9 +308,9 @@ namespace IxviVex
             return retVal;
         }
 
-        private static string QuoteField(string value, char fieldDelimiter)
+        internal static string QuoteField(string value, char fieldDelimiter)
         {
-            if (value.IndexOf(fieldDelimiter) >= 0 || value.IndexOf('"') >= 0 || value.IndexOf('\n') >= 0)
+            if (value.IndexOf(fieldDelimiter) >= 0 || value.IndexOf('"') >= 0 || value.IndexOf('\n') >= 0 || value.IndexOf('\r') >= 0)
             {
                 return "\"" + value.Replace("\"", "\"\"") + "\"";
             }

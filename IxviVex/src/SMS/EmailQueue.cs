@@ -37,21 +37,14 @@ namespace IxviVex.SMS
             foreach (ReplyEmailItem replyItem in emailQ)
             {
                 Q.WriteLine("{0},{1},{2},{3},{4}",
-                    CsvField(replyItem.LastAttempt),
-                    CsvField(replyItem.SendTo),
-                    CsvField(replyItem.EmailSubject),
-                    CsvField(replyItem.EmailBody),
-                    CsvField(replyItem.Error));
+                    ParseTextData.QuoteField(Convert.ToString(replyItem.LastAttempt), ','),
+                    ParseTextData.QuoteField(replyItem.SendTo ?? "", ','),
+                    ParseTextData.QuoteField(replyItem.EmailSubject ?? "", ','),
+                    ParseTextData.QuoteField(replyItem.EmailBody ?? "", ','),
+                    ParseTextData.QuoteField(replyItem.Error ?? "", ','));
             }
             Q.Flush();
             Q.Close();
-        }
-
-        private static string CsvField(object value)
-        {
-            string s = value == null ? "" : value.ToString();
-            if (s.IndexOfAny(new[] { ',', '"', '\r', '\n' }) < 0) return s;
-            return "\"" + s.Replace("\"", "\"\"") + "\"";
         }
     }
 }
