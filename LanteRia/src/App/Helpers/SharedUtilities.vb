@@ -211,6 +211,8 @@ Partial Module SharedUtilities
                 ReturnValue = ""
             End If
         Catch ex As Exception
+        Finally
+            If objOut IsNot Nothing Then objOut.Close()
         End Try
         ' Never returns Nothing: a missing key, a missing value or any error yields "".
         Return ReturnValue
@@ -344,16 +346,19 @@ Partial Module SharedUtilities
             ubVal = arr.Length - 1
             For ctr = 0 To ubVal
                 If objWrite IsNot Nothing Then
-                    objWrite.CreateSubKey(arr(ctr))
-                    objWrite = objWrite.OpenSubKey(arr(ctr), True)
+                    objWrite.CreateSubKey(arr(ctr)).Close()
+                    Dim parentKey As RegistryKey = objWrite
+                    objWrite = parentKey.OpenSubKey(arr(ctr), True)
+                    parentKey.Close()
                 Else
-                    objRegistryKey.CreateSubKey(arr(ctr))
+                    objRegistryKey.CreateSubKey(arr(ctr)).Close()
                     objWrite = objRegistryKey.OpenSubKey(arr(ctr), True)
                 End If
             Next
 
             ' A Nothing Value makes SetValue throw, which lands in the Catch below.
             objWrite.SetValue(ValueName, Value)
+            objWrite.Close()
 
             Return True
         Catch ex As Exception
@@ -607,7 +612,7 @@ Partial Module SharedUtilities
             cnn.Open()
             Dim testcon As Boolean = False
             Try
-                testcon = Boolean.Parse(CStr(New SqlCommand("return 1", cnn).ExecuteScalar))
+                testcon = CInt(New SqlCommand("select 1", cnn).ExecuteScalar) = 1
             Catch ex As Exception
             End Try
             If testcon Then
@@ -639,7 +644,7 @@ Partial Module SharedUtilities
             cnn.Open()
             Dim testcon As Boolean = False
             Try
-                testcon = Boolean.Parse(CStr(New SqlCommand("return 1", cnn).ExecuteScalar))
+                testcon = CInt(New SqlCommand("select 1", cnn).ExecuteScalar) = 1
             Catch ex As Exception
             End Try
             If testcon Then
@@ -941,8 +946,8 @@ Partial Module SharedUtilities
             ts = ts.Add(TimeSpan.FromMinutes(GetNumberBefore(inputequal, "MIN")))
         ElseIf IsInStr(inputequal, "MINUTES") Then
             ts = ts.Add(TimeSpan.FromMinutes(GetNumberBefore(inputequal, "MINUTES")))
-        ElseIf IsInStr(inputequal, "M") Then
-            ts = ts.Add(TimeSpan.FromMinutes(GetNumberBefore(inputequal, "M")))
+        ElseIf IsInStr(inputequal.Replace("MONTH", " "), "M") Then
+            ts = ts.Add(TimeSpan.FromMinutes(GetNumberBefore(inputequal.Replace("MONTH", " "), "M")))
         ElseIf IsInStr(inputequal, "MINS") Then
             ts = ts.Add(TimeSpan.FromMinutes(GetNumberBefore(inputequal, "MINS")))
         End If
@@ -1126,9 +1131,9 @@ Partial Module SharedUtilities
 #Region "PAD functions"
     <System.Runtime.CompilerServices.MethodImpl(MethodImplOptions.NoInlining)> _
     Friend Function GetServerFromPad(ByVal PADPath As String) As String
-        Dim PADContent As String = File.OpenText(PADPath).ReadToEnd()
+        Dim PADContent As String = File.ReadAllText(PADPath)
         Dim IntIndex As Integer = InStr(PADContent, "<Application SetupFile=")
-        Dim SecondString As String = Mid(PADContent, IntIndex + 6, Len(PADContent))
+        Dim SecondString As String = Mid(PADContent, IntIndex + Len("<Application SetupFile=") + 1, Len(PADContent))
         Dim ThirdIndex As Integer = InStr(SecondString, "Setup")
         Dim ServerName As String = Mid(SecondString, 1, ThirdIndex - 1)
         Dim UncRemainder As String
@@ -1186,7 +1191,7 @@ Partial Module SharedUtilities
             ServerName = Environment.MachineName.ToUpper
         End If
 
-        Return ServerName.ToUpper.Replace(".StreamingMedia", "") & ".StreamingMedia"
+        Return ServerName.ToUpper.Replace(".STREAMINGMEDIA", "") & ".StreamingMedia"
     End Function
 
     ''' <summary>
@@ -1243,9 +1248,9 @@ Partial Module SharedUtilities
 
     <System.Runtime.CompilerServices.MethodImpl(MethodImplOptions.NoInlining)> _
     Friend Function GetDatabaseNameFromPad(ByVal PADPath As String) As String
-        Dim PADContent As String = File.OpenText(PADPath).ReadToEnd()
+        Dim PADContent As String = File.ReadAllText(PADPath)
         Dim IntIndex As Integer = InStr(PADContent, "<Database SetupFile=""")
-        Dim SecondString As String = Mid(PADContent, IntIndex + 6, Len(PADContent))
+        Dim SecondString As String = Mid(PADContent, IntIndex + Len("<Database SetupFile="""), Len(PADContent))
         Dim ThirdIndex As Integer = InStr(SecondString, "Setup")
         Dim DBName As String = Mid(SecondString, 1, ThirdIndex - 1)
 
