@@ -256,6 +256,8 @@ Partial Module SharedUtilities
                 ReadRegDWORD = 0
             End If
         Catch ex As Exception
+        Finally
+            If objOut IsNot Nothing Then objOut.Close()
         End Try
 
     End Function
@@ -297,6 +299,8 @@ Partial Module SharedUtilities
                 retvalue = New Byte() {}
             End If
         Catch ex As Exception
+        Finally
+            If objOut IsNot Nothing Then objOut.Close()
         End Try
 
         ' Returns an empty array when the key or value is missing. Returns Nothing when opening
@@ -408,16 +412,19 @@ Partial Module SharedUtilities
             ubVal = arr.Length - 1
             For ctr = 0 To ubVal
                 If objWrite IsNot Nothing Then
-                    objWrite.CreateSubKey(arr(ctr))
-                    objWrite = objWrite.OpenSubKey(arr(ctr), True)
+                    objWrite.CreateSubKey(arr(ctr)).Close()
+                    Dim parentKey As RegistryKey = objWrite
+                    objWrite = parentKey.OpenSubKey(arr(ctr), True)
+                    parentKey.Close()
                 Else
-                    objRegistryKey.CreateSubKey(arr(ctr))
+                    objRegistryKey.CreateSubKey(arr(ctr)).Close()
                     objWrite = objRegistryKey.OpenSubKey(arr(ctr), True)
                 End If
             Next
 
             ' An Integer is stored as a DWORD value. Failures return False with no message.
             objWrite.SetValue(ValueName, Value)
+            objWrite.Close()
             Return True
         Catch ex As Exception
             Return False
@@ -461,10 +468,12 @@ Partial Module SharedUtilities
             ubVal = strvalues.Length - 1
             For ctr = 0 To ubVal
                 If objWrite IsNot Nothing Then
-                    objWrite.CreateSubKey(strvalues(ctr))
-                    objWrite = objWrite.OpenSubKey(strvalues(ctr), True)
+                    objWrite.CreateSubKey(strvalues(ctr)).Close()
+                    Dim parentKey As RegistryKey = objWrite
+                    objWrite = parentKey.OpenSubKey(strvalues(ctr), True)
+                    parentKey.Close()
                 Else
-                    objRegistryKey.CreateSubKey(strvalues(ctr))
+                    objRegistryKey.CreateSubKey(strvalues(ctr)).Close()
                     objWrite = objRegistryKey.OpenSubKey(strvalues(ctr), True)
                 End If
             Next
@@ -472,6 +481,7 @@ Partial Module SharedUtilities
             ' A byte array is stored as a binary value; a Nothing array throws into the empty
             ' Catch.
             objWrite.SetValue(ValueName, Value)
+            objWrite.Close()
         Catch ex As Exception
         End Try
 
@@ -517,6 +527,8 @@ Partial Module SharedUtilities
             ' DeleteSubKeyTree removes the tail key together with all its subkeys and values.
             objOut.DeleteSubKeyTree(tailkey)
         Catch ex As Exception
+        Finally
+            If objOut IsNot Nothing Then objOut.Close()
         End Try
     End Sub
 
