@@ -348,8 +348,8 @@ namespace IxviVex
 
         /// <summary>
         /// Returns the exact template when it exists. Otherwise it searches the template folder for
-        /// a name with "%" inserted before the extension ("Quote.docx" is searched as
-        /// "Quote%.docx"), returns the last match after sorting with SortFileInfo_ByModifiedDate,
+        /// a name with "*" inserted before the extension ("Quote.docx" is searched as
+        /// "Quote*.docx"), returns the last match after sorting with SortFileInfo_ByModifiedDate,
         /// and returns null when nothing matches.
         /// </summary>
         [MethodImpl(MethodImplOptions.NoInlining)]
@@ -361,8 +361,8 @@ namespace IxviVex
                 return templateFilename;
 
             int lastIndex = filename.LastIndexOf('.');
-            // A name with no dot gets "%" appended instead: "Quote" becomes "Quote%".
-            string startsWith = (lastIndex > -1 && lastIndex < filename.Length ? filename.Insert(lastIndex, "%") : filename + "%");
+            // A name with no dot gets "*" appended instead: "Quote" becomes "Quote*".
+            string startsWith = (lastIndex > -1 && lastIndex < filename.Length ? filename.Insert(lastIndex, "*") : filename + "*");
 
             DirectoryInfo directory = new DirectoryInfo(templatepath);
             FileInfo[] foundFilesInfo = directory.GetFiles(startsWith, SearchOption.TopDirectoryOnly);
@@ -379,7 +379,7 @@ namespace IxviVex
         [MethodImpl(MethodImplOptions.NoInlining)]
         public string getPluginsFileName(string filename)
         {
-            return string.Format(@"{0}\{1}", installpath, filename);
+            return string.Format(@"{0}{1}", PluginsFolder, filename);
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
@@ -668,7 +668,7 @@ namespace IxviVex
                 fractionMonth = (restOfTime.TotalDays);
             }
 
-            return (wholeMonths + fractionMonth / DateTime.DaysInMonth(endDateTime.Year, endDateTime.Month));
+            return (wholeMonths + fractionMonth / (temp.AddMonths(1) - temp).TotalDays);
         }
 
         // DATES - Test in a particular date is a Weekend
@@ -1069,9 +1069,9 @@ namespace IxviVex
         }
 
         /// <summary>
-        /// Does not stop scanning: each later '$' clears the collected digits, and digits after it
-        /// are gathered while other characters are skipped. Only text before the first '$' goes to
-        /// STR_WITHOUTDOLLAR, which is then trimmed.
+        /// Does not stop scanning: each later '$' clears the collected digits and point, and digits
+        /// after it are gathered while other characters are skipped. Only text before the first '$'
+        /// goes to STR_WITHOUTDOLLAR, which is then trimmed.
         /// </summary>
         [MethodImpl(MethodImplOptions.NoInlining)]
         public static decimal? ExtractDollarValue(string STR, out string STR_WITHOUTDOLLAR)
@@ -1087,6 +1087,7 @@ namespace IxviVex
                 if (c == '$')
                 {
                     FoundDollar = true;
+                    FoundPoint = false;
                     Pennies = "";
                 }
                 else

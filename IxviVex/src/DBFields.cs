@@ -296,8 +296,8 @@ namespace IxviVex
                 else
                 {
                     // This step needs the ActApplication constructor. With the framework-only
-                    // constructor actapp is null and this line throws.
-                    actapp.UIMaintenanceManager.LockDatabase();
+                    // constructor actapp is null, the step is skipped and the check below decides.
+                    actapp?.UIMaintenanceManager.LockDatabase();
                     // Checks again after the UI maintenance lock, which may have cleared other
                     // users so an immediate lock can now be taken.
                     if (actfwk.Database.CanILockImmediately())

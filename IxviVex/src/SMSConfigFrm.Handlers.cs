@@ -50,11 +50,7 @@ namespace IxviVex
       // shows the permissions panel instead.
       if (SMS.PrinoLioDesktop.instance.isDatabaseInitialised(out string str, true))
       {
-        floGetStarted.Controls.Add(pnlATButton);
-        floGetStarted.Controls.Add(pnlATPermissions);
-        floGetStarted.Controls.Add(pnlCreateAT);
-        lblATHeading.Text = "Installation Required";
-        floGetStarted.Controls.Add(pnlCreateAT);
+        floGetStarted.Controls.Add(pnlATCreated);
         // Starting a trial and pressing OK are possible only after this check passes; the else
         // branch disables both.
         btnGSStartTrial.Enabled = true;
@@ -66,7 +62,11 @@ namespace IxviVex
       {
         btnOK.Enabled = false;
         btnGSStartTrial.Enabled = false;
-        floGetStarted.Controls.Add(pnlATCreated);
+        floGetStarted.Controls.Add(pnlATButton);
+        floGetStarted.Controls.Add(pnlATPermissions);
+        floGetStarted.Controls.Add(pnlCreateAT);
+        lblATHeading.Text = "Installation Required";
+        floGetStarted.Controls.Add(pnlCreateAT);
         if (!string.IsNullOrWhiteSpace(str))
         {
           lblATPermissions.Text = str;

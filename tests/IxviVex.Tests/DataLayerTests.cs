@@ -130,11 +130,14 @@ public class DataLayerTests : IDisposable
     }
 
     [Fact]
-    public void NewContactField_WhoseSaveFails_LeavesTheDatabaseUnlocked()
+    public void NewContactField_WhoseSaveFails_LeavesTheDatabaseUnlocked_AndIsNotMadeWhileAnotherUserIsOn()
     {
         DBFields fields = new DBFields(al.actfwk);
 
         Assert.Throws<InvalidOperationException>(() => fields.newContactField("Email", Act.Framework.Database.FieldDataType.Character, false, false, false));
         Assert.False(al.actDB.isDBLocked);
+
+        ActFramework.Open(Path.Combine(folder, "ActData.xml"), "Allison");
+        Assert.Null(fields.newContactField("SMS Opt Out", Act.Framework.Database.FieldDataType.YesNo, false, false, false));
     }
 }

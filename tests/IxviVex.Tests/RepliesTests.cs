@@ -181,6 +181,20 @@ public class RepliesTests : IDisposable
     }
 
     [Fact]
+    public void Reply_IsMatchedToTheRepliersOwnLastSentMessage_NotAnotherContactsNewerOne()
+    {
+        Contact jonathan = ContactNamed("Jonathan Sanchez"), allison = ContactNamed("Allison Mikola");
+        Desktop.recordHistory(jonathan, null, "+447700900011", "For Jonathan", "1", null, ActionType.Send);
+        Thread.Sleep(20);
+        Desktop.recordHistory(allison, null, "+15550100002", "For Allison", "2", null, ActionType.Send);
+        MessageMedia.Messages.Models.Reply reply = new MessageMedia.Messages.Models.Reply { Content = "Yes", SourceNumber = "+447700900011" };
+
+        Assert.True(Desktop.recordReplyHistory(reply, DateTime.Now, new MetaData { contactId = jonathan.ID.ToString("d") }, out Contact _, out History originatingMessage, out string _));
+
+        Assert.Equal("For Jonathan", originatingMessage.Details);
+    }
+
+    [Fact]
     public void GatewayUnreachable_EndsTheCheckInItsError_WhichTheCompletionHandlerTakes()
     {
         gateway.Stop();

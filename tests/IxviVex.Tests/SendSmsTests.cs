@@ -149,7 +149,7 @@ public class SendSmsTests : IDisposable
     }
 
     [Fact]
-    public void GatewayRefusingTheMessage_400_RecordsNoHistory_AndIsLogged()
+    public void GatewayRefusingTheMessage_400_RecordsNoHistory_AndIsLogged_ButTheEarlierPagesOfABatchAreKept()
     {
         Contact jonathan = ContactNamed("Jonathan Sanchez");
         d.App.ApplicationState.CurrentContact = jonathan;
@@ -164,6 +164,13 @@ public class SendSmsTests : IDisposable
         Assert.Contains("Error : Invalid message", Logging.CurrentLog.ToString());
         Assert.Empty(gateway.Messages);
         Assert.Empty(Histories(jonathan));
+
+        // A page of 100 goes out first; the refused message then fails the last page, or a later full page.
+        sms valid = new sms { contactId = jonathan.ID.ToString("d"), contactName = jonathan.FullName, phoneNumber = "+447700900011", message = "Hello" };
+        Assert.Equal(100, Send(Enumerable.Repeat(valid, 100).Concat(messages).ToList()).Count);
+        Assert.Equal(100, Desktop.smsProvider.SendMessages(Enumerable.Repeat(valid, 100).Concat(messages).Concat(Enumerable.Repeat(valid, 99)).ToList(), out int totalSent).Count);
+        Assert.Equal(100, totalSent);
+        Assert.Equal(100, Histories(jonathan).Length);
     }
 
     [Fact]

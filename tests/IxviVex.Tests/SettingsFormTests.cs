@@ -126,6 +126,7 @@ public class SettingsFormTests : IDisposable
         SMSConfigFrm form = new SMSConfigFrm(true, false);
         Assert.Equal("tabGetStarted", FormDriver.Get<TabControl>(form, "tabConfig").SelectedTab.Name);
         Assert.False(FormDriver.Get<Button>(form, "btnOK").Enabled);
+        Assert.Equal("Installation Required", FormDriver.Get<Label>(form, "lblATHeading").Text);
 
         run.Answer(DialogResult.OK);
         FormDriver.Click(form, "btnATCreate_Click");

@@ -338,18 +338,19 @@ namespace IxviVex.SMS
         }
 
         /// <summary>
-        /// Sorted newest created first and filtered to the sent and alert types, so item 0 is the
-        /// most recent one. Returns null for a null contact or an empty list.
+        /// The contact's histories, sorted newest created first and filtered to the sent and alert
+        /// types, so item 0 is its most recent one. Returns null for a null contact or an empty list.
         /// </summary>
         private History getSentHistory(Contact contact, User originatorUser)
         {
             if (contact != null)
             {
-                HistoryList historyList = al.actfwk.Histories.FetchList(
+                HistoryList historyList = al.actfwk.Histories.GetHistories(
                     new HistorySortCriteria[] {
                         new HistorySortCriteria(HistoryFieldDescriptor.DateCreated,
                         ListSortDirection.Descending)
                     },
+                    contact,
                     new IFilterCriteria[] {
                         new InFilterCriteria(HistoryFieldDescriptor.HistoryTypeID,
                         new int[] { sentHistoryType.ID, alertHistoryType.ID })

@@ -21,6 +21,12 @@ namespace IxviVex.SMS
         bool addHeader = false;
         public List<ReplyQueueItem> replyQ;
 
+        public ReplyQueue(string _QFilename)
+        {
+            filename = _QFilename;
+            replyQ = readReplyQueue();
+        }
+
         public List<ReplyQueueItem> readReplyQueue()
         {
             return new List<ReplyQueueItem>();

@@ -215,8 +215,8 @@ namespace IxviVex.SMS
                     {
                         Logging.WriteLine("API failed " + e.ErrorMessage);
                         // A 400 response stops the whole batch. Pages that were already sent are
-                        // not returned to the caller, and totalSent is lost because the method
-                        // throws.
+                        // returned with totalSent; with none sent, the method throws.
+                        if (sentMessages.Count > 0) return sentMessages;
                         throw new System.Exception(e.ErrorMessage);
                     }
                 }
@@ -237,6 +237,7 @@ namespace IxviVex.SMS
             catch (SendMessages400ResponseException e)
             {
                 Logging.WriteLine("API failed " + e.ErrorMessage);
+                if (sentMessages.Count > 0) return sentMessages;
                 throw new System.Exception(e.ErrorMessage);
             }
         }

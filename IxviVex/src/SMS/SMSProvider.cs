@@ -195,8 +195,8 @@ namespace IxviVex.SMS {
         static int sendPageSize = 100;
 
         /// <summary>
-        /// A 400 on any page throws, and pages already sent stay sent; totalSent counts only
-        /// messages the service echoed back.
+        /// A 400 on the first page throws; a 400 on a later page stops the send and returns the
+        /// pages already sent. totalSent counts only messages the service echoed back.
         /// </summary>
         public List<MessageMedia.Messages.Models.Message> SendMessages(List <sms> messages, out int totalSent) {
 
@@ -276,6 +276,7 @@ namespace IxviVex.SMS {
                     catch (MessageMedia.Messages.Exceptions.SendMessages400ResponseException ex)
                     {
                         Logging.WriteLine("Error: " + ex.ErrorMessage);
+                        if (messagesSent.Count > 0) return messagesSent;
                         throw new Exception(ex.ErrorMessage);
                     }
                 }
@@ -302,6 +303,7 @@ namespace IxviVex.SMS {
             catch (MessageMedia.Messages.Exceptions.SendMessages400ResponseException ex)
             {
                 Logging.WriteLine("Error : " + ex.ErrorMessage);
+                if (messagesSent.Count > 0) return messagesSent;
                 throw new Exception(ex.ErrorMessage);
             }
             catch (MessageMedia.Messages.Exceptions.APIException ex)
