@@ -35,6 +35,12 @@ namespace IxviVex
         private ActLibrary ac;
         private ActFramework actfwk;
 
+        public Users(ActLibrary actLibrary)
+        {
+            ac = actLibrary;
+            actfwk = ac.actfwk;
+        }
+
         public Contact GetMyRecord(User user = null)
         {
             if (user == null)
